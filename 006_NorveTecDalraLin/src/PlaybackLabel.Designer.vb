@@ -1,0 +1,45 @@
+<Global.Microsoft.VisualBasic.CompilerServices.DesignerGenerated()> _
+Partial Class PlaybackLabel
+    Inherits System.Windows.Forms.UserControl
+
+    'UserControl overrides dispose to clean up the component list.
+    <System.Diagnostics.DebuggerNonUserCode()> _
+    Protected Overrides Sub Dispose(ByVal disposing As Boolean)
+        If disposing AndAlso components IsNot Nothing Then
+            components.Dispose()
+        End If
+        MyBase.Dispose(disposing)
+    End Sub
+
+    'Required by the Windows Form Designer
+    Private components As System.ComponentModel.IContainer
+
+    'NOTE: The following procedure is required by the Windows Form Designer
+    'It can be modified using the Windows Form Designer.  
+    'Do not modify it using the code editor.
+    <System.Diagnostics.DebuggerStepThrough()> _
+    Private Sub InitializeComponent()
+        Me.TimerInvalidate = New System.Windows.Forms.Timer()
+        Me.TimerScroll = New System.Windows.Forms.Timer()
+        Me.SuspendLayout()
+        '
+        'TimerInvalidate
+        '
+        Me.TimerInvalidate.Interval = 10
+        '
+        'TimerScroll
+        '
+        Me.TimerScroll.Interval = 250
+        '
+        'PlaybackLabel
+        '
+        Me.AutoScaleDimensions = New System.Drawing.SizeF(96.0!, 96.0!)
+        Me.AutoScaleMode = System.Windows.Forms.AutoScaleMode.Dpi
+        Me.Name = "PlaybackLabel"
+        Me.ResumeLayout(False)
+
+    End Sub
+    Friend WithEvents TimerInvalidate As System.Windows.Forms.Timer
+    Friend WithEvents TimerScroll As System.Windows.Forms.Timer
+
+End Class
