@@ -109,7 +109,7 @@ Public Class AVPLPlaylistEntry
   Private _Genre As String = ""
 
   <XmlIgnore()> _
-  Public ReadOnly Property Text As String Implements iPrettyListItem.Text
+  Public ReadOnly Property Text As String
     Get
       Select Case _Type
         Case EntryType.File
@@ -126,7 +126,7 @@ Public Class AVPLPlaylistEntry
   End Property
 
   <XmlIgnore()> _
-  Public ReadOnly Property Subtext As String Implements iPrettyListItem.Subtext
+  Public ReadOnly Property Subtext As String
     Get
       Select Case _Type
         Case EntryType.File

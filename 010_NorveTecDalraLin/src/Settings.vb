@@ -43,7 +43,7 @@ Public Module Settings
     ''' </summary>
     Public ReadOnly Property ApplicationPath() As String
         Get
-            Return Path.GetDirectoryName([Assembly].GetExecutingAssembly().GetName().CodeBase)
+            Return Path.GetDirectoryName(New Uri([Assembly].GetExecutingAssembly().GetName().CodeBase).LocalPath)
         End Get
     End Property
 
