@@ -23,6 +23,19 @@ Public Class BottomStripButton
 
     Public Event SwitchToViewIndex(ByVal index As Integer)
 
+    ''' <summary>
+    ''' Each rectangle is the part of its bitmap that is drawn. The button starts hidden until
+    ''' Visible is set.
+    ''' </summary>
+    Public Sub New(ByVal name As String, ByVal viewIndex As Integer, ByVal mainBitmap As Bitmap, ByVal mainBitmapRectangle As Rectangle, ByVal highlightBitmap As Bitmap, ByVal highlightBitmapRectangle As Rectangle)
+        Me._name = name
+        Me._ViewIndexIndex = viewIndex
+        Me._mainBitmap = mainBitmap
+        Me._mainBitmapRectangle = mainBitmapRectangle
+        Me._highlightBitmap = highlightBitmap
+        Me._highlightBitmapRectangle = highlightBitmapRectangle
+    End Sub
+
     Public ReadOnly Property MainBitmap() As Bitmap
         Get
             Return Me._mainBitmap
@@ -64,7 +77,7 @@ Public Class BottomStripButton
         End Set
     End Property
 
-    Public Property ViewIndexIndex() As Integer Implements Global.MobilePrettyGui.iSlidingButtonStripItem.ViewIndexIndex
+    Public Property ViewIndexIndex() As Integer
         Get
             Return Me._ViewIndexIndex
         End Get
@@ -116,10 +129,9 @@ Public Class BottomStripButton
 #End Region
 
     ''' <summary>
-    ''' This is a plain flag outside the strip interface. Setting it does not redraw anything, so
-    ''' callers resnap the strip afterwards.
+    ''' Setting it does not redraw anything, so callers resnap the strip afterwards.
     ''' </summary>
-    Public Property Visible() As Boolean
+    Public Property Visible() As Boolean Implements Global.MobilePrettyGui.iSlidingButtonStripItem.Visible
         Get
             Return Me._visible
         End Get

@@ -3,39 +3,6 @@ Imports System.Threading
 Partial Public Class DalraLinMain
     Inherits System.Windows.Forms.Form
 
-    Friend WithEvents PlaybackLabelTop As PlaybackLabel
-    Friend WithEvents PrettyListMiddle As MobilePrettyGui.PrettyList
-    Friend WithEvents SlidingButtonStripMain As MobilePrettyGui.SlidingButtonStrip
-    Friend WithEvents ControlContainerMain As ControlManager.ControlContainer
-    Friend WithEvents TimerSeekSet As System.Windows.Forms.Timer
-    Friend WithEvents TimerLongPressAnimation As System.Windows.Forms.Timer
-
-    Private _db As DalraLinDB
-
-    Private _currentPlaylist As Playlists.AVPLPlaylist
-    Private _musicPlaylist As Playlists.AVPLPlaylist
-    Private _podcastPlaylist As Playlists.AVPLPlaylist
-    Private _radioPlaylist As Playlists.AVPLPlaylist
-    Private _editorPlaylist As Playlists.AVPLPlaylist
-
-    Private _cacheSaveThread As Thread
-    Private _cacheSaveQueue As Queue(Of DalraLinMain.CacheSaveItems)
-    Private _cacheSaveQuit As Boolean
-
-    Private _checkMemorizeThread As Thread
-
-    Private _buttonStripItems As MobilePrettyGui.EnumerableInterfaceList(Of BottomStripButton, MobilePrettyGui.iSlidingButtonStripItem)
-
-    Private _musicIndex, _podcastIndex, _radioIndex, _editorIndex, _currentIndex As Integer
-    Private _playingIndex As Integer
-
-    Private _lastArtist As String
-    Private _lastTitle As String
-
-    Private _longPressStopWatch As Stopwatch
-
-    Private WithEvents _AudioEngine As AudioEngine
-    Private WithEvents _menuItemControlShuffle As System.Windows.Forms.MenuItem
 
     Public Enum CacheSaveItems As Integer
         Music = 0
@@ -100,7 +67,7 @@ Partial Public Class DalraLinMain
         Dim form As New Volume
         form.SetImages(Skin.VolumeForm_BitmapEmpty, Skin.VolumeForm_BitmapFull)
         form.BackColor = Skin.VolumeBackgroundColor
-        form.cw = Me.Volume
+        form.Volume = Me.Volume
         form.Mute = Me.Mute
         AddHandler form.VolumeChanged, AddressOf VolumeForm_VolumeChanged
         AddHandler form.MuteChanged, AddressOf VolumeForm_MuteChanged
@@ -375,7 +342,7 @@ Partial Public Class DalraLinMain
         Dim avpl As Playlists.AVPLPlaylist = Me.ActiveNowPlayingList
         If avpl IsNot Nothing Then
             Dim entry As New Playlists.AVPLPlaylistEntry
-            entry.Type = Playlists.AVPLPlaylistEntry.EntryType.URL
+            entry.Type = Playlists.AVPLPlaylistEntry.EntryType.Stream
             Dim frm As New PlaylistEntryEditor
             frm.Database = Me._db
             frm.PlaylistEntry = entry

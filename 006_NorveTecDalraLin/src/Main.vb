@@ -27,6 +27,7 @@ Module Main
 
                     'set up error log and audio driver
                     Try
+                        NorveTec.DalraLin.Language.LoadLanguage(NorveTec.DalraLin.Settings.LanguageFolder, NorveTec.DalraLin.Settings.LanguageFolderDefault)
                         ErrorLog.Language = NorveTec.DalraLin.Language.GetLanguageReader
                         ErrorLog.LogPath = NorveTec.DalraLin.Settings.ErrorLogPath
                         ErrorLog.MaxRows = NorveTec.DalraLin.Settings.ErrorLogLengthRows

@@ -636,7 +636,7 @@ Public Class PodcastManager
     End Sub
     Private Function GetMD5String(str As String) As String
         Try
-            Using md5 As New Security.Cryptography.MD5CryptoServiceProvider
+            Using md5 As New System.Security.Cryptography.MD5CryptoServiceProvider
                 ' Note that I converted to byte array the string 
                 ' to be encrypted by using UTF8 encoding 
                 Dim byteSourceText As Byte() = New UTF8Encoding().GetBytes(str)
