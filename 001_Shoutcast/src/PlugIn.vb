@@ -124,7 +124,8 @@ Partial Public Class Plugin
                     _noMenuProgression = True
                 End If
             ElseIf key = "link" Then
-                Process.Start("http://www.shoutcast.com", "")
+                ' Mono's shell execute hands no address to a browser, so xdg-open is run with it.
+                Process.Start("xdg-open", "http://www.shoutcast.com")
                 _noMenuProgression = True
             End If
         Else

@@ -54,6 +54,13 @@ Public Class ShoutcastAPI
     ''' </summary>
     Private _AllGenres As List(Of ShoutcastItem) = Nothing
     Private _PrimaryGenres As List(Of ShoutcastItem) = Nothing
+
+    ''' <summary>
+    ''' Base addresses of the directory's api and of its tune-in playlists; the paths below are
+    ''' appended to them. The plugin sets them from the program's settings.
+    ''' </summary>
+    Public APIBaseURL As String = "http://api.shoutcast.com"
+    Public TuneInBaseURL As String = "http://yp.shoutcast.com"
     Private ReadOnly Property GetShoutCastKey() As String
         Get
             ' Encoded because it is placed straight into query strings.
@@ -69,7 +76,7 @@ Public Class ShoutcastAPI
             If _AllGenres Is Nothing Then
                 ' Force refresh genre
                 _AllGenres = New List(Of ShoutcastItem)
-                RefreshGenres("http://api.shoutcast.com/legacy/genrelist?k=" & GetShoutCastKey, _AllGenres)
+                RefreshGenres(APIBaseURL & "/legacy/genrelist?k=" & GetShoutCastKey, _AllGenres)
             End If
             Return _AllGenres
         End Get
@@ -80,7 +87,7 @@ Public Class ShoutcastAPI
             If _PrimaryGenres Is Nothing Then
                 ' Force refresh genre
                 _PrimaryGenres = New List(Of ShoutcastItem)
-                RefreshGenres("http://api.shoutcast.com/genre/primary?k=" & GetShoutCastKey & "&f=xml", _PrimaryGenres)
+                RefreshGenres(APIBaseURL & "/genre/primary?k=" & GetShoutCastKey & "&f=xml", _PrimaryGenres)
             End If
             Return _PrimaryGenres
         End Get
@@ -108,14 +115,14 @@ Public Class ShoutcastAPI
                             ' Build up station from the object
                             Dim StationItem As New ShoutcastItem
                             StationItem.AVPLRef = New AVPLPlaylistEntry
-                            StationItem.AVPLRef.Type = AVPLPlaylistEntry.EntryType.TypeInternetRadio
+                            StationItem.AVPLRef.Type = AVPLPlaylistEntry.EntryType.Stream
                             StationItem.AVPLRef.StreamTitle = reader.GetAttribute("name")
                             ' For a 128 kbit/s stream this reads "SHOUTcast / audio/mpeg /
                             ' 128k".
                             StationItem.AVPLRef.StreamSubtitle = "SHOUTcast / " & reader.GetAttribute("mt") & " / " & reader.GetAttribute("br") & "k"
                             ' The station id is encoded into the tune-in playlist address, and
                             ' the key is sent along with it.
-                            StationItem.AVPLRef.StreamPlaylistUrlString = "http://yp.shoutcast.com/sbin/tunein-station.pls?&id=" & UrlEncode(reader.GetAttribute("id")) & "&k=" & GetShoutCastKey
+                            StationItem.AVPLRef.StreamPlaylistUrlString = TuneInBaseURL & "/sbin/tunein-station.pls?&id=" & UrlEncode(reader.GetAttribute("id")) & "&k=" & GetShoutCastKey
                             StationItem.AVPLRef.StreamUsePlaylistUrlOnce = True
                             slist.Add(StationItem)
                             slcount += 1
@@ -145,7 +152,7 @@ Public Class ShoutcastAPI
             ' through unchanged. Only other errors are wrapped here, and a thread abort is
             ' rethrown as it is.
             Try
-                Return GetStationQuery("http://api.shoutcast.com/legacy/genresearch?k=" & GetShoutCastKey & "&genre=", genre)
+                Return GetStationQuery(APIBaseURL & "/legacy/genresearch?k=" & GetShoutCastKey & "&genre=", genre)
             Catch ex As Threading.ThreadAbortException
                 'Thread aborting...
                 Throw
@@ -161,7 +168,7 @@ Public Class ShoutcastAPI
     Public ReadOnly Property GetStationsBySearch(ByVal srch As String) As List(Of ShoutcastItem)
         Get
             Try
-                Return GetStationQuery("http://api.shoutcast.com/legacy/stationsearch?k=" & GetShoutCastKey & "&search=", srch)
+                Return GetStationQuery(APIBaseURL & "/legacy/stationsearch?k=" & GetShoutCastKey & "&search=", srch)
             Catch ex As Threading.ThreadAbortException
                 'Thread aborting...
                 Throw
@@ -179,7 +186,7 @@ Public Class ShoutcastAPI
             Try
                 ' The value is omitted so nothing follows the key, and max caps the number of
                 ' stations returned.
-                Return GetStationQuery("http://api.shoutcast.com/legacy/Top500?k=" & GetShoutCastKey, , max)
+                Return GetStationQuery(APIBaseURL & "/legacy/Top500?k=" & GetShoutCastKey, , max)
             Catch ex As Threading.ThreadAbortException
                 'Thread aborting...
                 Throw

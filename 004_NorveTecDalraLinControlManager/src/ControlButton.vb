@@ -283,6 +283,82 @@ Public Class ControlButton
     End Sub
 
     ''' <summary>
+    ''' Draws the button into rect, which it keeps as its button rectangle. The hit rectangle is
+    ''' the whole rect, but for the slider it is the thumb.
+    ''' </summary>
+    Public Sub DrawButton(ByVal g As Graphics, ByVal rect As Rectangle, ByVal dpiFactor As Single, Optional ByVal drawButtonOutline As Boolean = False)
+        _buttonRectangle = rect
+        _hitRectangle = rect
+
+        ' The slider's down and inactive slots are empty, so it always draws its normal images.
+        Dim bmp As Bitmap
+        If _type = ButtonType.Slider Then
+            bmp = _normalBitmap(2)
+        ElseIf Not _isActive Then
+            bmp = _inactiveBitmap(_bitmapIndex)
+        ElseIf _isDown Then
+            bmp = _downBitmap(_bitmapIndex)
+        Else
+            bmp = _normalBitmap(_bitmapIndex)
+        End If
+
+        If Not bmp Is Nothing Then
+            ' The scaled size is worked out again only when the image size or the factor changes.
+            If _bitmapOrigRect.Size <> bmp.Size OrElse dpiFactor <> _lastDPIFactor Then
+                _bitmapOrigRect = New Rectangle(0, 0, bmp.Width, bmp.Height)
+                _bitmapScaleRect = New Rectangle(0, 0, CInt(bmp.Width * dpiFactor), CInt(bmp.Height * dpiFactor))
+                _lastDPIFactor = dpiFactor
+            End If
+            ' Centred in rect at its scaled size.
+            Dim dest As New Rectangle(rect.X + ((rect.Width - _bitmapScaleRect.Width) >> 1), rect.Y + ((rect.Height - _bitmapScaleRect.Height) >> 1), _bitmapScaleRect.Width, _bitmapScaleRect.Height)
+
+            If _type = ButtonType.Slider Then
+                ' The thumb's left edge travels the width less the thumb's own, as in ButtonDrag.
+                Dim tPart As Double = 0
+                If _trackSliderMax > 0 Then tPart = Math.Min(Math.Max(_trackSliderPosition / _trackSliderMax, 0), 1)
+                dest.X = rect.X + CInt((rect.Width - dest.Width) * tPart)
+                _hitRectangle = dest
+
+                ' The empty track spans the button. The full track runs to the thumb's centre,
+                ' cut from its image in the same proportion.
+                Dim tTrackHeight As Integer = CInt(_normalBitmap(0).Height * dpiFactor)
+                Dim tTrackY As Integer = rect.Y + ((rect.Height - tTrackHeight) >> 1)
+                Dim tFullWidth As Integer = dest.X + (dest.Width >> 1) - rect.X
+                g.DrawImage(_normalBitmap(0), New Rectangle(rect.X, tTrackY, rect.Width, tTrackHeight), New Rectangle(0, 0, _normalBitmap(0).Width, _normalBitmap(0).Height), GraphicsUnit.Pixel)
+                g.DrawImage(_normalBitmap(1), New Rectangle(rect.X, tTrackY, tFullWidth, tTrackHeight), New Rectangle(0, 0, CInt(_normalBitmap(1).Width * tFullWidth / rect.Width), _normalBitmap(1).Height), GraphicsUnit.Pixel)
+            End If
+
+            g.DrawImage(bmp, dest, _bitmapOrigRect, GraphicsUnit.Pixel)
+        ElseIf _functionIndex <> ControlFunctions.Functions.NONE Then
+            ' Without an image the button shows its function's name, dimmed while inactive. An
+            ' empty slot draws nothing.
+            Using sf As New StringFormat, tBrush As New SolidBrush(Color.FromArgb(If(_isActive, 255, 110), _oBrush.Color))
+                sf.Alignment = StringAlignment.Center
+                sf.LineAlignment = StringAlignment.Center
+                g.DrawString(Language.GetLanguageString("Control" & CInt(_functionIndex).ToString("000")), _oFnt, tBrush, New RectangleF(rect.X, rect.Y, rect.Width, rect.Height), sf)
+            End Using
+        End If
+
+        ' The volume and the skip and jump parameters are shown at the foot of their buttons.
+        Dim tOverlay As String = Nothing
+        Select Case _functionIndex
+            Case ControlFunctions.Functions.VolToggle
+                If _isMuted Then tOverlay = Language.GetLanguageString("Mute") Else tOverlay = CStr(_volumePercent) & "%"
+            Case ControlFunctions.Functions.SkipAhead, ControlFunctions.Functions.SkipBack, ControlFunctions.Functions.JumpToEntry
+                tOverlay = CStr(_functionParameter)
+        End Select
+        If Not tOverlay Is Nothing Then
+            Using sf As New StringFormat
+                sf.Alignment = StringAlignment.Center
+                sf.LineAlignment = StringAlignment.Far
+                g.DrawString(tOverlay, _oFnt, _oBrush, New RectangleF(rect.X, rect.Y, rect.Width, rect.Height), sf)
+            End Using
+        End If
+
+        If drawButtonOutline Then g.DrawRectangle(_olPen, rect)
+    End Sub
+
+    ''' <summary>
     ''' Refreshes the active flag from the player state. For the multi button it also picks
     ''' which image set, and so which function, is shown.
     ''' </summary>

@@ -255,6 +255,29 @@ Partial Public Class ControlContainer
 
 #End Region
 
+#Region " Play States "
+
+    ''' <summary>
+    ''' Hands the player state to every button on every surface and scene, so a scene is right
+    ''' when it comes up, then repaints.
+    ''' </summary>
+    Public Sub PlayStateCallback(ByVal isReady As Boolean, ByVal fileIsLoaded As Boolean, ByVal isWait As Boolean, ByVal isPlaying As Boolean, ByVal isPaused As Boolean, ByVal isStream As Boolean, ByVal playlistCount As Integer)
+
+        For Each surface As ControlSurface In _config.Surfaces
+            For Each scene As ControlScene In surface.Scenes
+                For Each cRow As ControlRow In scene.Rows
+                    For Each b As ControlButton In cRow.Buttons
+                        b.PlayStateCallback(isReady, fileIsLoaded, isWait, isPlaying, isPaused, isStream, playlistCount)
+                    Next
+                Next
+            Next
+        Next
+
+        InvalidateSmart()
+    End Sub
+
+#End Region
+
 #Region " Invalidate "
     Public Sub InvalidateSmart()
         ' Many requests within one 10 ms tick become a single repaint.

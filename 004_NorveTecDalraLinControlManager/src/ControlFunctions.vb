@@ -3,6 +3,7 @@ Public Class ControlFunctions
     ''' <summary>
     ''' Each *_START marker shares its value with the first command of its block (Stop, ListUp,
     ''' StopPlayPause, TrackPositionSlider), so a Case on the marker also matches that command.
+    ''' The names the program uses follow the members they share a value with.
     ''' </summary>
     Public Enum Functions
         NONE = 0
@@ -11,34 +12,53 @@ Public Class ControlFunctions
         Play = 2
         Pause = 3
         PreviousRewind = 5
+        Previous = PreviousRewind
         NextForward = 6
+        [Next] = NextForward
         SkipBack = 7
+        SkipTickBackward = SkipBack
         SkipAhead = 8
+        SkipTickForward = SkipAhead
         MemorizeSong = 9
+        AddStationtoFavoritelist = MemorizeSong
         OpenAudioFile = 10
+        OpenFileIntoNowPlaying = OpenAudioFile
         OpenPlaylistFile = 11
+        OpenPlaylistIntoNowPlaying = OpenPlaylistFile
         JumpToEntry = 12
+        LoadTrackFromNowPlayingListByIndex = JumpToEntry
         OpenURL = 13
+        OpenURLintoNowPlaying = OpenURL
         VolToggle = 16
+        MuteToggle = VolToggle
         Close = 29
+        Unload = Close
         __PLAYBACK_END = 200
 
         __GENERAL_START = 201
         ListUp = 201
+        NavigateUp = ListUp
         ListDown = 202
+        NavigateDown = ListDown
         ListSelect = 203
+        MoveMenuItemUp = ListSelect
         ListContext = 204
+        MoveMenuItemDown = ListContext
         ScenePrevious = 207
+        PreviousScene = ScenePrevious
         SceneNext = 208
+        NextScene = SceneNext
         __GENERAL_END = 400
 
         __MULTI_START = 401
+        ExecuteMultiFunction = __MULTI_START
         StopPlayPause = 401
         SelectStopPlayPause = 402
         __MULTI_END = 600
 
         __SLIDERS_START = 601
         TrackPositionSlider = 601
+        SeekSet = TrackPositionSlider
         __SLIDERS_END = 800
     End Enum
 

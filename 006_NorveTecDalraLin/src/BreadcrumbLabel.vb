@@ -35,6 +35,21 @@ Partial Public Class BreadcrumbLabel
         'don't draw the background
     End Sub
 
+    ''' <summary>
+    ''' One line, vertically centred. A trail wider than the control is drawn right-aligned, so
+    ''' the newest crumb stays in view.
+    ''' </summary>
+    Protected Overrides Sub OnPaint(ByVal e As System.Windows.Forms.PaintEventArgs)
+        Dim margin As Single = 2 * Me._dpiFactor
+        Using bg As New SolidBrush(Me.BackColor), fg As New SolidBrush(Me.ForeColor)
+            e.Graphics.FillRectangle(bg, Me.ClientRectangle)
+            Dim sz As SizeF = e.Graphics.MeasureString(Me.Text, Me.Font)
+            Dim x As Single = margin
+            If sz.Width > Me.Width - 2 * margin Then x = Me.Width - margin - sz.Width
+            e.Graphics.DrawString(Me.Text, Me.Font, fg, x, (Me.Height - sz.Height) / 2)
+        End Using
+    End Sub
+
 
     ''' <summary>
     ''' Calls within one 10 ms timer interval collapse into a single Invalidate.

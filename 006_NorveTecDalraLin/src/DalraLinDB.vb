@@ -353,13 +353,13 @@ Public Class DalraLinDB
                         ' GetBytes with a Nothing buffer returns the field's total length. That
                         ' length sizes the array before the second call copies the data.
                         Dim rsize As Long = result.GetBytes(i, 0, Nothing, 0, 0)
-                        bytes = New Byte(rsize) {}
+                        bytes = New Byte(CInt(rsize) - 1) {}
                         result.GetBytes(i, 0, bytes, 0, rsize)
                         ft.AlbumArt = ConvertByteArrayToBitmap(bytes)
                     Case "ALBUMARTTHUMBNAIL"
                         Dim bytes As Byte()
                         Dim rsize As Long = result.GetBytes(i, 0, Nothing, 0, 0)
-                        bytes = New Byte(rsize) {}
+                        bytes = New Byte(CInt(rsize) - 1) {}
                         result.GetBytes(i, 0, bytes, 0, rsize)
                         ft.AlbumArtThumbnail = ConvertByteArrayToBitmap(bytes)
                     Case "HASALBUMART"
@@ -370,14 +370,14 @@ Public Class DalraLinDB
                         ft.LastPlayPosition = result.GetInt32(i)
                     Case "RATING"
                         ft.Rating = result.GetByte(i)
-                    Case "SKIPFORMETAPLAYLSIT"
+                    Case "SKIPFORMETAPLAYLIST"
                         ft.SkipForMetaPlaylist = result.GetBoolean(i)
                     Case "ISPODCAST"
                         ft.IsPodcast = result.GetBoolean(i)
                     Case "MD5HASH"
                         Dim bytes As Byte()
                         Dim rsize As Long = result.GetBytes(i, 0, Nothing, 0, 0)
-                        bytes = New Byte(rsize) {}
+                        bytes = New Byte(CInt(rsize) - 1) {}
                         result.GetBytes(i, 0, bytes, 0, rsize)
                         ft.MD5Hash = bytes
                     Case "LASTFOUNDDATE"
@@ -420,7 +420,7 @@ Public Class DalraLinDB
                     Case "MD5HASH"
                         Dim bytes As Byte()
                         Dim rsize As Long = result.GetBytes(i, 0, Nothing, 0, 0)
-                        bytes = New Byte(rsize) {}
+                        bytes = New Byte(CInt(rsize) - 1) {}
                         result.GetBytes(i, 0, bytes, 0, rsize)
                         ft.MD5Hash = bytes
                     Case "LASTFOUNDDATE"
@@ -548,7 +548,7 @@ Public Class DalraLinDB
                     ft.FilePath = dbResult.GetString(0)
                     Dim bytes As Byte()
                     Dim rsize As Long = dbResult.GetBytes(1, 0, Nothing, 0, 0)
-                    bytes = New Byte(rsize) {}
+                    bytes = New Byte(CInt(rsize) - 1) {}
                     dbResult.GetBytes(1, 0, bytes, 0, rsize)
                     ft.MD5Hash = bytes
                     result.Add(ft)
@@ -570,7 +570,7 @@ Public Class DalraLinDB
                     ft.FilePath = dbResult.GetString(0)
                     Dim bytes As Byte()
                     Dim rsize As Long = dbResult.GetBytes(1, 0, Nothing, 0, 0)
-                    bytes = New Byte(rsize) {}
+                    bytes = New Byte(CInt(rsize) - 1) {}
                     dbResult.GetBytes(1, 0, bytes, 0, rsize)
                     ft.MD5Hash = bytes
                     result.Add(ft)
@@ -593,7 +593,7 @@ Public Class DalraLinDB
                 If dbResult.Read() AndAlso dbResult.FieldCount = 1 AndAlso dbResult.IsDBNull(0) = False Then
                     Dim bytes As Byte()
                     Dim rsize As Long = dbResult.GetBytes(0, 0, Nothing, 0, 0)
-                    bytes = New Byte(rsize) {}
+                    bytes = New Byte(CInt(rsize) - 1) {}
                     dbResult.GetBytes(0, 0, bytes, 0, rsize)
                     Return ConvertByteArrayToBitmap(bytes)
                 End If
@@ -615,7 +615,7 @@ Public Class DalraLinDB
                 If dbResult.Read() AndAlso dbResult.FieldCount = 1 AndAlso dbResult.IsDBNull(0) = False Then
                     Dim bytes As Byte()
                     Dim rsize As Long = dbResult.GetBytes(0, 0, Nothing, 0, 0)
-                    bytes = New Byte(rsize) {}
+                    bytes = New Byte(CInt(rsize) - 1) {}
                     dbResult.GetBytes(0, 0, bytes, 0, rsize)
                     Return ConvertByteArrayToBitmap(bytes)
                 End If

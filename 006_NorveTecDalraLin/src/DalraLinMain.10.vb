@@ -104,11 +104,13 @@ Partial Public Class DalraLinMain
                                                                                       Skin.SkinBitmapFloatingIcon_DB, Skin.SkinBitmapFloatingIcon_Playlist, Skin.SkinBitmapFloatingIcon_Settings})
         SetVisibleTabs()
         ApplySkinColors()
+        PlaybackLabelTop.SetDefaultControlHeight()
 
         AddHandler Me.Resize, AddressOf Me_Resize
         AddHandler Me.Activated, AddressOf Me_Activate
 
         PlaybackLabelTop.OverlayText = GetLanguageString("NoItemLoaded")
+        CreateMenuItems()
         _isFinishedLoading = True
         Dim firstTab As Integer = GetMusicTabIndex()
         SetSlidingButtonStripIndex(firstTab, False)
@@ -162,6 +164,17 @@ Partial Public Class DalraLinMain
         PrettyListMiddle.ScrollBarHighlightBackColor = Skin.ListScrollBarBackgroundHighlightColor
         PrettyListMiddle.ScrollBarHighlightForeColor = Skin.ListScrollBarForegroundHighlightColor
         PrettyListMiddle.ListIsEmptyString = GetLanguageString("ListIsEmpty")
+        Dim colors As New MobilePrettyGui.PrettyList.ListColors
+        colors.BackgroundColor = Skin.ListBackgroundColor
+        colors.BackgroundColorAlternate = Skin.ListBackgroundColorAlternate
+        colors.BackgroundColorSelected = Skin.ListBackgroundColorSelected
+        colors.TextColor1 = Skin.ListTextColorPrimary
+        colors.TextColor2 = Skin.ListTextColorSecondary
+        colors.TextColor3 = Skin.ListTextColorHighlight
+        colors.TextColor4 = Skin.ListTextColorActive
+        colors.TextcolorSelected = Skin.ListTextColorSelected
+        colors.NavigationFrameColor = Skin.ListKeypadNavigationFrame
+        PrettyListMiddle.SuggestedItemColors = colors
         ControlContainerMain.BackColor = Skin.ControlsBackgroundColor
         ControlContainerMain.ForeColor = Skin.ControlsOverlayTextColor
         SlidingButtonStripMain.BackColor = Skin.FormBackgroundColor
@@ -194,9 +207,8 @@ Partial Public Class DalraLinMain
         Dim isStream As Boolean = _AudioEngine IsNot Nothing AndAlso _AudioEngine.IsStream
         Dim isPlaying As Boolean = (_lastStatus = AudioEngine.MAP_STATUS.PLAY)
         Dim isPaused As Boolean = (_lastStatus = AudioEngine.MAP_STATUS.PAUSE)
-        ControlContainerMain.RefreshPlaybackStates(_lastIsReady, Not _noItemLoaded, _lastIsWait, isPlaying, isPaused, isStream, PlaylistCountForControlFunctions)
+        ControlContainerMain.PlayStateCallback(_lastIsReady, Not _noItemLoaded, _lastIsWait, isPlaying, isPaused, isStream, PlaylistCountForControlFunctions)
         PlaybackLabelTop.IsReady = _lastIsReady
-        ControlContainerMain.InvalidateSmart()
     End Sub
 
     ''' <summary>

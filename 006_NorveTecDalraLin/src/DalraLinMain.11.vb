@@ -101,7 +101,6 @@ Partial Public Class DalraLinMain
     End Sub
 
     Private Sub FillMenu(ByVal items As Menu.MenuItemCollection, ByVal ParamArray menu As MenuItem())
-        If _menuItemExit Is Nothing Then CreateMenuItems()
         items.Clear()
         For Each mi As MenuItem In menu
             items.Add(mi)
@@ -283,7 +282,10 @@ Partial Public Class DalraLinMain
 
     Private Sub MenuItemOpenInPlaylistEditor_Click(ByVal sender As Object, ByVal e As EventArgs) Handles _menuItemOpenInPlaylistEditor.Click
         Dim avpl As AVPLPlaylist = ActiveNowPlayingList()
-        If avpl IsNot Nothing AndAlso LoadIntoEditorPlaylist(avpl) Then SetSlidingButtonStripIndex(_editorIndex, True)
+        If avpl IsNot Nothing AndAlso LoadIntoEditorPlaylist(avpl) Then
+            SaveNPCacheFiles(CacheSaveItems.Editor)
+            SetSlidingButtonStripIndex(_editorIndex, True)
+        End If
     End Sub
 #End Region
 
@@ -388,12 +390,20 @@ Partial Public Class DalraLinMain
     ''' </summary>
     Private Sub EditorSaveAs()
         Dim dlg As New GetStringDialog
+        dlg.BackColor = Skin.FormBackgroundColor
+        dlg.ForeColor = Skin.FormForegroundColor
+        dlg.BackColorTextBox = Skin.FormBackgroundColorTextBox
         dlg.Label = GetLanguageString("EditorSaveAsName")
         If dlg.ShowDialog() = DialogResult.OK AndAlso dlg.String.Trim.Length > 0 Then
             Dim name As String = dlg.String.Trim
             If Not name.EndsWith(".avpl", StringComparison.OrdinalIgnoreCase) Then name &= ".avpl"
             Dim folder As String = If(Settings.LibraryScanPaths.Count > 0, Settings.LibraryScanPaths(0), Settings.ApplicationPath)
-            _editorPlaylist.SaveToFile(Path.Combine(folder, name))
+            Try
+                _editorPlaylist.SaveToFile(Path.Combine(folder, name))
+            Catch ex As Exception
+                ErrorLog.WriteToErrorLog("DalraLinMain.EditorSaveAs :: " & ex.ToString)
+                MessageBox.Show(GetLanguageString("EditorSaveAsFailed") & " " & ex.Message, "DalraLin")
+            End Try
         End If
     End Sub
 

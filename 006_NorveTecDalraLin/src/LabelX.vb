@@ -54,6 +54,53 @@ Public Class LabelX
         'Do nothing (removes flicker with InvalidateSmart and custom control)
     End Sub
 
+    ''' <summary>
+    ''' Word-wrapped text from _top down, under an optional line along the top edge. When the text
+    ''' is taller than the control, arrows at the right show which way it can still be dragged.
+    ''' _lastTextHeight keeps the text height, never less than the control height, for the drag
+    ''' bounds.
+    ''' </summary>
+    Protected Overrides Sub OnPaint(ByVal e As System.Windows.Forms.PaintEventArgs)
+        Dim margin As Integer = CInt(4 * Me._dpiFactor)
+        Dim arrowSize As Integer = CInt(12 * Me._dpiFactor)
+        Dim textLeft As Integer = margin
+        Dim textWidth As Integer = Me.Width - 2 * margin
+        If Me._showScrollArrows Then textWidth -= arrowSize + margin
+        If textWidth < 1 Then textWidth = 1
+        Using buffer As New Bitmap(Math.Max(1, Me.Width), Math.Max(1, Me.Height)), g As Graphics = Graphics.FromImage(buffer), _
+              bg As New SolidBrush(Me.BackColor), fg As New SolidBrush(Me.ForeColor), linePen As New Pen(Me.ForeColor)
+            g.FillRectangle(bg, 0, 0, buffer.Width, buffer.Height)
+            Dim textTop As Integer = margin
+            If Me._showTopLine Then
+                g.DrawLine(linePen, margin, 0, Me.Width - margin, 0)
+                textTop += 1
+            End If
+            Dim textHeight As Integer = CInt(Math.Ceiling(g.MeasureString(Me.Text, Me.Font, textWidth).Height)) + textTop + margin
+            Me._lastTextHeight = Math.Max(textHeight, Me.Height)
+            g.DrawString(Me.Text, Me.Font, fg, New RectangleF(textLeft, Me._top + textTop, textWidth, textHeight))
+            If Me._showScrollArrows AndAlso textHeight > Me.Height Then
+                Dim arrowLeft As Integer = Me.Width - margin - arrowSize
+                If Me._top < 0 Then
+                    g.FillPolygon(fg, New Point() {New Point(arrowLeft, margin + arrowSize), New Point(arrowLeft + arrowSize, margin + arrowSize), New Point(arrowLeft + arrowSize \ 2, margin)})
+                End If
+                If Me._top > Me.Height - Me._lastTextHeight Then
+                    Dim arrowBottom As Integer = Me.Height - margin
+                    g.FillPolygon(fg, New Point() {New Point(arrowLeft, arrowBottom - arrowSize), New Point(arrowLeft + arrowSize, arrowBottom - arrowSize), New Point(arrowLeft + arrowSize \ 2, arrowBottom)})
+                End If
+            End If
+            e.Graphics.DrawImage(buffer, 0, 0)
+        End Using
+    End Sub
+
+    ''' <summary>
+    ''' New text starts at its top.
+    ''' </summary>
+    Protected Overrides Sub OnTextChanged(ByVal e As System.EventArgs)
+        Me._top = 0
+        Me.InvalidateSmart()
+        MyBase.OnTextChanged(e)
+    End Sub
+
     Protected Overrides Sub OnMouseDown(ByVal e As System.Windows.Forms.MouseEventArgs)
         ' The drag is measured from the press point, not from the previous move.
         Me._lastTop = Me._top

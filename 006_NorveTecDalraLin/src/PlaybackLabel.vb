@@ -40,16 +40,16 @@ Public Class PlaybackLabel
     Private _nFnt As Font
     Private _sFnt As Font
     Private _tFnt As Font
-    Private _artist As String
-    Private _title As String
-    Private _overlay As String
+    Private _artist As String = String.Empty
+    Private _title As String = String.Empty
+    Private _overlay As String = String.Empty
     Private _isReady As Boolean
     Private _showMemorizeIcon As Boolean
     Private _trackTime As TimeSpan
     Private _trackTimeAlt As TimeSpan
     Private _trackTimeNeg As TimeSpan
     Private _trackLength As TimeSpan
-    Private _statusMsg As String
+    Private _statusMsg As String = String.Empty
     Private _resetme As Boolean
 
     Private _hugeFontSize As Single
@@ -58,6 +58,23 @@ Public Class PlaybackLabel
     Private _barFontSize As Single
     Private _smallHeight As Integer
 
+    Public Sub New()
+        InitializeComponent()
+        ' Read after InitializeComponent, which leaves the current DPI here: 192 gives 1 and 96
+        ' gives 0.5.
+        Me._dpiFactor = Me.AutoScaleDimensions.Height / 192.0F
+        ' One-line texts are clipped at their box instead of wrapping.
+        Me._strformat = New StringFormat(StringFormatFlags.NoWrap)
+        ' Every brush starts from the designer colors until the skin sets its own.
+        Me._brbg = New SolidBrush(Me.BackColor)
+        Me._brFg = New SolidBrush(Me.ForeColor)
+        Me._brFgOverlay = New SolidBrush(Me.ForeColor)
+        Me._brFgHugeOverlay = New SolidBrush(Me.ForeColor)
+        Me._bottomFGColorBrush = New SolidBrush(Me.ForeColor)
+        Me._brLongIndicator = New SolidBrush(Me.ForeColor)
+        ' No alternate time is shown until one is set.
+        Me._trackTimeAlt = New TimeSpan(0, 0, -1)
+    End Sub
 
     Public Overrides Property ForeColor() As Color
         Get
@@ -244,21 +261,38 @@ Public Class PlaybackLabel
         End Set
     End Property
 
-    Public ReadOnly Property TrackTime() As Integer
+    Public Property TrackTime() As Integer
         Get
             ' CType rounds half to even, so 2.5 s reads as 2.
             Return CType(Me._trackTime.TotalSeconds, Integer)
         End Get
+        Set(ByVal value As Integer)
+            Me._trackTime = New TimeSpan(0, 0, value)
+            Me._trackTimeNeg = Me._trackLength - Me._trackTime
+            InvalidateSmart()
+        End Set
     End Property
-    Public ReadOnly Property TrackTimeAlternate() As Integer
+    ''' <summary>
+    ''' A negative value hides the alternate time.
+    ''' </summary>
+    Public Property TrackTimeAlternate() As Integer
         Get
             Return CType(Me._trackTimeAlt.TotalSeconds, Integer)
         End Get
+        Set(ByVal value As Integer)
+            Me._trackTimeAlt = New TimeSpan(0, 0, value)
+            InvalidateSmart()
+        End Set
     End Property
-    Public ReadOnly Property TrackLength() As Integer
+    Public Property TrackLength() As Integer
         Get
             Return CType(Me._trackLength.TotalSeconds, Integer)
         End Get
+        Set(ByVal value As Integer)
+            Me._trackLength = New TimeSpan(0, 0, value)
+            Me._trackTimeNeg = Me._trackLength - Me._trackTime
+            InvalidateSmart()
+        End Set
     End Property
     Public Property StatusMessage() As String
         Get
@@ -529,6 +563,161 @@ Public Class PlaybackLabel
     ''' </summary>
     Protected Overrides Sub OnPaintBackground(ByVal e As System.Windows.Forms.PaintEventArgs)
         'do nothing here, do all of the drawing in the OnPaint method
+    End Sub
+
+    ''' <summary>
+    ''' Draws into a back buffer: the background bitmap over the text area, the texts, and the
+    ''' status bar along the bottom with the status message on the left and the times on the
+    ''' right. The large display shows the overlay text, or else the artist over the title, and
+    ''' scrolls vertically when they are taller than the text area. Small mode shows one line that
+    ''' scrolls sideways when it is wider than the control.
+    ''' </summary>
+    Protected Overrides Sub OnPaint(ByVal e As System.Windows.Forms.PaintEventArgs)
+        If Me.Width <= 0 OrElse Me.Height <= 0 Then Return
+        If Me._buffer Is Nothing OrElse Me._bufwidth <> Me.Width OrElse Me._bufheight <> Me.Height Then
+            If Me._buffer IsNot Nothing Then Me._buffer.Dispose()
+            Me._bufwidth = Me.Width
+            Me._bufheight = Me.Height
+            Me._buffer = New Bitmap(Me._bufwidth, Me._bufheight)
+            Me._bufrect = New Rectangle(0, 0, Me._bufwidth, Me._bufheight)
+        End If
+        Dim g As Graphics = Graphics.FromImage(Me._buffer)
+
+        If Me._resetme Then
+            ' SetDefaultControlHeight chose new sizes: the fonts and line heights follow them.
+            For Each f As Font In New Font() {Me._hFnt, Me._bFnt, Me._nFnt, Me._sFnt, Me._tFnt}
+                If f IsNot Nothing Then f.Dispose()
+            Next
+            Me._hFnt = New Font(Me.Font.Name, Me._hugeFontSize, FontStyle.Bold)
+            Me._tFnt = New Font(Me.Font.Name, Me._largeFontSize, FontStyle.Bold)
+            Me._nFnt = New Font(Me.Font.Name, Me._largeFontSize, FontStyle.Regular)
+            Me._sFnt = New Font(Me.Font.Name, Me._smallFontSize, FontStyle.Regular)
+            Me._bFnt = New Font(Me.Font.Name, Me._barFontSize, FontStyle.Regular)
+            Me._lgheight = CType(Math.Ceiling(g.MeasureString("Pp", Me._nFnt).Height), Integer)
+            Me._smheight = CType(Math.Ceiling(g.MeasureString("Pp", Me._sFnt).Height), Integer)
+            Me._blheight = CType(Math.Ceiling(g.MeasureString("Pp", Me._bFnt).Height + 4 * Me._dpiFactor), Integer)
+            Me._resetme = False
+        End If
+
+        Dim margin As Integer = CType(4 * Me._dpiFactor, Integer)
+        Me._topheight = Me._bufheight - Me._blheight
+        Dim topRect As New Rectangle(0, 0, Me._bufwidth, Me._topheight)
+        g.FillRectangle(Me._brbg, Me._bufrect)
+        If Me._backgroundBmp IsNot Nothing Then
+            g.DrawImage(Me._backgroundBmp, topRect, New Rectangle(0, 0, Me._backgroundBmp.Width, Me._backgroundBmp.Height), GraphicsUnit.Pixel)
+        End If
+
+        ' The overlay text takes the place of the track texts while it is set.
+        Dim hasOverlay As Boolean = Me._overlay.Length > 0
+        Dim overlayFont As Font = IIf(Me._isOverlayHuge, Me._hFnt, Me._nFnt)
+        Dim overlayBrush As Brush = IIf(Me._isOverlayHuge, Me._brFgHugeOverlay, Me._brFgOverlay)
+        g.SetClip(topRect)
+        If Me._smallMode Then
+            Dim line As String
+            If hasOverlay Then
+                line = Me._overlay
+            ElseIf Me._artist.Length > 0 AndAlso Me._title.Length > 0 Then
+                line = Me._artist & " - " & Me._title
+            Else
+                line = Me._artist & Me._title
+            End If
+            Dim lineBrush As Brush = IIf(hasOverlay, overlayBrush, Me._brFg)
+            Dim lineWidth As Integer = CType(Math.Ceiling(g.MeasureString(line, Me._sFnt).Width), Integer)
+            Dim lineTop As Integer = (Me._topheight - Me._smheight) \ 2
+            If lineWidth <= Me._bufwidth - 2 * margin Then
+                ' A line that fits is centred and needs no scrolling.
+                Me.TimerScroll.Enabled = False
+                g.DrawString(line, Me._sFnt, lineBrush, (Me._bufwidth - lineWidth) \ 2, lineTop)
+            Else
+                ' The line runs as a loop: a copy follows one gap behind, and the offset wraps
+                ' within one period, whichever way it was moved.
+                Dim period As Integer = lineWidth + CType(30 * Me._dpiFactor, Integer)
+                Me._smallModeOffset = Me._smallModeOffset Mod period
+                If Me._smallModeOffset > 0 Then Me._smallModeOffset -= period
+                g.DrawString(line, Me._sFnt, lineBrush, margin + Me._smallModeOffset, lineTop, Me._strformat)
+                g.DrawString(line, Me._sFnt, lineBrush, margin + Me._smallModeOffset + period, lineTop, Me._strformat)
+            End If
+        Else
+            Dim iconWidth As Integer = 0
+            If Me._showMemorizeIcon AndAlso Me._memorizedIcon IsNot Nothing Then iconWidth = CType(Me._memorizedIcon.Width * Me._dpiFactor, Integer) + margin
+            ' Texts wrap within the width left between the margins, kept clear of the icon on
+            ' both sides so they stay centred.
+            Dim textWidth As Integer = Me._bufwidth - 2 * (margin + iconWidth)
+            If textWidth < 1 Then textWidth = 1
+            Dim texts As New List(Of String)
+            Dim fonts As New List(Of Font)
+            Dim brushes As New List(Of Brush)
+            If hasOverlay Then
+                texts.Add(Me._overlay) : fonts.Add(overlayFont) : brushes.Add(overlayBrush)
+            Else
+                If Me._artist.Length > 0 Then texts.Add(Me._artist) : fonts.Add(Me._nFnt) : brushes.Add(Me._brFg)
+                If Me._title.Length > 0 Then texts.Add(Me._title) : fonts.Add(Me._tFnt) : brushes.Add(Me._brFg)
+            End If
+            Dim heights As New List(Of Integer)
+            Dim blockHeight As Integer = 0
+            For i As Integer = 0 To texts.Count - 1
+                heights.Add(CType(Math.Ceiling(g.MeasureString(texts(i), fonts(i), textWidth).Height), Integer))
+                blockHeight += heights(i)
+            Next
+            ' _largeDisplayHeight stays 0 while the block fits, which keeps the scroll timer and
+            ' dragging off. A change of it restarts the scroll wait.
+            Dim blockTop As Integer
+            If blockHeight > Me._topheight Then
+                Me._largeDisplayHeight = blockHeight
+                Me.DoVerticalScrollBoundsCheck()
+                blockTop = Me._largeDisplayOffset
+            Else
+                Me._largeDisplayHeight = 0
+                blockTop = (Me._topheight - blockHeight) \ 2
+            End If
+            If Me._largeDisplayHeight <> Me._previouslargedisplayheight Then
+                Me._previouslargedisplayheight = Me._largeDisplayHeight
+                ResetScrollTimer()
+            End If
+            Using centred As New StringFormat()
+                centred.Alignment = StringAlignment.Center
+                For i As Integer = 0 To texts.Count - 1
+                    g.DrawString(texts(i), fonts(i), brushes(i), New RectangleF(margin + iconWidth, blockTop, textWidth, heights(i)), centred)
+                    blockTop += heights(i)
+                Next
+            End Using
+            If iconWidth > 0 Then
+                g.DrawImage(Me._memorizedIcon, New Rectangle(Me._bufwidth - iconWidth, margin, iconWidth - margin, CType(Me._memorizedIcon.Height * Me._dpiFactor, Integer)), New Rectangle(0, 0, Me._memorizedIcon.Width, Me._memorizedIcon.Height), GraphicsUnit.Pixel)
+            End If
+        End If
+        g.ResetClip()
+
+        ' Status bar: the top bitmap fills its upper half and the bottom bitmap its lower half. A
+        ' long press fills the bar from the left with the highlight bitmaps, edged by the
+        ' indicator color.
+        Dim barTop As Integer = Me._topheight
+        Dim halfBar As Integer = Me._blheight \ 2
+        Me.DrawBarPart(g, Me._bottomBMPTop, New Rectangle(0, barTop, Me._bufwidth, halfBar))
+        Me.DrawBarPart(g, Me._bottomBMPBottom, New Rectangle(0, barTop + halfBar, Me._bufwidth, Me._blheight - halfBar))
+        If Me._longPressPercentage > 0 Then
+            Dim pressWidth As Integer = CType(Me._bufwidth * Me._longPressPercentage, Integer)
+            Me.DrawBarPart(g, Me._bottomBMPHLTop, New Rectangle(0, barTop, pressWidth, halfBar))
+            Me.DrawBarPart(g, Me._bottomBMPHLBottom, New Rectangle(0, barTop + halfBar, pressWidth, Me._blheight - halfBar))
+            g.FillRectangle(Me._brLongIndicator, 0, barTop, pressWidth, Math.Max(1, CType(2 * Me._dpiFactor, Integer)))
+        End If
+        Dim timeText As String = GetTimerString()
+        Dim timeWidth As Integer = CType(Math.Ceiling(g.MeasureString(timeText, Me._bFnt).Width), Integer)
+        Dim barTextTop As Integer = barTop + CType(2 * Me._dpiFactor, Integer)
+        g.DrawString(timeText, Me._bFnt, Me._bottomFGColorBrush, Me._bufwidth - margin - timeWidth, barTextTop)
+        ' The status message is clipped where the times begin.
+        g.DrawString(Me._statusMsg, Me._bFnt, Me._bottomFGColorBrush, New RectangleF(margin, barTextTop, Math.Max(1, Me._bufwidth - 3 * margin - timeWidth), Me._blheight), Me._strformat)
+
+        g.Dispose()
+        e.Graphics.DrawImage(Me._buffer, 0, 0)
+    End Sub
+
+    ''' <summary>
+    ''' Stretches a whole status bar bitmap over the rectangle; a missing bitmap or an empty
+    ''' rectangle draws nothing.
+    ''' </summary>
+    Private Sub DrawBarPart(ByVal g As Graphics, ByVal bmp As Bitmap, ByVal rect As Rectangle)
+        If bmp Is Nothing OrElse rect.Width <= 0 OrElse rect.Height <= 0 Then Return
+        g.DrawImage(bmp, rect, New Rectangle(0, 0, bmp.Width, bmp.Height), GraphicsUnit.Pixel)
     End Sub
 
     ''' <summary>

@@ -5,19 +5,20 @@ Public Class PrettyList
 #Region " Member Declares "
 
     Private _originalItems As IEnumerable(Of iPrettyListItem)
-    Private _items As List(Of iPrettyListItem)
-    Private _filterString As String
+    Private _items As New List(Of iPrettyListItem)
+    Private _filterString As String = String.Empty
     Private _top As Int32
     Private _listHeight As Int32
-    Private _listIsEmpty As String
+    Private _listIsEmpty As String = String.Empty
     Private _dpiFactor As Single
-    Private _minPixelsToScroll As Int32
+    ' Unscaled drag threshold in pixels: a press only turns into a scroll past this distance.
+    Private _minPixelsToScroll As Int32 = 10
     Private _okayToScroll As Boolean
     Private _okayToMouseClick As Boolean
     Private _mouseFirstPos As Point
     Private _mouseLastPos As Point
     Private _isMouseDown As Boolean
-    Private _snapStopwatch As Stopwatch
+    Private _snapStopwatch As New Stopwatch
     Private _snapPos As Int32
     Private _snapUp As Boolean
     Private _suggestedColors As ListColors
@@ -40,9 +41,9 @@ Public Class PrettyList
     Private _navPLI As iPrettyListItem
     Private _inContextMenu As Boolean
     Private _kineticMouseLastYPos As Int32
-    Private _kineticStopWatch As Stopwatch
+    Private _kineticStopWatch As New Stopwatch
     Private _kineticDirectionIsDown As Boolean
-    Private _kineticTimeQueue As Queue(Of Int64)
+    Private _kineticTimeQueue As New Queue(Of Int64)
     Private _kineticRate As Int32
 
     Event ItemClicked(ByVal sender As Object, ByVal clickedItem As iPrettyListItem, ByVal isLongClick As Boolean)
@@ -181,6 +182,94 @@ Public Class PrettyList
 #Region " Class Event Handled and Raised "
 
 #Region "    Overrides    "
+
+    Protected Overrides Sub OnMouseDown(ByVal e As System.Windows.Forms.MouseEventArgs)
+        If Enabled Then
+            ' A press stops a running fling or snap. Such a press only catches the list and
+            ' presses no item.
+            Dim wasMoving As Boolean = TimerKineticScroll.Enabled OrElse TimerSnapScroll.Enabled
+            TimerKineticScroll.Enabled = False
+            TimerSnapScroll.Enabled = False
+            _kineticRate = 0
+            TimerLongClick.Enabled = False
+
+            _isMouseDown = True
+            _okayToScroll = False
+            _okayToMouseClick = False
+            _isScrollBarScrolling = False
+            _lastDownPLI = Nothing
+            _mouseFirstPos = New Point(e.X, e.Y)
+            _mouseLastPos = _mouseFirstPos
+
+            ' The fling timing starts from the press.
+            _kineticStopWatch.Reset()
+            _kineticTimeQueue.Clear()
+            _kineticMouseLastYPos = e.Y
+            _kineticStopWatch.Start()
+
+            ' The scroll bar exists only while the list is longer than the area above the overlay.
+            ' Its grab zone is three times the drawn 6-pixel (scaled) bar, so a finger can hit it.
+            If _listHeight > Height - _overlayOffset AndAlso e.Y < Height - _overlayOffset AndAlso _
+               e.X >= Width - CType(18 * _dpiFactor, Int32) Then
+                _isScrollBarScrolling = True
+                _okayToScroll = True
+            ElseIf Not wasMoving AndAlso e.Y < Height - _overlayOffset Then
+                ' ClickRectangle is in list coordinates, so the screen Y is converted by
+                ' subtracting _top.
+                For Each tmpItm As iPrettyListItem In _items
+                    If tmpItm.ClickRectangle.Contains(e.X, e.Y - _top) Then
+                        Dim canLongClick As Boolean = False
+                        tmpItm.OnMouseDown()
+                        ' A handler sets canLongClick True to arm the long-click timer.
+                        RaiseEvent ItemMouseDown(Me, tmpItm, canLongClick)
+                        If canLongClick Then TimerLongClick.Enabled = True
+                        _lastDownPLI = tmpItm
+                        _okayToMouseClick = True
+                        Exit For
+                    End If
+                Next
+            End If
+            InvalidateSmart()
+        End If
+        MyBase.OnMouseDown(e)
+    End Sub
+
+    Protected Overrides Sub OnMouseUp(ByVal e As System.Windows.Forms.MouseEventArgs)
+        TimerLongClick.Enabled = False
+        ' After a long click _isMouseDown is already False, so that release does nothing.
+        If Enabled AndAlso _isMouseDown Then
+            _isMouseDown = False
+            If Not _isScrollBarScrolling AndAlso _okayToScroll AndAlso _kineticTimeQueue.Count > 0 AndAlso _
+               _kineticStopWatch.ElapsedMilliseconds <= 250 Then
+                ' Each queued interval is the time the finger took to cover the scaled drag
+                ' threshold, so the threshold over their mean is the speed. At scale 1 with a
+                ' threshold of 10, a mean of 20 ms gives 10 * 50 / 20 = 25 pixels per 50 ms tick.
+                Dim meanMs As Double = Math.Max(1.0, _kineticTimeQueue.Average())
+                _kineticRate = CType(_minPixelsToScroll * _dpiFactor * TimerKineticScroll.Interval / meanMs, Int32)
+                If Not _kineticDirectionIsDown Then _kineticRate = -_kineticRate
+                If _kineticRate <> 0 Then TimerKineticScroll.Enabled = True
+            End If
+            _kineticStopWatch.Stop()
+            _kineticTimeQueue.Clear()
+
+            If Not _lastDownPLI Is Nothing Then
+                _lastDownPLI.OnMouseUp()
+                RaiseEvent ItemMouseUp(Me, _lastDownPLI)
+                ' Only a press that never turned into a scroll is a click.
+                If _okayToMouseClick AndAlso Not _okayToScroll Then
+                    _lastDownPLI.OnMouseClick()
+                    RaiseEvent ItemClicked(Me, _lastDownPLI, False)
+                End If
+            End If
+            _okayToMouseClick = False
+            _okayToScroll = False
+            _isScrollBarScrolling = False
+            ' Without a fling, a list pulled past either end snaps back.
+            DoSnap()
+            InvalidateSmart()
+        End If
+        MyBase.OnMouseUp(e)
+    End Sub
 
     Protected Overrides Sub OnMouseMove(ByVal e As System.Windows.Forms.MouseEventArgs)
         If Enabled AndAlso _isMouseDown AndAlso Not _inContextMenu Then
@@ -796,6 +885,13 @@ Public Class PrettyList
 
 #Region " Constructor and resultant component managment "
 
+    Public Sub New()
+        InitializeComponent()
+        ' Read after InitializeComponent, which leaves the current DPI here: 192 gives 1 and 96
+        ' gives 0.5.
+        _dpiFactor = AutoScaleDimensions.Height / 192
+    End Sub
+
 #Region "  Public Functions and Procedures  "
 
     Public Sub ClearSelectedItems()
@@ -925,6 +1021,8 @@ Public Class PrettyList
     End Sub
 
     Protected Overrides Sub OnResize(ByVal e As System.EventArgs)
+        ' Click rectangles span the width, so they are laid out again for hit tests.
+        If Width > 0 AndAlso Height > 0 Then RefreshItemRectangles()
         Invalidate()
         MyBase.OnResize(e)
     End Sub
@@ -933,26 +1031,21 @@ Public Class PrettyList
 
         Dim bm As Bitmap = bmp
         Dim rct As Rectangle = New Rectangle(0, 0, CType(bmp.Width, Int32), CType(bmp.Height, Int32))
-        ' The buffer is locked as 16bpp RGB565 with ReadWrite, so the halved values are written
-        ' back into the bitmap on UnlockBits at that reduced colour depth.
-        Dim lData As System.Drawing.Imaging.BitmapData = bm.LockBits(rct, System.Drawing.Imaging.ImageLockMode.ReadWrite, System.Drawing.Imaging.PixelFormat.Format16bppRgb565)
+        ' The buffer is locked as 32bpp ARGB with ReadWrite, so the halved values are written
+        ' back into the bitmap on UnlockBits.
+        Dim lData As System.Drawing.Imaging.BitmapData = bm.LockBits(rct, System.Drawing.Imaging.ImageLockMode.ReadWrite, System.Drawing.Imaging.PixelFormat.Format32bppArgb)
         Try
-            ' Stride is in bytes, so half of stride times height is the count of 16-bit values,
-            ' row padding included.
-            Dim size As Int32 = CType(lData.Stride * CType(lData.Height, Int32) / 2, Int32)
-            Dim vals() As Int16 = New Int16(size - 1) {}
+            ' Stride is in bytes, so a quarter of stride times height is the count of 32-bit
+            ' values.
+            Dim size As Int32 = CType(lData.Stride * CType(lData.Height, Int32) / 4, Int32)
+            Dim vals() As Int32 = New Int32(size - 1) {}
             Marshal.Copy(lData.Scan0, vals, 0, size)
             Dim i As Int32
             For i = 0 To size - 1
-                ' Each pixel is one Int16 in RGB565. Shifting the whole word right by one halves
-                ' all three channels at once. Each mask then keeps only the bits still inside that
-                ' channel's own field: &H7800 for red, &H3E0 for green and &HF for blue. This
-                ' drops the bit that slid in from the neighbouring field and the sign bit copied
-                ' in by the arithmetic shift on Int16.
-                Dim r As Int16 = CType((vals(i) >> 1) And &H7800, Int16)
-                Dim g As Int16 = CType((vals(i) >> 1) And &H3E0, Int16)
-                Dim b As Int16 = CType((vals(i) >> 1) And &HF, Int16)
-                vals(i) = r Or g Or b
+                ' Each pixel is one Int32 in ARGB. Shifting the whole word right by one halves
+                ' the three colour bytes at once; &H7F7F7F drops the bit that slid into each from
+                ' its neighbour, and the alpha byte is kept as it was.
+                vals(i) = ((vals(i) >> 1) And &H7F7F7F) Or (vals(i) And &HFF000000)
             Next
             Marshal.Copy(vals, 0, lData.Scan0, size)
         Finally

@@ -36,4 +36,18 @@ Public Class WP7Button
         ' Do nothing
     End Sub 'OnPaintBackground
 
+    ''' <summary>
+    ''' The background is filled here, then the text is drawn centred in ForeColor, or in
+    ''' InactiveForeColor while disabled.
+    ''' </summary>
+    Protected Overrides Sub OnPaint(ByVal e As System.Windows.Forms.PaintEventArgs)
+        Using bg As New SolidBrush(Me.BackColor), fg As New SolidBrush(If(Me.Enabled, Me.ForeColor, _grayText)), sf As New StringFormat
+            sf.Alignment = StringAlignment.Center
+            sf.LineAlignment = StringAlignment.Center
+            e.Graphics.FillRectangle(bg, Me.ClientRectangle)
+            e.Graphics.DrawString(Me.Text, Me.Font, fg, New RectangleF(0, 0, Me.Width, Me.Height), sf)
+        End Using
+        MyBase.OnPaint(e)
+    End Sub
+
 End Class

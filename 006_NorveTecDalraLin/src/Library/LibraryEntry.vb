@@ -209,7 +209,7 @@ Public Class LibraryEntry : Implements iPrettyListItem, ICloneable, IDisposable
                 Dim sb As String = "SELECT TOP(1) FilePath FROM FileLibrary WHERE "
                 For i As Integer = 0 To _thumbnailWhere.Count - 1
                     If i > 0 Then sb &= " AND "
-                    sb &= _thumbnailWhere(i)
+                    sb &= _thumbnailWhere.SQLCEWhereClause(i)
                 Next
 
                 Return sb
@@ -397,7 +397,7 @@ Public Class LibraryEntry : Implements iPrettyListItem, ICloneable, IDisposable
                 xOffset = CInt(rect.X + rect.Height + (2 * dpiFactor))
             Else
                 ' Add the offset
-                If NorveTec.DalraLin.Playlists.AVPLPlaylistEntry.AlbumArtListDisplayMode = DalraLin.Playlists.AVPLPlaylistEntry.AlbumArtListDisplayModeEnum.AlbumArtViewOptional Then
+                If NorveTec.DalraLin.Playlists.AVPLPlaylistEntry.AlbumArtListDisplayMode = DalraLin.Playlists.AVPLPlaylistEntry.AlbumArtListDisplayModeEnum.AlwaysIndent Then
                     xOffset = CInt(rect.X + rect.Height + (2 * dpiFactor))
                 End If
             End If

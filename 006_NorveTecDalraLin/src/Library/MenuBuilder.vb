@@ -357,7 +357,7 @@ Namespace Library
                             End If
                         Next
                         For j As Integer = 0 To mainWhere.Count - 1
-                            com.CommandText &= " AND " & mainWhere(j)
+                            com.CommandText &= " AND " & mainWhere.SQLCEWhereClause(j)
                             com.Parameters.Add(mainWhere.SQLCEParameter(j))
                         Next
                         For i As Integer = 0 To subMenuQueryOrder.Count - 1

@@ -219,8 +219,8 @@ Public Class MonitorRealtime
 
     Private Sub Fsw_Renamed(ByVal sender As Object, ByVal e As OpenNETCF14.IO.RenamedEventArgs)
         Dim item As New LibraryMonitorRealtimeItem
-        item.OldFullPath = e.FullPath
-        item.FullPath = e.OldName
+        item.OldFullPath = e.OldFullPath
+        item.FullPath = e.FullPath
         item.Name = e.Name
         ' A path that is an existing directory is handled by a full scan rather than a per-file
         ' rename.
@@ -446,7 +446,7 @@ Public Class MonitorRealtime
                                                 End If
 
                                                 If emp IsNot Nothing Then
-                                                    If item.Action <> LibraryMonitorRealtimeItem.ActionType.Created OrElse mudb.GetAudioFileLastModifyDate(item.FullPath, False) <= Date.MinValue Then
+                                                    If item.Action <> LibraryMonitorRealtimeItem.ActionType.Created OrElse mudb.GetPlaylistFileLastModifyDate(item.FullPath, False) <= Date.MinValue Then
                                                         RaiseEvent MonitorUpdateStatusChanged(True, item.FullPath)
 
                                                         Dim err As String = Monitor.UpdatePlaylistFileInDatabase(item.FullPath, emp, mudb)

@@ -1,0 +1,78 @@
+Imports System.Reflection
+Imports System.Windows.Forms
+Imports NorveTec.DalraLin
+Imports NorveTec.DalraLin.Library.Plugin
+
+''' <summary>The memorized songs plug-in (008), loaded and driven as the library's MenuBuilder does.</summary>
+Public Class MemorizedSongsTests
+
+    Private _songsPath As String
+
+    Private Shared Function Song(ByVal artist As String, ByVal title As String, ByVal station As String, ByVal time As String) As String
+        Return "Artist: " & artist & vbCrLf & "Title: " & title & vbCrLf & "Station: " & station & vbCrLf & "Time: " & time & vbCrLf & vbCrLf
+    End Function
+
+    ''' <summary>Answers the plug-in's question for the songs file, as Settings.ini would.</summary>
+    Private Sub AnswerSetting(ByVal section As String, ByVal key As String, ByRef value As String, ByRef keyFound As Boolean)
+        If section = "General" AndAlso key = "MemorizedSongsPath" Then
+            value = _songsPath
+            keyFound = True
+        End If
+    End Sub
+
+    ''' <summary>Writes the songs file and opens the plug-in on it: the first type that implements
+    ''' iLibraryPlugin, handlers first, then language, colours and the first NextMenu("").</summary>
+    Private Function OpenPlugin(ByVal fileText As String) As iLibraryPlugin
+        Dim d As String = Path.Combine(Path.GetTempPath(), "dalralin-tests", Guid.NewGuid().ToString("N"))
+        Directory.CreateDirectory(d)
+        _songsPath = Path.Combine(d, "memorized.txt")
+        System.IO.File.WriteAllText(_songsPath, fileText)
+        Dim plugAssembly As Assembly = Assembly.LoadFrom(Path.Combine(Settings.ApplicationPath, "MemorizedSongs.dll"))
+        Dim t As Type = plugAssembly.GetTypes.First(Function(x) x.GetInterfaces.Contains(GetType(iLibraryPlugin)))
+        Dim plugin As iLibraryPlugin = CType(Activator.CreateInstance(t), iLibraryPlugin)
+        AddHandler plugin.GetApplicationSetting, AddressOf AnswerSetting
+        plugin.SetLanguageStrings(Language.GetLanguageReader)
+        plugin.SetColors(New Colors)
+        Assert.True(plugin.NextMenu(""))
+        Return plugin
+    End Function
+
+    <Fact>
+    Public Sub ThreeSongsGiveThreeItemsInFileOrder()
+        Dim plugin As iLibraryPlugin = OpenPlugin(Song("Band", "First", "Radio One", "12/15/2025 5:39:00 PM") & Song("", "Second", "Radio Two", "12/16/2025 8:00:00 AM") & Song("Singer", "Third", "", ""))
+        Dim items As iLibraryItem() = plugin.Items
+        Assert.Equal(New String() {"First", "Second", "Third"}, items.Select(Function(i) i.Text).ToArray)
+        Assert.Equal(New String() {"Band - 12/15/2025 5:39:00 PM", "12/16/2025 8:00:00 AM", "Singer"}, items.Select(Function(i) i.Subtext).ToArray)
+        Assert.All(items, Sub(i) Assert.Null(i.AVPLRef))
+    End Sub
+
+    <Fact>
+    Public Sub TapShowsThatSongsDetailsAndCloseKeepsTheList()
+        Dim plugin As iLibraryPlugin = OpenPlugin(Song("Band", "First", "Radio One", "12/15/2025 5:39:00 PM") & Song("Singer", "Second", "Radio Two", "12/16/2025 8:00:00 AM"))
+        Dim shown As New List(Of String)
+        Dim timer As New Timer With {.Interval = 50}
+        AddHandler timer.Tick, Sub()
+                                   Dim f As Form = Application.OpenForms.Cast(Of Form).FirstOrDefault(Function(x) x.Name = "MemorizedDetails")
+                                   If f Is Nothing Then Return
+                                   timer.Stop()
+                                   For Each n As String In {"TextBoxArtist", "TextBoxTitle", "TextBoxStation", "TextBoxDate"}
+                                       shown.Add(f.Controls.Find(n, True)(0).Text)
+                                   Next
+                                   ' The form's second menu item is Close.
+                                   f.Menu.MenuItems(1).PerformClick()
+                               End Sub
+        timer.Start()
+        Assert.True(plugin.NextMenu(plugin.Items(1).Key))
+        timer.Dispose()
+        Assert.Equal(New String() {"Singer", "Second", "Radio Two", "12/16/2025 8:00:00 AM"}, shown.ToArray)
+        ' Nothing keeps the list on screen as it was.
+        Assert.Null(plugin.Items)
+        Assert.False(plugin.PreviousMenu())
+    End Sub
+
+    <Fact>
+    Public Sub EmptyFileGivesNoItems()
+        Dim plugin As iLibraryPlugin = OpenPlugin("")
+        Assert.Empty(plugin.Items)
+    End Sub
+End Class
