@@ -5,7 +5,7 @@ cd "$(dirname "$0")"
 dotnet build DalraLin.sln -nologo -v q -clp:ErrorsOnly
 export MONO_IOMAP=all
 runner=$(ls "$(dotnet nuget locals global-packages -l | sed 's/^[^:]*: *//')"/xunit.runner.console/2.9.3/tools/net472/xunit.console.exe)
-cmd=(mono "$runner" tests/DalraLin.Tests/bin/Debug/DalraLin.Tests.dll -parallel none "$@")
+cmd=(mono "$runner" tests/DalraLin.Tests/bin/Debug/DalraLin.Tests.dll -parallel none -noshadow -noappdomain "$@")
 log=$(mktemp)
 status=0
 if [ -z "$DISPLAY" ]; then xvfb-run -a -s "-screen 0 1024x768x24" "${cmd[@]}" | tee "$log" || status=$?; else "${cmd[@]}" | tee "$log" || status=$?; fi

@@ -155,6 +155,8 @@ Public Class AudioEngine
             ' inFileName, 4 open inStreamURL, 9 position, 10 file data, 11 to 13 skip and
             ' seek, 14 unload, 15 volume 0 to 255, 16 prebuffer percent, 17 buffer length.
             PostMsg(WM_STARTENGINE, 0, 0)
+            ' A restarted engine gets the volume, or the mute, the old one had.
+            SetMute(_mute)
             AddHandler _process.Exited, AddressOf Process_Exited
             _process.EnableRaisingEvents = True
             ' Handlers act on engine notifications again after a restart.
@@ -226,6 +228,8 @@ Public Class AudioEngine
     End Sub
     Public Sub ReOpen()
         If Not _process Is Nothing Then
+            ' As on Open: the STOP told below is no end of a track.
+            _nextTrackReady = False
             If _loadedType = LOADED_TYPE.FILE Then
                 'we're loading in a file, put it in as the stream source
                 PostMsg(WM_CONTROL, 3, 0)

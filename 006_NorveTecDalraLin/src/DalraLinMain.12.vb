@@ -36,7 +36,6 @@ Partial Public Class DalraLinMain
     ''' </summary>
     Private Sub LibraryRescanStart()
         _libraryMonitor.RescanMonitoredPaths()
-        If _currentIndex = _libraryIndex Then SetMenuLibrary(MenuItemRight.MenuItems)
     End Sub
 
     ''' <summary>
@@ -69,13 +68,15 @@ Partial Public Class DalraLinMain
             BeginInvokeLibraryReport(New LibraryMonitorStatusChangedDelegate(AddressOf LibraryMonitor_MonitorUpdateStatusChanged), New Object() {isUpdating, path})
             Return
         End If
+        Dim changed As Boolean = (isUpdating <> _lastMonitorIsUpdating)
         _lastMonitorIsUpdating = isUpdating
         If Not isUpdating AndAlso _libraryRestartScan Then
             _libraryRestartScan = False
             _libraryMonitor.RescanMonitoredPaths()
         End If
         If _currentIndex = _libraryIndex Then
-            SetMenuLibrary(MenuItemRight.MenuItems)
+            ' Rescan and Cancel follow the scan's start and end.
+            If changed Then SetMenuLibrary(MenuItemRight.MenuItems)
             PrettyListMiddle.InvalidateSmart()
         End If
     End Sub

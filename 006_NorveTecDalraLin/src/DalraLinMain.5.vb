@@ -613,6 +613,8 @@ Partial Public Class DalraLinMain
                                 Me.Volume = CByte(j)
                             End If
                         End If
+                    Else
+                        Mute = True
                     End If
                 End If
 
@@ -753,9 +755,9 @@ Partial Public Class DalraLinMain
         ' Computed before the count checks. It decides whether an automatic advance at the list
         ' end stops when repeat is off.
         If _menuItemControlShuffle.Checked Then
-            repeatReachedEndOfList = avpl.IsItemLastInShuffleList(AVPLPlaylistEntry.CurrentPlayingItem.GetHashCode())
+            repeatReachedEndOfList = avpl.IsItemLastInShuffleList(AVPLPlaylistEntry.CurrentPlayingItem?.GetHashCode())
         Else
-            repeatReachedEndOfList = (avpl.Entries.Last Is AVPLPlaylistEntry.CurrentPlayingItem)
+            repeatReachedEndOfList = (avpl.Entries.LastOrDefault Is AVPLPlaylistEntry.CurrentPlayingItem)
         End If
 
         If avpl.Entries.Count <= 0 Then

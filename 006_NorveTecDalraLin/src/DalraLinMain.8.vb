@@ -480,13 +480,19 @@ Partial Public Class DalraLinMain
                 PlaybackLabelTop.SmallMode = True
                 PrettyListMiddleShow()
             Case Else
-                NowPlayingListShow()
+                PrettyListMiddleShow()
         End Select
         UpdateBottomMenu()
     End Sub
 #End Region
 
 #Region "KeyDown & KeyPress & KeyUp"
+    Protected Overrides Sub OnLoad(ByVal e As System.EventArgs)
+        ' Keys reach the form before the focused child control, which would otherwise take them.
+        KeyPreview = True
+        MyBase.OnLoad(e)
+    End Sub
+
     Protected Overrides Sub OnKeyDown(ByVal e As System.Windows.Forms.KeyEventArgs)
         ' _keyDownHandled is passed in before it is overwritten with this key's result.
         e.Handled = _em.OnKeyDown(e.KeyCode, _keyDownHandled)

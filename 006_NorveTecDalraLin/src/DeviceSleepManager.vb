@@ -52,7 +52,7 @@ Public Structure MsgQOptions
     Private Declare Function StopPowerNotifications Lib "coredll.dll" (ByVal hHandle As IntPtr) As Int32
 
     Private Declare Function CreateMsgQueue Lib "coredll.dll" ( _
-    ByRef name As String, _
+    ByVal name As String, _
     ByRef options As MsgQOptions) As IntPtr
 
     Private Declare Function CloseMsgQueue Lib "coredll.dll" (ByVal msgqueue As IntPtr) As Boolean
@@ -64,7 +64,7 @@ Public Structure MsgQOptions
     Private Declare Sub SystemIdleTimerReset Lib "coredll.dll" ()
 
     Private Declare Function SetPowerRequirement Lib "coredll.dll" ( _
-    ByRef pvDevice As String, _
+    ByVal pvDevice As String, _
     ByVal DeviceState As Int32, _
     ByVal DeviceFlags As UInt32, _
     ByVal pvSystemState As IntPtr, _

@@ -24,6 +24,7 @@ Public Class Volume
     Public Sub SetImages(ByVal empty As Bitmap, ByVal full As Bitmap)
         _bmpEmpty = empty
         _bmpFull = full
+        LayOutBar()
     End Sub
 
     Public Property Mute() As Boolean
@@ -89,6 +90,48 @@ Public Class Volume
         'Do nothing here!
     End Sub
 
+    ''' <summary>
+    ''' The empty bar, and over it the full bar's lower part up to the level; none of it while
+    ''' muted.
+    ''' </summary>
+    Protected Overrides Sub OnPaint(ByVal e As System.Windows.Forms.PaintEventArgs)
+        e.Graphics.Clear(Me.BackColor)
+        If _bmpEmpty IsNot Nothing AndAlso _bmpFull IsNot Nothing Then
+            e.Graphics.DrawImage(_bmpEmpty, _bar, New Rectangle(0, 0, _bmpEmpty.Width, _bmpEmpty.Height), GraphicsUnit.Pixel)
+            Dim level As Integer = If(_mute, 0, Math.Min(CInt(_volume), 100))
+            Dim fullHeight As Integer = _bar.Height * level \ 100
+            Dim sourceHeight As Integer = _bmpFull.Height * level \ 100
+            If fullHeight > 0 AndAlso sourceHeight > 0 Then
+                e.Graphics.DrawImage(_bmpFull, New Rectangle(_bar.X, _bar.Bottom - fullHeight, _bar.Width, fullHeight), New Rectangle(0, _bmpFull.Height - sourceHeight, _bmpFull.Width, sourceHeight), GraphicsUnit.Pixel)
+            End If
+        End If
+        MyBase.OnPaint(e)
+    End Sub
+
+    Protected Overrides Sub OnResize(ByVal e As System.EventArgs)
+        LayOutBar()
+        MyBase.OnResize(e)
+    End Sub
+
+    ''' <summary>
+    ''' The bar takes the form's height but a margin, in its bitmap's shape, centred. _ySegments(i)
+    ''' is the line halfway between the levels 100 - 10 * i and 110 - 10 * i, so that a touch picks
+    ''' the level nearest to it. Nothing is above entry 0, so all above entry 1 is 100.
+    ''' </summary>
+    Private Sub LayOutBar()
+        Dim margin As Integer = CInt(40 * _dpiFactor)
+        Dim height As Integer = Math.Max(1, Me.ClientSize.Height - 2 * margin)
+        Dim width As Integer = Math.Max(1, Me.ClientSize.Width - 2 * margin)
+        If _bmpEmpty IsNot Nothing Then width = Math.Min(width, Math.Max(1, _bmpEmpty.Width * height \ _bmpEmpty.Height))
+        _bar = New Rectangle((Me.ClientSize.Width - width) \ 2, margin, width, height)
+        _ySegments(0) = Integer.MinValue
+        For i As Integer = 1 To 10
+            _ySegments(i) = _bar.Bottom - CInt(_bar.Height * (10.5 - i) / 10)
+        Next
+        Me.InvalidateSmart()
+    End Sub
+
+    Private _bar As Rectangle
     Private _ySegments(10) As Integer
     Private _mouseIsDown As Boolean = False
 

@@ -45,14 +45,16 @@ Public Class NumPad
         Dim intButtonHeight As Integer = CInt(70F * Me._dpiFactor)
         Dim intButtonGap As Integer = CInt(6F * Me._dpiFactor)
 
-        ' Three columns share the width minus four gaps. A width of 240 with a 3-pixel gap gives
-        ' (240 - 12) / 3 = 76.
-        Dim intButtonWidth As Integer = CInt((Me.Width - 4 * intButtonGap) / 3)
+        ' Three columns share the client width minus four gaps. A width of 240 with a 3-pixel gap
+        ' gives (240 - 12) / 3 = 76. The client size leaves out the menu bar and borders, which
+        ' the form's size counts on the desktop.
+        Dim intButtonWidth As Integer = CInt((Me.ClientSize.Width - 4 * intButtonGap) / 3)
         ' The height left after the top strip and five gaps is split into four rows. At 268 pixels
         ' and factor 0.5, (268 - 50) / 4 = 54.5, which CInt rounds to even, 54.
-        Dim intButtonHeightFull As Integer = CInt((Me.Height - (intButtonHeight + 5 * intButtonGap)) / 4)
+        Dim intButtonHeightFull As Integer = CInt((Me.ClientSize.Height - (intButtonHeight + 5 * intButtonGap)) / 4)
 
-        LabelTop.Size = New Size(Me.Width, CInt(50F * Me._dpiFactor))
+        ' The label is at least as high as its font needs, as a line that does not fit is not drawn.
+        LabelTop.Size = New Size(Me.ClientSize.Width, Math.Max(CInt(50F * Me._dpiFactor), LabelTop.PreferredHeight))
         ' Centres the label in the top strip: 35 minus 25, halved, puts it at 5.
         LabelTop.Location = New Point(0, (intButtonHeight - LabelTop.Height) >> 1)
 
@@ -128,11 +130,14 @@ Public Class NumPad
 #Region "Properties"
 
     ''' <summary>
-    ''' Text holds the entered number, not the window caption, and never reaches MyBase. The
+    ''' Text holds the entered number, not the window caption, and a set never reaches MyBase. The
     ''' designer's title assignment therefore lands in the label, and ValidateText turns it into 0.
+    ''' Before InitializeComponent has made the label (the base Form constructor reads Text), the
+    ''' getter gives the base caption.
     ''' </summary>
     Public Overrides Property Text() As String
         Get
+            If LabelTop Is Nothing Then Return MyBase.Text
             Return LabelTop.Text
         End Get
         Set(ByVal value As String)

@@ -394,6 +394,10 @@ Public Class SettingsPropertyEditor
         If Setting.Schema.RestartRequired Then
             MessageBox.Show(Language.GetLanguageString("SettingsRestartWarning"), "DalraLin", MessageBoxButtons.OK, MessageBoxIcon.Asterisk, MessageBoxDefaultButton.Button1)
         End If
+        ' The text box (FILE, REGEX_PATH) and the choice list (RADIO, SKIN, LANGUAGE) hold what
+        ' was typed, browsed or chosen.
+        If PanelFile.Enabled Then _stringValue = TextBoxPathFile.Text
+        If PanelCombo.Enabled Then _stringValue = Value
         ' Both fields are written whatever the schema type.
         Setting.IntValue = _intValue
         Setting.StringValue = _stringValue

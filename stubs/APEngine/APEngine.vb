@@ -3,7 +3,7 @@
 '
 ' Its window (stubs/WindowsMobile's MessageWindow: class DalraLinAudioEngineClass, title "DalraLin
 ' Audio Engine") takes:
-'   WM_STARTENGINE              sets the reported values to an idle engine's
+'   WM_STARTENGINE              sets the reported values to an idle engine's, the state (stop) last
 '   WM_ENDENGINE, WM_DESTROY    stops, and ends the program
 '   WM_CONTROL, wParam:         0 play, 1 pause, 2 stop, 3 open the file named by inFileName,
 '     4 open the stream at inStreamURL, 9 report the position, 10 report the file's data again,
@@ -19,9 +19,10 @@
 ' carries to the player; each counter is bumped (read, plus 1) after its value: MADState (0 stop,
 ' 1 play, 2 pause, 3 wait) and MADError, then _SEQMADState; MADStreamState, then
 ' _SEQMADStreamState; StreamStation, then _SEQStreamstation; StreamTitle, then _SEQStreamTitle;
-' ControlError (999900 file, 999901 URL, 999902 play), then _SEQControlError. BitRate (kbit/s),
-' TrackDuration and TrackTime (seconds) stand alone; opening and unloading set TrackTime and
-' TrackDuration to 0 first, so that the same values again still notify.
+' ControlError (999900 file, 999901 URL, 999902 play with nothing opened; after a failed open,
+' play does nothing, so that the open's error is the one read), then _SEQControlError. BitRate
+' (kbit/s), TrackDuration and TrackTime (seconds) stand alone; opening and unloading set TrackTime
+' and TrackDuration to 0 first, so that the same values again still notify.
 ' Every message it is sent is written to APEngine.log beside it, one line each, made anew at start.
 Imports System.Net.Sockets
 Imports Microsoft.WindowsCE.Forms
@@ -117,6 +118,8 @@ Friend Module Engine
     Private _ticker As Timer
     Private _window As MessageWindow
     Private _loaded As Loaded = Loaded.None
+    ' The last open failed: its error has been reported.
+    Private _openFailed As Boolean
     Private _state As Integer = StateStop
     Private _streamState As Integer = StreamDisabled
     Private _length As Double
@@ -172,14 +175,13 @@ Friend Module Engine
         _loaded = Loaded.None
         _length = 0
         _bitRate = 0
-        _state = StateStop
         _streamState = StreamDisabled
-        SetReg("MADState", StateStop)
-        SetReg("MADError", 0)
         SetReg("MADStreamState", StreamDisabled)
         SetReg("BitRate", 0)
         SetReg("TrackDuration", 0)
         SetReg("TrackTime", 0)
+        ' Reported last, so that the player knows the engine is ready.
+        SetState(StateStop)
     End Sub
 
     Private Sub Control(ByVal code As Integer, ByVal arg As Integer)
@@ -226,7 +228,7 @@ Friend Module Engine
     Private Sub Play()
         Select Case _loaded
             Case Loaded.None
-                ReportError(ErrorPlay)
+                If Not _openFailed Then ReportError(ErrorPlay)
             Case Loaded.File
                 If _state <> StatePlay Then
                     _clock.Restart()
@@ -265,6 +267,7 @@ Friend Module Engine
         _clock.Reset()
         _basePosition = 0
         _loaded = Loaded.None
+        _openFailed = False
         _length = 0
         If _state <> StateStop Then SetState(StateStop)
         SetReg("TrackTime", 0)
@@ -275,6 +278,7 @@ Friend Module Engine
         Clear()
         Dim info As MediaInfo = MediaInfo.Read(GetRegString("inFileName"))
         If info Is Nothing Then
+            _openFailed = True
             ReportError(ErrorFile)
             Return
         End If
@@ -289,6 +293,7 @@ Friend Module Engine
         Clear()
         Dim url As Uri = Nothing
         If Not Uri.TryCreate(GetRegString("inStreamURL"), UriKind.Absolute, url) OrElse url.Scheme <> Uri.UriSchemeHttp Then
+            _openFailed = True
             ReportError(ErrorUrl)
             Return
         End If

@@ -6,7 +6,7 @@
 '   <dir>/<class>@<title>.window holding "<port> <pid>"; <dir> is $TMPDIR (else $TMP, $TEMP,
 '   /tmp) + "/dalralin-windows-<uid>", and every byte of class and title but A-Z a-z 0-9 is
 '   written %XX. stubs/coredll's FindWindow reads the same file and returns the port;
-' - SendMessage connects to 127.0.0.1:<handle> (one connection kept a handle), sends the message
+' - SendMessage connects to 127.0.0.1:<handle> (one connection kept per handle), sends the message
 '   and returns once the window has handled it, as on the device; a window that is gone takes
 '   nothing;
 ' - the two processes share one registry key on the device, HKCU\Software\NorveTec\DalraLin\Audio

@@ -3,9 +3,12 @@ Imports System.Threading
 Imports System.Windows.Forms
 Imports NorveTec.DalraLin
 Imports NorveTec.DalraLin.Library.Plugin
+Imports NorveTec.DalraLin.Playlists
+Imports NorveTec.DalraLin.ControlManager.ControlFunctions
 
 ''' <summary>The internet radio directory plug-in (001), loaded and driven as the library's
-''' MenuBuilder does, against the stand-in servers (stubs/Servers) on a stations file of the test's.</summary>
+''' MenuBuilder does, against the stand-in servers (stubs/Servers) on a stations file of the test's;
+''' and a station it gives played by the main form through the engine stand-in (stubs/APEngine).</summary>
 Public Class RadioTests
     Implements IDisposable
 
@@ -17,6 +20,8 @@ Public Class RadioTests
     Private ReadOnly _root As String = Path.GetFullPath(Path.Combine(Settings.ApplicationPath, "..", "..", "..", ".."))
     Private ReadOnly _dir As String = Path.Combine(Path.GetTempPath(), "dalralin-tests", Guid.NewGuid().ToString("N"))
     Private ReadOnly _server As Process
+    Private _engine As AudioEngine
+    Private _form As DalraLinMain
     ''' <summary>What the program's settings give the plug-in: the stand-in's address.</summary>
     Private _base As String
 
@@ -35,6 +40,8 @@ Public Class RadioTests
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
+        If _form IsNot Nothing Then _form.Dispose()
+        If _engine IsNot Nothing Then _engine.EndAudioEngine()
         _server.Kill()
         _server.WaitForExit()
     End Sub
@@ -148,4 +155,67 @@ Public Class RadioTests
             Environment.SetEnvironmentVariable("XDG_OPEN_LOG", Nothing)
         End Try
     End Sub
+
+#Region "The station played by the main form"
+    Private Const Flags As BindingFlags = BindingFlags.Instance Or BindingFlags.NonPublic Or BindingFlags.Public
+
+    Private Shared Function Member(ByVal o As Object, ByVal name As String) As Object
+        Dim p As PropertyInfo = o.GetType.GetProperty(name, Flags)
+        If p IsNot Nothing Then Return p.GetValue(o, Nothing)
+        Return o.GetType.GetField(name, Flags).GetValue(o)
+    End Function
+
+    ''' <summary>Lets the form handle its messages until the condition holds, at most 20 seconds.</summary>
+    Private Shared Function WaitFor(ByVal condition As Func(Of Boolean)) As Boolean
+        Dim sw As Stopwatch = Stopwatch.StartNew
+        While Not condition() AndAlso sw.ElapsedMilliseconds < 20000
+            Application.DoEvents()
+            Thread.Sleep(20)
+        End While
+        Return condition()
+    End Function
+
+    ''' <summary>Starts the engine stand-in and the main form as Main does, then plays the station
+    ''' the plug-in lists under Rock as a tap on it in the Radio list does.</summary>
+    Private Function PlayRockStation() As PlaybackLabel
+        Language.LoadLanguage(Settings.LanguageFolder, Settings.LanguageFolderDefault)
+        ErrorLog.LogPath = Path.Combine(_dir, "error.log")
+        Dim plugin As iLibraryPlugin = OpenPlugin()
+        LoadMenu(plugin, "browseall")
+        Dim station As New AVPLPlaylistEntry(LoadMenu(plugin, "Rock")(0).AVPLRef, False)
+        _engine = New AudioEngine
+        _engine.StartAudioEngine()
+        _form = New DalraLinMain
+        _form.SetAudioEngine(_engine)
+        _form.Show()
+        CType(Member(_form, "TimerAfterLoad"), System.Windows.Forms.Timer).Enabled = False
+        Dim radio As AVPLPlaylist = CType(Member(_form, "_radioPlaylist"), AVPLPlaylist)
+        radio.Entries.Clear()
+        radio.Entries.Add(station)
+        _form.GetType.GetMethod("LoadAndPlayPLEFromNowPlayingList", Flags).Invoke(_form, New Object() {station, radio})
+        Return CType(Member(_form, "PlaybackLabelTop"), PlaybackLabel)
+    End Function
+
+    <Fact>
+    Public Sub PlayedStationShowsItsNameAndTheTitleTheServerSends()
+        Dim label As PlaybackLabel = PlayRockStation()
+        Assert.True(WaitFor(Function() label.Title = "Some Song"))
+        Assert.Equal("Some Band", label.Artist)
+        Assert.True(WaitFor(Function() label.StatusMessage = "Rock Radio - 128 kbps"))
+    End Sub
+
+    <Fact>
+    Public Sub SongMemorizedTwiceIsWrittenOnce()
+        System.IO.File.Delete(Settings.MemorizedSongsPath)
+        Dim label As PlaybackLabel = PlayRockStation()
+        Assert.True(WaitFor(Function() label.Title = "Some Song"))
+        Dim press As MethodInfo = GetType(DalraLinMain).GetMethod("ProcessButtonPress", Flags, Nothing, New Type() {GetType(Functions)}, Nothing)
+        press.Invoke(_form, New Object() {Functions.AddStationtoFavoritelist})
+        Assert.True(label.ShowMemorizeIcon)
+        press.Invoke(_form, New Object() {Functions.AddStationtoFavoritelist})
+        Dim lines As String() = System.IO.File.ReadAllLines(Settings.MemorizedSongsPath)
+        Assert.Equal(New String() {"Artist: Some Band", "Title: Some Song", "Station: Rock Radio"}, lines.Take(3).ToArray)
+        Assert.Equal(5, lines.Length)
+    End Sub
+#End Region
 End Class

@@ -1,0 +1,214 @@
+Imports System.Threading
+Imports NorveTec.DalraLin
+
+''' <summary>
+''' PodcastManager (006) against the stand-in servers (stubs/Servers) serving feeds and episodes
+''' from a folder the test writes; the subscriptions go to INI/Podcasts.ini, which is put back.
+''' </summary>
+Public Class PodcastTests
+    Implements IDisposable
+
+    Private ReadOnly _root As String = Path.GetFullPath(Path.Combine(Settings.ApplicationPath, "..", "..", "..", ".."))
+    Private ReadOnly _dir As String = Path.Combine(Path.GetTempPath(), "dalralin-tests", Guid.NewGuid().ToString("N"))
+    Private ReadOnly _feeds As String = Path.Combine(_dir, "feeds")
+    Private ReadOnly _savedIni As Byte() = System.IO.File.ReadAllBytes(Settings.INIPodcastsPath)
+    Private ReadOnly _server As Process
+    Private ReadOnly _base As String
+    Private ReadOnly _errors As New List(Of String)
+
+    Public Sub New()
+        Directory.CreateDirectory(_feeds)
+        Dim stations As String = Path.Combine(_dir, "stations.txt")
+        System.IO.File.WriteAllText(stations, "")
+        Dim exe As String = Path.Combine(_root, "stubs", "Servers", "bin", "Debug", "DalraLinServers.exe")
+        Dim psi As New ProcessStartInfo("mono", """" & exe & """ --port 0 --stations """ & stations & """ --podcasts """ & _feeds & """")
+        psi.UseShellExecute = False
+        psi.RedirectStandardOutput = True
+        _server = Process.Start(psi)
+        ' "listening on http://127.0.0.1:N/"
+        _base = _server.StandardOutput.ReadLine().Substring("listening on ".Length) & "podcasts/"
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        _server.Kill()
+        _server.WaitForExit()
+        System.IO.File.WriteAllBytes(Settings.INIPodcastsPath, _savedIni)
+        System.IO.File.Delete(Settings.PodcastDownloadTemporaryPath)
+        Using db As New DalraLinDB
+            For Each pst As DalraLinDB.PodcastSubscriptionTable In db.GetAllSubscriptionPodcastFiles
+                If Norm(pst.FilePath).StartsWith(_dir) Then db.RemoveSubscriptionPodcastFile(pst.Key)
+            Next
+        End Using
+    End Sub
+
+    Private Shared Function Norm(ByVal p As String) As String
+        Return p.Replace("\"c, "/"c)
+    End Function
+
+    ''' <summary>Episode n of a feed: its own bytes under feeds/name/, published on day n.</summary>
+    Private Sub WriteEpisodes(ByVal name As String, ByVal count As Integer)
+        Directory.CreateDirectory(Path.Combine(_feeds, name))
+        For n As Integer = 1 To count
+            System.IO.File.WriteAllText(Path.Combine(_feeds, name, "ep" & n & ".bin"), New String(Chr(64 + n), 40000))
+        Next
+    End Sub
+
+    Private Sub WriteRss(ByVal name As String, ByVal count As Integer, Optional ByVal query As String = "")
+        WriteEpisodes(name, count)
+        Dim items As String = ""
+        For n As Integer = 1 To count
+            items &= "<item><title>Episode " & n & "</title><pubDate>" & New DateTime(2024, 1, n, 10, 0, 0).ToString("R") & "</pubDate>" &
+                     "<enclosure url=""" & _base & name & "/ep" & n & ".bin" & query & """ length=""40000"" type=""audio/mpeg""/></item>"
+        Next
+        System.IO.File.WriteAllText(Path.Combine(_feeds, name, "feed.rss"), "<?xml version=""1.0""?><rss version=""2.0""><channel><title>" & name & "</title>" & items & "</channel></rss>")
+    End Sub
+
+    Private Sub WriteAtom(ByVal name As String, ByVal count As Integer)
+        WriteEpisodes(name, count)
+        Dim entries As String = ""
+        For n As Integer = 1 To count
+            entries &= "<entry><title>Episode " & n & "</title><published>" & New DateTime(2024, 1, n, 10, 0, 0).ToString("yyyy-MM-ddTHH:mm:ssZ") & "</published>" &
+                       "<link rel=""alternate"" href=""" & _base & name & "/""/><link rel=""enclosure"" href=""" & _base & name & "/ep" & n & ".bin"" type=""audio/ogg""/></entry>"
+        Next
+        System.IO.File.WriteAllText(Path.Combine(_feeds, name, "feed.atom"), "<?xml version=""1.0""?><feed xmlns=""http://www.w3.org/2005/Atom""><title>" & name & "</title>" & entries & "</feed>")
+    End Sub
+
+    ''' <summary>Podcasts.ini with one subscription a feed (index, feed file), each History 2, and
+    ''' the folder each downloads to.</summary>
+    Private Function Subscribe(ParamArray feeds As String()) As String()
+        Dim ini As String = ""
+        Dim folders As New List(Of String)
+        For i As Integer = 0 To feeds.Length - 1
+            Dim folder As String = Path.Combine(_dir, "episodes" & i + 1)
+            Directory.CreateDirectory(folder)
+            folders.Add(folder)
+            ini &= "[Subscription" & i + 1 & "]" & vbLf & "Index = " & 9100 + i & vbLf & "Title = " & feeds(i) & vbLf &
+                   "URL = " & _base & feeds(i) & vbLf & "Location = " & folder & vbLf & "History = 2" & vbLf
+        Next
+        System.IO.File.WriteAllText(Settings.INIPodcastsPath, ini)
+        Return folders.ToArray
+    End Function
+
+    ''' <summary>Update now, as the Library menu does, and waits for the run to end.</summary>
+    Private Sub UpdateNow(ByVal pcm As PodcastManager)
+        AddHandler pcm.WriteErrorOnMainThread, Sub(err)
+                                                   SyncLock _errors
+                                                       _errors.Add(err)
+                                                   End SyncLock
+                                               End Sub
+        pcm.StartDownloadThread(True)
+        WaitForTheEnd(pcm)
+    End Sub
+
+    Private Shared Sub WaitForTheEnd(ByVal pcm As PodcastManager)
+        Dim sw As Stopwatch = Stopwatch.StartNew()
+        While pcm.IsUpdating AndAlso sw.Elapsed.TotalSeconds < 60
+            Thread.Sleep(50)
+        End While
+        Assert.False(pcm.IsUpdating, "the update did not end")
+    End Sub
+
+    ''' <summary>The download URLs recorded for a subscription, newest first.</summary>
+    Private Shared Function Recorded(ByVal index As Integer) As String()
+        Using db As New DalraLinDB
+            Return db.GetAllSubscriptionPodcastFiles.Where(Function(p) p.Subscription = index).Select(Function(p) p.DownloadURL.Substring(p.DownloadURL.LastIndexOf("/"c) + 1)).ToArray
+        End Using
+    End Function
+
+    ''' <summary>The contents of the files in a folder, sorted.</summary>
+    Private Shared Function Contents(ByVal folder As String) As String()
+        Return Directory.GetFiles(folder).Select(Function(f) System.IO.File.ReadAllText(f).Substring(0, 1)).OrderBy(Function(c) c).ToArray
+    End Function
+
+    <Fact>
+    Public Sub RssAndAtomFeedsGiveTheNewestHistoryEpisodes()
+        WriteRss("rss", 3)
+        WriteAtom("atom", 3)
+        Dim folders As String() = Subscribe("rss/feed.rss", "atom/feed.atom")
+        Using pcm As New PodcastManager
+            UpdateNow(pcm)
+        End Using
+        Assert.Empty(_errors)
+        Assert.Equal(New String() {"ep3.bin", "ep2.bin"}, Recorded(9100))
+        Assert.Equal(New String() {"ep3.bin", "ep2.bin"}, Recorded(9101))
+        ' Episodes 2 and 3 (B, C), the oldest (A) not fetched; named by the code.
+        Assert.Equal(New String() {"B", "C"}, Contents(folders(0)))
+        Assert.Equal(New String() {"B", "C"}, Contents(folders(1)))
+        Assert.All(Directory.GetFiles(folders(0)), Sub(f) Assert.Matches("^rss_feed_rss_24010[23]\d{4}_[0-9a-f]{5}0\.mp3$", Path.GetFileName(f)))
+        Assert.All(Directory.GetFiles(folders(1)), Sub(f) Assert.Matches("^atom_feed_at_24010[23]\d{4}_[0-9a-f]{5}0\.ogg$", Path.GetFileName(f)))
+        ' Podcasts.ini written back with LastUpdate.
+        Dim ini As New NorveTec.Ini.File(Settings.INIPodcastsPath)
+        Assert.True(ini.Section("Subscription1").LongValue("LastUpdate").HasValue)
+        Assert.True(ini.Section("Subscription2").LongValue("LastUpdate").HasValue)
+    End Sub
+
+    <Fact>
+    Public Sub ANewerEpisodeDeletesTheOldestKeptAndARemovedSubscriptionItsFiles()
+        WriteRss("rss", 3)
+        WriteAtom("atom", 3)
+        Dim folders As String() = Subscribe("rss/feed.rss", "atom/feed.atom")
+        Using pcm As New PodcastManager
+            UpdateNow(pcm)
+        End Using
+        WriteRss("rss", 4)
+        Subscribe("rss/feed.rss")
+        Using pcm As New PodcastManager
+            UpdateNow(pcm)
+        End Using
+        Assert.Empty(_errors)
+        Assert.Equal(New String() {"ep4.bin", "ep3.bin"}, Recorded(9100))
+        Assert.Equal(New String() {"C", "D"}, Contents(folders(0)))
+        Assert.Empty(Recorded(9101))
+        Assert.Empty(Directory.GetFiles(folders(1)))
+    End Sub
+
+    <Fact>
+    Public Sub CancelStopsASlowDownloadAndLeavesNoPartialFile()
+        WriteRss("slow", 1, "?slow=4")
+        Dim folders As String() = Subscribe("slow/feed.rss")
+        Dim downloading As New ManualResetEvent(False)
+        Using pcm As New PodcastManager
+            AddHandler pcm.DownloadThreadStatusChanged, Sub(isRunning, isDownloading, bytes, size)
+                                                            If isDownloading AndAlso bytes > 0 AndAlso bytes < size Then downloading.Set()
+                                                        End Sub
+            ' The device kept awake meanwhile: PodcastManager's DeviceSleepManager holds the power
+            ' requirement and runs its power-notification loop.
+            Dim dsm As Object = GetType(PodcastManager).GetField("_dsm", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(pcm)
+            Dim field = Function(name As String) GetType(DeviceSleepManager).GetField(name, Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(dsm)
+            pcm.StartDownloadThread(True)
+            Assert.True(downloading.WaitOne(20000), "no download began")
+            Assert.NotEqual(IntPtr.Zero, CType(field("_hWavPowerReq"), IntPtr))
+            Assert.True(CType(field("_messageLoopThread"), Thread).IsAlive)
+            pcm.CancelDownloadThread()
+            WaitForTheEnd(pcm)
+            Assert.Equal(IntPtr.Zero, CType(field("_hWavPowerReq"), IntPtr))
+            Dim sw As Stopwatch = Stopwatch.StartNew()
+            While field("_messageLoopThread") IsNot Nothing AndAlso sw.Elapsed.TotalSeconds < 10
+                Thread.Sleep(50)
+            End While
+            Assert.Null(field("_messageLoopThread"))
+        End Using
+        Assert.Empty(Directory.GetFiles(folders(0)))
+        Assert.Empty(Recorded(9100))
+        ' A cancelled run leaves Podcasts.ini as it was.
+        Assert.False(New NorveTec.Ini.File(Settings.INIPodcastsPath).Section("Subscription1").LongValue("LastUpdate").HasValue)
+    End Sub
+
+    <Fact>
+    Public Sub APartialFileOfAnInterruptedRunIsDeleted()
+        WriteRss("rss", 1)
+        Dim folders As String() = Subscribe("rss/feed.rss")
+        Dim leftOver As String = Path.Combine(folders(0), "rss_feed_rss_2401011000_abcde0.mp3")
+        System.IO.File.WriteAllText(leftOver, "leftOver")
+        Using pcm As New PodcastManager
+            ' What a run writes before it creates the file it downloads to.
+            pcm.SetTempFilename(leftOver)
+            UpdateNow(pcm)
+        End Using
+        Assert.Empty(_errors)
+        Assert.False(System.IO.File.Exists(leftOver))
+        Assert.Equal(New String() {"ep1.bin"}, Recorded(9100))
+        Assert.Equal(New String() {"A"}, Contents(folders(0)))
+    End Sub
+
+End Class
