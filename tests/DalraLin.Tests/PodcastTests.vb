@@ -1,4 +1,6 @@
+Imports System.Reflection
 Imports System.Threading
+Imports System.Windows.Forms
 Imports NorveTec.DalraLin
 
 ''' <summary>
@@ -15,8 +17,12 @@ Public Class PodcastTests
     Private ReadOnly _server As Process
     Private ReadOnly _base As String
     Private ReadOnly _errors As New List(Of String)
+    Private ReadOnly _settingValues As New List(Of String)
 
     Public Sub New()
+        For i As Integer = 0 To _savedSettings.Length - 1 Step 2
+            _settingValues.Add(Settings.ValueString(_savedSettings(i), _savedSettings(i + 1)))
+        Next
         Directory.CreateDirectory(_feeds)
         Dim stations As String = Path.Combine(_dir, "stations.txt")
         System.IO.File.WriteAllText(stations, "")
@@ -34,6 +40,9 @@ Public Class PodcastTests
         _server.WaitForExit()
         System.IO.File.WriteAllBytes(Settings.INIPodcastsPath, _savedIni)
         System.IO.File.Delete(Settings.PodcastDownloadTemporaryPath)
+        For i As Integer = 0 To _savedSettings.Length - 1 Step 2
+            Settings.ValueString(_savedSettings(i), _savedSettings(i + 1)) = _settingValues(i \ 2)
+        Next
         Using db As New DalraLinDB
             For Each pst As DalraLinDB.PodcastSubscriptionTable In db.GetAllSubscriptionPodcastFiles
                 If Norm(pst.FilePath).StartsWith(_dir) Then db.RemoveSubscriptionPodcastFile(pst.Key)
@@ -120,6 +129,50 @@ Public Class PodcastTests
         Return Directory.GetFiles(folder).Select(Function(f) System.IO.File.ReadAllText(f).Substring(0, 1)).OrderBy(Function(c) c).ToArray
     End Function
 
+#Region "The main form"
+    Private Const Flags As BindingFlags = BindingFlags.Instance Or BindingFlags.NonPublic Or BindingFlags.Public
+    Private ReadOnly _savedSettings As String() = {"General", "SystemIdleTimerResetWhilePlaying", "General", "SaveNPCache", "Library", "PerformFullScanOnStartup", "Library", "MonitorScannedPathsRealtime"}
+
+    Private Shared Function Member(ByVal o As Object, ByVal name As String) As Object
+        Dim p As PropertyInfo = o.GetType.GetProperty(name, Flags)
+        If p IsNot Nothing Then Return p.GetValue(o, Nothing)
+        Return o.GetType.GetField(name, Flags).GetValue(o)
+    End Function
+
+    ''' <summary>Lets the form handle its messages until the condition holds, at most 20 seconds.</summary>
+    Private Shared Function WaitFor(ByVal condition As Func(Of Boolean)) As Boolean
+        Dim sw As Stopwatch = Stopwatch.StartNew
+        While Not condition() AndAlso sw.ElapsedMilliseconds < 20000
+            Application.DoEvents()
+            Thread.Sleep(20)
+        End While
+        Return condition()
+    End Function
+
+    ''' <summary>Whether a DeviceSleepManager holds the power requirement and runs its
+    ''' power-notification loop.</summary>
+    Private Shared Function KeepsAwake(ByVal dsm As DeviceSleepManager) As Boolean
+        Return CType(Member(dsm, "_hWavPowerReq"), IntPtr) <> IntPtr.Zero AndAlso Member(dsm, "_messageLoopThread") IsNot Nothing
+    End Function
+
+    ''' <summary>The main form as Main starts it, with the podcast manager, after its TimerAfterLoad
+    ''' (no library scan, no now-playing lists saved), showing the Library.</summary>
+    Private Function OpenForm(ByVal pcm As PodcastManager) As DalraLinMain
+        Language.LoadLanguage(Settings.LanguageFolder, Settings.LanguageFolderDefault)
+        ErrorLog.LogPath = Path.Combine(_dir, "error.log")
+        Settings.ValueString("General", "SaveNPCache") = "0"
+        Settings.ValueString("Library", "PerformFullScanOnStartup") = "0"
+        Settings.ValueString("Library", "MonitorScannedPathsRealtime") = "0"
+        Dim form As New DalraLinMain
+        form.SetPodcastManager(pcm)
+        form.Show()
+        Assert.True(WaitFor(Function() Not CType(Member(form, "TimerAfterLoad"), System.Windows.Forms.Timer).Enabled))
+        Dim strip As IEnumerable(Of BottomStripButton) = CType(Member(form, "_buttonStripItems"), IEnumerable).Cast(Of BottomStripButton)
+        strip.First(Function(b) b.ViewIndexIndex = CInt(Member(form, "_libraryIndex"))).OnItemSelected()
+        Return form
+    End Function
+#End Region
+
     <Fact>
     Public Sub RssAndAtomFeedsGiveTheNewestHistoryEpisodes()
         WriteRss("rss", 3)
@@ -163,35 +216,39 @@ Public Class PodcastTests
     End Sub
 
     <Fact>
-    Public Sub CancelStopsASlowDownloadAndLeavesNoPartialFile()
+    Public Sub CancelFromTheLibraryMenuStopsASlowDownloadAndLeavesNoPartialFile()
         WriteRss("slow", 1, "?slow=4")
         Dim folders As String() = Subscribe("slow/feed.rss")
-        Dim downloading As New ManualResetEvent(False)
         Using pcm As New PodcastManager
-            AddHandler pcm.DownloadThreadStatusChanged, Sub(isRunning, isDownloading, bytes, size)
-                                                            If isDownloading AndAlso bytes > 0 AndAlso bytes < size Then downloading.Set()
-                                                        End Sub
-            ' The device kept awake meanwhile: PodcastManager's DeviceSleepManager holds the power
-            ' requirement and runs its power-notification loop.
-            Dim dsm As Object = GetType(PodcastManager).GetField("_dsm", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(pcm)
-            Dim field = Function(name As String) GetType(DeviceSleepManager).GetField(name, Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(dsm)
-            pcm.StartDownloadThread(True)
-            Assert.True(downloading.WaitOne(20000), "no download began")
-            Assert.NotEqual(IntPtr.Zero, CType(field("_hWavPowerReq"), IntPtr))
-            Assert.True(CType(field("_messageLoopThread"), Thread).IsAlive)
-            pcm.CancelDownloadThread()
-            WaitForTheEnd(pcm)
-            Assert.Equal(IntPtr.Zero, CType(field("_hWavPowerReq"), IntPtr))
-            Dim sw As Stopwatch = Stopwatch.StartNew()
-            While field("_messageLoopThread") IsNot Nothing AndAlso sw.Elapsed.TotalSeconds < 10
-                Thread.Sleep(50)
-            End While
-            Assert.Null(field("_messageLoopThread"))
+            Dim form As DalraLinMain = OpenForm(pcm)
+            Dim start As MenuItem = CType(Member(form, "_menuItemLibraryUpdatePodcastsStart"), MenuItem)
+            Dim cancel As MenuItem = CType(Member(form, "_menuItemLibraryUpdatePodcastsCancel"), MenuItem)
+            Dim dsm As DeviceSleepManager = CType(Member(pcm, "_dsm"), DeviceSleepManager)
+            start.PerformClick()
+            Assert.True(WaitFor(Function() cancel.Enabled AndAlso CInt(Member(form, "_lastPodcastDownloadedBytes")) > 0), "no download shown")
+            Assert.False(start.Enabled)
+            Assert.True(KeepsAwake(dsm))
+            cancel.PerformClick()
+            Assert.True(WaitFor(Function() start.Enabled AndAlso Not pcm.IsUpdating AndAlso Not KeepsAwake(dsm)), "the update did not end")
+            form.Close()
         End Using
         Assert.Empty(Directory.GetFiles(folders(0)))
         Assert.Empty(Recorded(9100))
         ' A cancelled run leaves Podcasts.ini as it was.
         Assert.False(New NorveTec.Ini.File(Settings.INIPodcastsPath).Section("Subscription1").LongValue("LastUpdate").HasValue)
+    End Sub
+
+    <Fact>
+    Public Sub WithSystemIdleTimerResetWhilePlayingTheFormKeepsTheDeviceAwakeUntilItCloses()
+        Subscribe()
+        Settings.ValueString("General", "SystemIdleTimerResetWhilePlaying") = "1"
+        Using pcm As New PodcastManager
+            Dim form As DalraLinMain = OpenForm(pcm)
+            Dim dsm As DeviceSleepManager = CType(Member(form, "_dsm"), DeviceSleepManager)
+            Assert.True(KeepsAwake(dsm))
+            form.Close()
+            Assert.True(WaitFor(Function() Not KeepsAwake(dsm)))
+        End Using
     End Sub
 
     <Fact>
