@@ -291,16 +291,15 @@ Partial Public Class DalraLinMain
 
 #Region "Library menu"
     Private Sub MenuItemLibraryRefreshList_Click(ByVal sender As Object, ByVal e As EventArgs) Handles _menuItemLibraryRefreshList.Click
-        _lmb.RefreshMenu()
-        PrettyListMiddle.Items = _lmb.Items
+        LibraryRefreshList()
     End Sub
 
     Private Sub MenuItemLibraryRescanStart_Click(ByVal sender As Object, ByVal e As EventArgs) Handles _menuItemLibraryRescanStart.Click
-        _libraryMonitor.RescanMonitoredPaths()
+        LibraryRescanStart()
     End Sub
 
     Private Sub MenuItemLibraryRescanCancel_Click(ByVal sender As Object, ByVal e As EventArgs) Handles _menuItemLibraryRescanCancel.Click
-        _libraryMonitor.StopAllMonitors()
+        LibraryRescanCancel()
     End Sub
 
     Private Sub MenuItemLibraryUpdatePodcastsStart_Click(ByVal sender As Object, ByVal e As EventArgs) Handles _menuItemLibraryUpdatePodcastsStart.Click

@@ -535,8 +535,8 @@ Public Class PodcastManager
                     Dim read As Integer = stream.Read(data, 0, data.Length())
                     While read > 0 AndAlso _cancel = False
                         fileStream.Write(data, 0, read)
-                        read = stream.Read(data, 0, data.Length())
                         total += read
+                        read = stream.Read(data, 0, data.Length())
                         If _raiseEvents Then
                             RaiseEvent DownloadThreadStatusChanged(True, True, total, expect)
                         End If

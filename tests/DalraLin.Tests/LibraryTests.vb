@@ -7,6 +7,7 @@ Imports NorveTec.DalraLin.Library
 ''' Library.ini's menus and favourites, against the database beside the program's files.
 ''' </summary>
 Public Class LibraryTests
+    Implements IDisposable
 
     Private Shared Function TempFolder() As String
         Dim d As String = Path.Combine(Path.GetTempPath(), "dalralin-tests", Guid.NewGuid().ToString("N"))
@@ -20,6 +21,13 @@ Public Class LibraryTests
     Private Shared Sub ScanOnly(ByVal folder As String)
         Settings.ValueString("Library", "ScanPath1") = folder
         Settings.RefreshScanAndExcludePathsOnNextPropertyGet()
+    End Sub
+
+    ''' <summary>
+    ''' After each test the library has no scan path again, as shipped.
+    ''' </summary>
+    Public Sub Dispose() Implements IDisposable.Dispose
+        ScanOnly(String.Empty)
     End Sub
 
     Private Shared Function Entries(ByVal lmb As MenuBuilder) As List(Of LibraryEntry)

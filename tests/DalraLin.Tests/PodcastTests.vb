@@ -106,15 +106,9 @@ Public Class PodcastTests
                                                    End SyncLock
                                                End Sub
         pcm.StartDownloadThread(True)
-        WaitForTheEnd(pcm)
-    End Sub
-
-    Private Shared Sub WaitForTheEnd(ByVal pcm As PodcastManager)
-        Dim sw As Stopwatch = Stopwatch.StartNew()
-        While pcm.IsUpdating AndAlso sw.Elapsed.TotalSeconds < 60
-            Thread.Sleep(50)
-        End While
-        Assert.False(pcm.IsUpdating, "the update did not end")
+        ' It ends and lets the device sleep again.
+        Dim dsm As DeviceSleepManager = CType(Member(pcm, "_dsm"), DeviceSleepManager)
+        Assert.True(WaitFor(Function() Not pcm.IsUpdating AndAlso Not KeepsAwake(dsm)), "the update did not end")
     End Sub
 
     ''' <summary>The download URLs recorded for a subscription, newest first.</summary>
