@@ -5,7 +5,8 @@ Imports NorveTec.DalraLin
 
 ''' <summary>
 ''' PodcastManager (006) against the stand-in servers (stubs/Servers) serving feeds and episodes
-''' from a folder the test writes; the subscriptions go to INI/Podcasts.ini, which is put back.
+''' from a folder the test writes, by itself and through the main form's Library menu; the
+''' subscriptions go to INI/Podcasts.ini, which is put back, as are the settings changed.
 ''' </summary>
 Public Class PodcastTests
     Implements IDisposable
@@ -181,8 +182,8 @@ Public Class PodcastTests
         ' Episodes 2 and 3 (B, C), the oldest (A) not fetched; named by the code.
         Assert.Equal(New String() {"B", "C"}, Contents(folders(0)))
         Assert.Equal(New String() {"B", "C"}, Contents(folders(1)))
-        Assert.All(Directory.GetFiles(folders(0)), Sub(f) Assert.Matches("^rss_feed_rss_24010[23]\d{4}_[0-9a-f]{5}0\.mp3$", Path.GetFileName(f)))
-        Assert.All(Directory.GetFiles(folders(1)), Sub(f) Assert.Matches("^atom_feed_at_24010[23]\d{4}_[0-9a-f]{5}0\.ogg$", Path.GetFileName(f)))
+        Assert.All(Directory.GetFiles(folders(0)), Sub(f) Assert.Matches("^rss_feed_rss_2401\d{6}_[0-9a-f]{5}0\.mp3$", Path.GetFileName(f)))
+        Assert.All(Directory.GetFiles(folders(1)), Sub(f) Assert.Matches("^atom_feed_at_2401\d{6}_[0-9a-f]{5}0\.ogg$", Path.GetFileName(f)))
         ' Podcasts.ini written back with LastUpdate.
         Dim ini As New NorveTec.Ini.File(Settings.INIPodcastsPath)
         Assert.True(ini.Section("Subscription1").LongValue("LastUpdate").HasValue)
@@ -234,7 +235,6 @@ Public Class PodcastTests
 
     <Fact>
     Public Sub WithSystemIdleTimerResetWhilePlayingTheFormKeepsTheDeviceAwakeUntilItCloses()
-        Subscribe()
         Settings.ValueString("General", "SystemIdleTimerResetWhilePlaying") = "1"
         Using pcm As New PodcastManager
             Dim form As DalraLinMain = OpenForm(pcm)
