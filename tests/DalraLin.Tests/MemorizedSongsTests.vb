@@ -58,12 +58,28 @@ Public Class MemorizedSongsTests
                                    For Each n As String In {"TextBoxArtist", "TextBoxTitle", "TextBoxStation", "TextBoxDate"}
                                        shown.Add(f.Controls.Find(n, True)(0).Text)
                                    Next
-                                   ' The form's second menu item is Close.
+                                   ' The form's first menu item is Search Online, its second Close.
+                                   f.Menu.MenuItems(0).PerformClick()
                                    f.Menu.MenuItems(1).PerformClick()
                                End Sub
+        Dim log As String = Path.Combine(Path.GetTempPath(), "dalralin-tests", Guid.NewGuid().ToString("N") & "-xdg-open.log")
+        Dim oldPath As String = Environment.GetEnvironmentVariable("PATH")
+        Dim root As String = Path.GetFullPath(Path.Combine(NorveTec.DalraLin.Settings.ApplicationPath, "..", "..", "..", ".."))
+        Environment.SetEnvironmentVariable("XDG_OPEN_LOG", log)
+        Environment.SetEnvironmentVariable("PATH", Path.Combine(root, "stubs") & ":" & oldPath)
         timer.Start()
-        Assert.True(plugin.NextMenu(plugin.Items(1).Key))
+        Try
+            Assert.True(plugin.NextMenu(plugin.Items(1).Key))
+            Dim sw As Stopwatch = Stopwatch.StartNew
+            While Not System.IO.File.Exists(log) AndAlso sw.ElapsedMilliseconds < 10000
+                Threading.Thread.Sleep(100)
+            End While
+        Finally
+            Environment.SetEnvironmentVariable("PATH", oldPath)
+            Environment.SetEnvironmentVariable("XDG_OPEN_LOG", Nothing)
+        End Try
         timer.Dispose()
+        Assert.Equal(New String() {"http://www.bing.com/search?q=Singer+++Second"}, System.IO.File.ReadAllLines(log))
         Assert.Equal(New String() {"Singer", "Second", "Radio Two", "12/16/2025 8:00:00 AM"}, shown.ToArray)
         ' Nothing keeps the list on screen as it was.
         Assert.Null(plugin.Items)

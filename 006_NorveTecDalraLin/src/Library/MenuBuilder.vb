@@ -124,6 +124,7 @@ Namespace Library
                 ' instead of navigating, and returns False.
                 If _waitingForAsyncPluginMenu Then
                     _curPlugin.CancelAsync()
+                    _waitingForAsyncPluginMenu = False
                     RaiseEvent SetListEnabled(True)
                     success = False
                 Else
