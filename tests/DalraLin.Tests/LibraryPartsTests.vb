@@ -92,4 +92,29 @@ Public Class LibraryPartsTests
         Assert.Equal("Station", back.Entries(1).StreamTitle)
         Assert.Null(PlaylistReader.ParseAVPLFile(Path.Combine(TempFolder(), "none.avpl")))
     End Sub
+    <Fact>
+    Public Sub SettingsAreReadWithAMissingKeyCopiedInFromTheOriginal()
+        Dim saved As String = If(System.IO.File.Exists(Settings.INISettingsPath), System.IO.File.ReadAllText(Settings.INISettingsPath), Nothing)
+        Try
+            System.IO.File.WriteAllText(Settings.INISettingsPath, "[Control]" & vbCrLf & "LongPressTime = 777" & vbCrLf)
+            Settings.ReloadSettingsIni()
+            Assert.Equal(777, Settings.LongPressTime)
+            Dim original As New NorveTec.Ini.File(Settings.INISettingsOriginalPath)
+            Assert.Equal(original.Section("Control").IntegerValue("RewTimerInterval"), Settings.RewTimerInterval)
+            Dim written As New NorveTec.Ini.File(Settings.INISettingsPath)
+            Assert.Equal(777, written.Section("Control").IntegerValue("LongPressTime"))
+            Assert.True(written.Section("Control").ContainsKey("RewTimerInterval"))
+            Assert.NotNull(written.Section("Library"))
+        Finally
+            If saved Is Nothing Then System.IO.File.Delete(Settings.INISettingsPath) Else System.IO.File.WriteAllText(Settings.INISettingsPath, saved)
+            Settings.ReloadSettingsIni()
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub SkinColoursAreReadFromSkinIni()
+        Dim ini As New NorveTec.Ini.File(Path.Combine(Settings.SkinPath, "skin.ini"))
+        Dim rgb As Integer() = ini.Section("Lists").StringValue("TextColorPrimary").Split(","c).Select(Function(v) Integer.Parse(v.Trim)).ToArray
+        Assert.Equal(System.Drawing.Color.FromArgb(rgb(0), rgb(1), rgb(2)).ToArgb, Skin.ListTextColorPrimary.ToArgb)
+    End Sub
 End Class
