@@ -50,19 +50,24 @@ Public Class MemorizedSongsTests
     Public Sub TapShowsThatSongsDetailsAndCloseKeepsTheList()
         Dim plugin As iLibraryPlugin = OpenPlugin(Song("Band", "First", "Radio One", "12/15/2025 5:39:00 PM") & Song("Singer", "Second", "Radio Two", "12/16/2025 8:00:00 AM"))
         Dim shown As New List(Of String)
+        Dim log As String = Path.Combine(Path.GetTempPath(), "dalralin-tests", Guid.NewGuid().ToString("N") & "-xdg-open.log")
+        Dim sw As New Stopwatch
         Dim timer As New Timer With {.Interval = 50}
         AddHandler timer.Tick, Sub()
-                                   Dim f As Form = Application.OpenForms.Cast(Of Form).FirstOrDefault(Function(x) x.Name = "MemorizedDetails")
+                                   Dim f As Form = Application.OpenForms.Cast(Of Form).FirstOrDefault(Function(x) x.Name = "MemorizedDetails" AndAlso x.Visible)
                                    If f Is Nothing Then Return
-                                   timer.Stop()
-                                   For Each n As String In {"TextBoxArtist", "TextBoxTitle", "TextBoxStation", "TextBoxDate"}
-                                       shown.Add(f.Controls.Find(n, True)(0).Text)
-                                   Next
                                    ' The form's first menu item is Search Online, its second Close.
-                                   f.Menu.MenuItems(0).PerformClick()
-                                   f.Menu.MenuItems(1).PerformClick()
+                                   If Not sw.IsRunning Then
+                                       For Each n As String In {"TextBoxArtist", "TextBoxTitle", "TextBoxStation", "TextBoxDate"}
+                                           shown.Add(f.Controls.Find(n, True)(0).Text)
+                                       Next
+                                       sw.Start()
+                                       f.Menu.MenuItems(0).PerformClick()
+                                   ElseIf System.IO.File.Exists(log) OrElse sw.ElapsedMilliseconds > 20000 Then
+                                       timer.Stop()
+                                       f.Menu.MenuItems(1).PerformClick()
+                                   End If
                                End Sub
-        Dim log As String = Path.Combine(Path.GetTempPath(), "dalralin-tests", Guid.NewGuid().ToString("N") & "-xdg-open.log")
         Dim oldPath As String = Environment.GetEnvironmentVariable("PATH")
         Dim root As String = Path.GetFullPath(Path.Combine(NorveTec.DalraLin.Settings.ApplicationPath, "..", "..", "..", ".."))
         Environment.SetEnvironmentVariable("XDG_OPEN_LOG", log)
@@ -70,10 +75,6 @@ Public Class MemorizedSongsTests
         timer.Start()
         Try
             Assert.True(plugin.NextMenu(plugin.Items(1).Key))
-            Dim sw As Stopwatch = Stopwatch.StartNew
-            While Not System.IO.File.Exists(log) AndAlso sw.ElapsedMilliseconds < 10000
-                Threading.Thread.Sleep(100)
-            End While
         Finally
             Environment.SetEnvironmentVariable("PATH", oldPath)
             Environment.SetEnvironmentVariable("XDG_OPEN_LOG", Nothing)
