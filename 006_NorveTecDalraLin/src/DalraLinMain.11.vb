@@ -451,10 +451,19 @@ Partial Public Class DalraLinMain
             File.Copy(Settings.INISettingsOriginalPath, Settings.INISettingsPath, True)
             Settings.ReloadSettingsIni()
         End If
-        If all OrElse sender Is _menuItemSettingsResetSchemaFile Then
-            File.Copy(Settings.INISchemaOriginalPath, Settings.INISchemaPath, True)
+        If all OrElse sender Is _menuItemSettingsResetSchemaFile Then File.Copy(Settings.INISchemaOriginalPath, Settings.INISchemaPath, True)
+        If all OrElse sender Is _menuItemSettingsResetSettingsFile OrElse sender Is _menuItemSettingsResetSchemaFile Then
+            ' The settings screen shows the values again from its sections.
             _smb.ReloadSettingSchema()
-            If _currentIndex = _settingsIndex Then PrettyListMiddle.Items = _smb.Items
+            _smb.Location = SettingsMenuBuilder.SettingsLocation.Sections
+            While _settingsBreadcrumb.Count > 1
+                _settingsBreadcrumb.Pop()
+            End While
+            If _currentIndex = _settingsIndex Then
+                BreadcrumbLabelMain.SetBreadcrumbTextFromStack(_settingsBreadcrumb)
+                PrettyListMiddle.Items = _smb.Items
+                MenuItemLeft.Enabled = False
+            End If
         End If
         If all OrElse sender Is _menuItemSettingsResetLibraryFile Then
             _lmb.ResetLibraryINIFile()
