@@ -14,7 +14,6 @@ Imports NorveTec.DalraLin.ControlManager
 Public Class EventTests
     Implements IDisposable
 
-    Private Const Flags As BindingFlags = BindingFlags.Instance Or BindingFlags.NonPublic Or BindingFlags.Public
     Private ReadOnly _phoneState As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "PhoneState.txt")
     Private ReadOnly _eventsText As String = System.IO.File.ReadAllText(Settings.INIEventsPath)
     Private ReadOnly _volume As Byte = ControlButton.VolumePercent
@@ -42,11 +41,6 @@ Public Class EventTests
     End Sub
 
 #Region "Helpers"
-    Private Shared Function Member(ByVal o As Object, ByVal name As String) As Object
-        Dim p As PropertyInfo = o.GetType.GetProperty(name, Flags)
-        If p IsNot Nothing Then Return p.GetValue(o, Nothing)
-        Return o.GetType.GetField(name, Flags).GetValue(o)
-    End Function
 
     Private ReadOnly Property Events As EventManager
         Get

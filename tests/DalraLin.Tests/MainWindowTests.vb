@@ -8,13 +8,7 @@ Imports NorveTec.DalraLin
 ''' </summary>
 Public Class MainWindowTests
 
-    Private Const Flags As BindingFlags = BindingFlags.Instance Or BindingFlags.NonPublic Or BindingFlags.Public
 
-    Private Shared Function Member(ByVal o As Object, ByVal name As String) As Object
-        Dim p As PropertyInfo = o.GetType.GetProperty(name, Flags)
-        If p IsNot Nothing Then Return p.GetValue(o, Nothing)
-        Return o.GetType.GetField(name, Flags).GetValue(o)
-    End Function
 
     ''' <summary>Every text of a menu and its submenus.</summary>
     Private Shared Iterator Function Texts(ByVal items As Menu.MenuItemCollection) As IEnumerable(Of String)

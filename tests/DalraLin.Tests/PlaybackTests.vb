@@ -14,7 +14,6 @@ Imports NorveTec.DalraLin.ControlManager.ControlFunctions
 Public Class PlaybackTests
     Implements IDisposable
 
-    Private Const Flags As BindingFlags = BindingFlags.Instance Or BindingFlags.NonPublic Or BindingFlags.Public
     Private ReadOnly _folder As String = Path.Combine(Path.GetTempPath(), "dalralin-tests", Guid.NewGuid().ToString("N"))
     Private ReadOnly _volume As Byte = ControlButton.VolumePercent
     Private ReadOnly _mute As Boolean = ControlButton.Mute
@@ -50,11 +49,6 @@ Public Class PlaybackTests
     End Sub
 
 #Region "Helpers"
-    Private Shared Function Member(ByVal o As Object, ByVal name As String) As Object
-        Dim p As PropertyInfo = o.GetType.GetProperty(name, Flags)
-        If p IsNot Nothing Then Return p.GetValue(o, Nothing)
-        Return o.GetType.GetField(name, Flags).GetValue(o)
-    End Function
 
     Private ReadOnly Property Music As AVPLPlaylist
         Get

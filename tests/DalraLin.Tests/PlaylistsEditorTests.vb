@@ -12,7 +12,6 @@ Imports NorveTec.DalraLin.Playlists
 Public Class PlaylistsEditorTests
     Implements IDisposable
 
-    Private Const Flags As BindingFlags = BindingFlags.Instance Or BindingFlags.NonPublic Or BindingFlags.Public
     Private ReadOnly _folder As String = Path.Combine(Path.GetTempPath(), "dalralin-tests", Guid.NewGuid().ToString("N"))
     Private _form As DalraLinMain
 
@@ -39,12 +38,6 @@ Public Class PlaylistsEditorTests
         Return f
     End Function
 
-    ''' <summary>A property (WithEvents fields are properties) or else a field, public or not.</summary>
-    Private Shared Function Member(ByVal o As Object, ByVal name As String) As Object
-        Dim p As PropertyInfo = o.GetType.GetProperty(name, Flags)
-        If p IsNot Nothing Then Return p.GetValue(o, Nothing)
-        Return o.GetType.GetField(name, Flags).GetValue(o)
-    End Function
 
     Private Sub Click(ByVal o As Object, ByVal menuItem As String)
         CType(Member(o, menuItem), MenuItem).PerformClick()
@@ -71,18 +64,6 @@ Public Class PlaylistsEditorTests
         Return avpl.Entries.Select(Function(e) e.Text).ToArray
     End Function
 
-    ''' <summary>Answers the next dialog of type T to open, from within its modal loop.</summary>
-    Private Shared Sub AnswerDialog(Of T As Form)(ByVal answer As Action(Of T))
-        Dim tmr As New System.Windows.Forms.Timer With {.Interval = 50}
-        AddHandler tmr.Tick, Sub()
-                                 Dim dlg As T = Application.OpenForms.OfType(Of T)().FirstOrDefault(Function(f) f.Visible)
-                                 If dlg IsNot Nothing Then
-                                     tmr.Stop()
-                                     answer(dlg)
-                                 End If
-                             End Sub
-        tmr.Start()
-    End Sub
 
     Private Shared Sub WaitForCacheSave(ByVal f As DalraLinMain)
         Dim sw As Stopwatch = Stopwatch.StartNew

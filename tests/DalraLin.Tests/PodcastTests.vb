@@ -125,14 +125,8 @@ Public Class PodcastTests
     End Function
 
 #Region "The main form"
-    Private Const Flags As BindingFlags = BindingFlags.Instance Or BindingFlags.NonPublic Or BindingFlags.Public
     Private ReadOnly _savedSettings As String() = {"General", "SystemIdleTimerResetWhilePlaying", "General", "SaveNPCache", "Library", "PerformFullScanOnStartup", "Library", "MonitorScannedPathsRealtime"}
 
-    Private Shared Function Member(ByVal o As Object, ByVal name As String) As Object
-        Dim p As PropertyInfo = o.GetType.GetProperty(name, Flags)
-        If p IsNot Nothing Then Return p.GetValue(o, Nothing)
-        Return o.GetType.GetField(name, Flags).GetValue(o)
-    End Function
 
     ''' <summary>Lets the form handle its messages until the condition holds, at most 20 seconds.</summary>
     Private Shared Function WaitFor(ByVal condition As Func(Of Boolean)) As Boolean

@@ -10,7 +10,6 @@ Imports NorveTec.DalraLin
 Public Class SettingsTests
     Implements IDisposable
 
-    Private Const Flags As BindingFlags = BindingFlags.Instance Or BindingFlags.NonPublic Or BindingFlags.Public
     Private ReadOnly _folder As String = Path.Combine(Path.GetTempPath(), "dalralin-tests", Guid.NewGuid().ToString("N"))
     Private ReadOnly _settingsIni As Byte()
     Private _form As DalraLinMain
@@ -30,11 +29,6 @@ Public Class SettingsTests
     End Sub
 
 #Region "Helpers"
-    Private Shared Function Member(ByVal o As Object, ByVal name As String) As Object
-        Dim p As PropertyInfo = o.GetType.GetProperty(name, Flags)
-        If p IsNot Nothing Then Return p.GetValue(o, Nothing)
-        Return o.GetType.GetField(name, Flags).GetValue(o)
-    End Function
 
     Private Shared Sub Click(ByVal o As Object, ByVal menuItem As String)
         CType(Member(o, menuItem), MenuItem).PerformClick()
@@ -62,18 +56,6 @@ Public Class SettingsTests
         Next
     End Sub
 
-    ''' <summary>Answers the next dialog of type T to open, from within its modal loop.</summary>
-    Private Shared Sub AnswerDialog(Of T As Form)(ByVal answer As Action(Of T))
-        Dim tmr As New System.Windows.Forms.Timer With {.Interval = 50}
-        AddHandler tmr.Tick, Sub()
-                                 Dim dlg As T = Application.OpenForms.OfType(Of T)().FirstOrDefault(Function(f) f.Visible)
-                                 If dlg IsNot Nothing Then
-                                     tmr.Stop()
-                                     answer(dlg)
-                                 End If
-                             End Sub
-        tmr.Start()
-    End Sub
 #End Region
 
     <Fact>

@@ -1,0 +1,35 @@
+Imports System.Reflection
+Imports System.Windows.Forms
+
+''' <summary>
+''' What the form tests share: reaching a form's own members, and answering its modal dialogs.
+''' </summary>
+Module FormAccess
+
+    Public Const Flags As BindingFlags = BindingFlags.Instance Or BindingFlags.NonPublic Or BindingFlags.Public
+
+    ''' <summary>A property (WithEvents fields are properties) or else a field, public or not.</summary>
+    Public Function Member(ByVal o As Object, ByVal name As String) As Object
+        Dim p As PropertyInfo = o.GetType.GetProperty(name, Flags)
+        If p IsNot Nothing Then Return p.GetValue(o, Nothing)
+        Return o.GetType.GetField(name, Flags).GetValue(o)
+    End Function
+
+    ''' <summary>
+    ''' Answers the next dialog of type T to open, from within its modal loop, a few ticks after it
+    ''' shows, once its Load has filled it.
+    ''' </summary>
+    Public Sub AnswerDialog(Of T As Form)(ByVal answer As Action(Of T))
+        Dim tmr As New Timer With {.Interval = 50}
+        Dim seen As Integer = 0
+        AddHandler tmr.Tick, Sub()
+                                 Dim dlg As T = Application.OpenForms.OfType(Of T)().FirstOrDefault(Function(f) f.Visible)
+                                 If dlg IsNot Nothing Then seen += 1
+                                 If seen > 2 Then
+                                     tmr.Stop()
+                                     answer(dlg)
+                                 End If
+                             End Sub
+        tmr.Start()
+    End Sub
+End Module
