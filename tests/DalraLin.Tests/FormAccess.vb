@@ -8,6 +8,8 @@ Module FormAccess
 
     Public Const Flags As BindingFlags = BindingFlags.Instance Or BindingFlags.NonPublic Or BindingFlags.Public
 
+    Private ReadOnly _answering As New Dictionary(Of Type, Timer)
+
     ''' <summary>A property (WithEvents fields are properties) or else a field, public or not.</summary>
     Public Function Member(ByVal o As Object, ByVal name As String) As Object
         Dim p As PropertyInfo = o.GetType.GetProperty(name, Flags)
@@ -17,16 +19,21 @@ Module FormAccess
 
     ''' <summary>
     ''' Answers the next dialog of type T to open, from within its modal loop, a few ticks after it
-    ''' shows, once its Load has filled it.
+    ''' shows, once its Load has filled it. An earlier answer of the same type still waiting is
+    ''' dropped, so it can't answer a later test's dialog.
     ''' </summary>
     Public Sub AnswerDialog(Of T As Form)(ByVal answer As Action(Of T))
+        Dim waiting As Timer = Nothing
+        If _answering.TryGetValue(GetType(T), waiting) Then waiting.Dispose()
         Dim tmr As New Timer With {.Interval = 50}
+        _answering(GetType(T)) = tmr
         Dim seen As Integer = 0
         AddHandler tmr.Tick, Sub()
                                  Dim dlg As T = Application.OpenForms.OfType(Of T)().FirstOrDefault(Function(f) f.Visible)
                                  If dlg IsNot Nothing Then seen += 1
                                  If seen > 2 Then
-                                     tmr.Stop()
+                                     tmr.Dispose()
+                                     _answering.Remove(GetType(T))
                                      answer(dlg)
                                  End If
                              End Sub
