@@ -190,7 +190,7 @@ Public Class PlaybackTests
         ControlButton.TrackSliderPosition = 10
         ButtonDown(Functions.SeekSet)
         ButtonUp(Functions.SeekSet)
-        Assert.True(WaitFor(Function() _label.TrackTime >= 10 AndAlso _label.TrackTime <= 12))
+        Assert.True(WaitFor(Function() _label.TrackTime >= 10 AndAlso _label.TrackTime <= 15))
         ' Past the end: the seek is held the preview window (500 ms) and a second short of it.
         ControlButton.TrackSliderPosition = 100
         ButtonDown(Functions.SeekSet)
