@@ -78,15 +78,6 @@ Public Class EventTests
         System.IO.File.WriteAllText(_phoneState, state)
     End Sub
 
-    ''' <summary>Lets the form handle its messages until the condition holds, at most 10 seconds.</summary>
-    Private Shared Function WaitFor(ByVal condition As Func(Of Boolean)) As Boolean
-        Dim sw As Stopwatch = Stopwatch.StartNew
-        While Not condition() AndAlso sw.ElapsedMilliseconds < 10000
-            Application.DoEvents()
-            Thread.Sleep(20)
-        End While
-        Return condition()
-    End Function
 #End Region
 
     <Fact>

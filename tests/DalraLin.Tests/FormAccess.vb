@@ -39,4 +39,13 @@ Module FormAccess
                              End Sub
         tmr.Start()
     End Sub
+    ''' <summary>Lets the forms handle their messages until the condition holds, at most ms.</summary>
+    Public Function WaitFor(ByVal condition As Func(Of Boolean), Optional ByVal ms As Integer = 20000) As Boolean
+        Dim sw As Stopwatch = Stopwatch.StartNew
+        While Not condition() AndAlso sw.ElapsedMilliseconds < ms
+            Application.DoEvents()
+            Threading.Thread.Sleep(20)
+        End While
+        Return condition()
+    End Function
 End Module

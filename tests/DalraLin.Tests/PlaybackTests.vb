@@ -62,15 +62,6 @@ Public Class PlaybackTests
         End Get
     End Property
 
-    ''' <summary>Pumps the form's messages (the engine's reports come through them) until the condition holds.</summary>
-    Private Shared Function WaitFor(ByVal condition As Func(Of Boolean), Optional ByVal ms As Integer = 10000) As Boolean
-        Dim sw As Stopwatch = Stopwatch.StartNew
-        While Not condition() AndAlso sw.ElapsedMilliseconds < ms
-            Application.DoEvents()
-            Thread.Sleep(20)
-        End While
-        Return condition()
-    End Function
 
     Private Shared Sub Pump(ByVal ms As Integer)
         WaitFor(Function() False, ms)

@@ -128,15 +128,6 @@ Public Class PodcastTests
     Private ReadOnly _savedSettings As String() = {"General", "SystemIdleTimerResetWhilePlaying", "General", "SaveNPCache", "Library", "PerformFullScanOnStartup", "Library", "MonitorScannedPathsRealtime"}
 
 
-    ''' <summary>Lets the form handle its messages until the condition holds, at most 20 seconds.</summary>
-    Private Shared Function WaitFor(ByVal condition As Func(Of Boolean)) As Boolean
-        Dim sw As Stopwatch = Stopwatch.StartNew
-        While Not condition() AndAlso sw.ElapsedMilliseconds < 20000
-            Application.DoEvents()
-            Thread.Sleep(20)
-        End While
-        Return condition()
-    End Function
 
     ''' <summary>Whether a DeviceSleepManager holds the power requirement and runs its
     ''' power-notification loop.</summary>

@@ -159,15 +159,6 @@ Public Class RadioTests
 #Region "The station played by the main form"
 
 
-    ''' <summary>Lets the form handle its messages until the condition holds, at most 20 seconds.</summary>
-    Private Shared Function WaitFor(ByVal condition As Func(Of Boolean)) As Boolean
-        Dim sw As Stopwatch = Stopwatch.StartNew
-        While Not condition() AndAlso sw.ElapsedMilliseconds < 20000
-            Application.DoEvents()
-            Thread.Sleep(20)
-        End While
-        Return condition()
-    End Function
 
     ''' <summary>Starts the engine stand-in and the main form as Main does, then plays the station
     ''' the plug-in lists under Rock as a tap on it in the Radio list does.</summary>
