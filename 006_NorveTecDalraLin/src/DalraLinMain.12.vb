@@ -274,7 +274,7 @@ Partial Public Class DalraLinMain
             If ple.Album.Length = 0 AndAlso ple.Genre.Length = 0 Then UpdateMiscDataItem(path, ft.Album, ft.AlbumArtist, ft.Genre)
             If ft.HasAlbumArt AndAlso ple.Thumbnail Is Nothing AndAlso AVPLPlaylistEntry.AlbumArtListDisplayMode <> AVPLPlaylistEntry.AlbumArtListDisplayModeEnum.NoAlbumArt Then
                 Dim bmp As Bitmap = CachedThumbnail(path, tdb)
-                If bmp IsNot Nothing AndAlso Not _isExiting Then UpdateThumbnailItem(New ThumbnailData(path, bmp))
+                If bmp IsNot Nothing AndAlso Not _isExiting Then UpdateThumbnailItem(New ThumbnailData(path, New Bitmap(bmp)))
             End If
         End Using
     End Sub
