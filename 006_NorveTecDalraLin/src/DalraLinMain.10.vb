@@ -75,9 +75,7 @@ Partial Public Class DalraLinMain
         _currentAlbumName = String.Empty
 
         _db = New DalraLinDB
-        _lmb = New Library.MenuBuilder(_db)
-        AddHandler _lmb.CallAsyncPluginAssignItemsOnMainThread, AddressOf lmb_CallAsyncPluginAssignItemsOnMainThread
-        AddHandler _lmb.SetListEnabled, AddressOf lmb_SetListEnabled
+        NewLibraryMenuBuilder()
         _libraryIsEnabled = True
         _smb = New SettingsMenuBuilder
         _em = New EventManager
@@ -114,9 +112,17 @@ Partial Public Class DalraLinMain
         _isFinishedLoading = True
         Dim firstTab As Integer = GetMusicTabIndex()
         SetSlidingButtonStripIndex(firstTab, False)
-        SlidingButtonStripMain.SetSelectedItemIndexNoRaise(firstTab)
         UpdateStatusMessage()
         TimerAfterLoad.Enabled = True
+    End Sub
+
+    ''' <summary>
+    ''' The library's menus, read from Library.ini, with their plug-in callbacks joined.
+    ''' </summary>
+    Private Sub NewLibraryMenuBuilder()
+        _lmb = New Library.MenuBuilder(_db)
+        AddHandler _lmb.CallAsyncPluginAssignItemsOnMainThread, AddressOf lmb_CallAsyncPluginAssignItemsOnMainThread
+        AddHandler _lmb.SetListEnabled, AddressOf lmb_SetListEnabled
     End Sub
 
     Private Function NewBottomStripButton(ByVal key As String, ByVal index As Integer, ByVal main As Bitmap, ByVal highlight As Bitmap) As BottomStripButton

@@ -467,9 +467,7 @@ Partial Public Class DalraLinMain
         End If
         If all OrElse sender Is _menuItemSettingsResetLibraryFile Then
             _lmb.ResetLibraryINIFile()
-            _lmb = New Library.MenuBuilder(_db)
-            AddHandler _lmb.CallAsyncPluginAssignItemsOnMainThread, AddressOf lmb_CallAsyncPluginAssignItemsOnMainThread
-            AddHandler _lmb.SetListEnabled, AddressOf lmb_SetListEnabled
+            NewLibraryMenuBuilder()
         End If
         If all OrElse sender Is _menuItemSettingsResetEventsFile Then
             File.Copy(Settings.INIEventsOriginalPath, Settings.INIEventsPath, True)
