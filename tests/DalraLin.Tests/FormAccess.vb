@@ -1,5 +1,6 @@
 Imports System.Reflection
 Imports System.Windows.Forms
+Imports NorveTec.DalraLin.Library.Plugin
 
 ''' <summary>
 ''' What the form tests share: reaching a form's own members, and answering its modal dialogs.
@@ -47,5 +48,20 @@ Module FormAccess
             Threading.Thread.Sleep(20)
         End While
         Return condition()
+    End Function
+    ''' <summary>
+    ''' Opens a library plug-in from the program's folder: the first type in the DLL that
+    ''' implements iLibraryPlugin, its settings handler first, then language, colours and the first
+    ''' NextMenu("").
+    ''' </summary>
+    Public Function OpenLibraryPlugin(ByVal dll As String, ByVal answer As iLibraryPlugin.GetApplicationSettingEventHandler) As iLibraryPlugin
+        Dim plugAssembly As Assembly = Assembly.LoadFrom(IO.Path.Combine(NorveTec.DalraLin.Settings.ApplicationPath, dll))
+        Dim t As Type = plugAssembly.GetTypes.First(Function(x) x.GetInterfaces.Contains(GetType(iLibraryPlugin)))
+        Dim plugin As iLibraryPlugin = CType(Activator.CreateInstance(t), iLibraryPlugin)
+        AddHandler plugin.GetApplicationSetting, answer
+        plugin.SetLanguageStrings(NorveTec.DalraLin.Language.GetLanguageReader)
+        plugin.SetColors(New Colors)
+        Assert.True(plugin.NextMenu(""))
+        Return plugin
     End Function
 End Module

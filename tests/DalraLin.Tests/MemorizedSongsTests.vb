@@ -27,14 +27,7 @@ Public Class MemorizedSongsTests
         Directory.CreateDirectory(d)
         _songsPath = Path.Combine(d, "memorized.txt")
         System.IO.File.WriteAllText(_songsPath, fileText)
-        Dim plugAssembly As Assembly = Assembly.LoadFrom(Path.Combine(Settings.ApplicationPath, "MemorizedSongs.dll"))
-        Dim t As Type = plugAssembly.GetTypes.First(Function(x) x.GetInterfaces.Contains(GetType(iLibraryPlugin)))
-        Dim plugin As iLibraryPlugin = CType(Activator.CreateInstance(t), iLibraryPlugin)
-        AddHandler plugin.GetApplicationSetting, AddressOf AnswerSetting
-        plugin.SetLanguageStrings(Language.GetLanguageReader)
-        plugin.SetColors(New Colors)
-        Assert.True(plugin.NextMenu(""))
-        Return plugin
+        Return OpenLibraryPlugin("MemorizedSongs.dll", AddressOf AnswerSetting)
     End Function
 
     <Fact>

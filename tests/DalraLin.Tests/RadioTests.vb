@@ -56,14 +56,7 @@ Public Class RadioTests
     ''' <summary>The first type in Library's Shoutcast.dll that implements iLibraryPlugin, handlers
     ''' first, then language, colours and the first NextMenu("").</summary>
     Private Function OpenPlugin() As iLibraryPlugin
-        Dim plugAssembly As Assembly = Assembly.LoadFrom(Path.Combine(Settings.ApplicationPath, "Shoutcast.dll"))
-        Dim t As Type = plugAssembly.GetTypes.First(Function(x) x.GetInterfaces.Contains(GetType(iLibraryPlugin)))
-        Dim plugin As iLibraryPlugin = CType(Activator.CreateInstance(t), iLibraryPlugin)
-        AddHandler plugin.GetApplicationSetting, AddressOf AnswerSetting
-        plugin.SetLanguageStrings(Language.GetLanguageReader)
-        plugin.SetColors(New Colors)
-        Assert.True(plugin.NextMenu(""))
-        Return plugin
+        Return OpenLibraryPlugin("Shoutcast.dll", AddressOf AnswerSetting)
     End Function
 
     ''' <summary>Chooses a key that loads in the background and waits for the plug-in to say so.</summary>
