@@ -749,7 +749,8 @@ Public Module Settings
             ' file, not the disk.
             If _LibraryScanPaths Is Nothing OrElse reloadScanPath Then
                 'load and deserialize information, we want this information cached so create a static variable
-                _LibraryScanPaths = New List(Of String)
+                ' Built aside and then put in place, so that another thread never reads it half built.
+                Dim paths As New List(Of String)
 
                 Dim sectionLibrary As Section = iniSettingsFile.SectionNoNull("Library")
                 For Each str As String In sectionLibrary.Keys
@@ -764,10 +765,11 @@ Public Module Settings
                             If value.Length > 1 AndAlso value.EndsWith("\") Then
                                 value = value.Substring(0, value.Length - 1)
                             End If
-                            If value.Length > 0 Then _LibraryScanPaths.Add(value)
+                            If value.Length > 0 Then paths.Add(value)
                         End If
                     End If
                 Next
+                _LibraryScanPaths = paths
                 reloadScanPath = False
             End If
             ' The cached list instance itself is returned. Changes made to it by a caller are
@@ -785,7 +787,8 @@ Public Module Settings
 
             If _LibraryExcludePaths Is Nothing OrElse reloadExcludePath Then
                 'load and deserialize information, we want this information cached so create a static variable
-                _LibraryExcludePaths = New List(Of String)
+                ' Built aside and then put in place, so that another thread never reads it half built.
+                Dim paths As New List(Of String)
 
                 Dim sectionLibrary As Section = iniSettingsFile.SectionNoNull("Library")
                 For Each str As String In sectionLibrary.Keys
@@ -798,10 +801,11 @@ Public Module Settings
                             If value.Length > 1 AndAlso value.EndsWith("\") Then
                                 value = value.Substring(0, value.Length - 1)
                             End If
-                            If value.Length > 0 Then _LibraryExcludePaths.Add(value)
+                            If value.Length > 0 Then paths.Add(value)
                         End If
                     End If
                 Next
+                _LibraryExcludePaths = paths
                 reloadExcludePath = False
             End If
             Return _LibraryExcludePaths

@@ -49,6 +49,10 @@ Module FormAccess
         End While
         Return condition()
     End Function
+    ''' <summary>The browser stand-in has written a whole line to its log.</summary>
+    Public Function BrowserWasHanded(ByVal log As String) As Boolean
+        Return System.IO.File.Exists(log) AndAlso System.IO.File.ReadAllText(log).EndsWith(vbLf)
+    End Function
     ''' <summary>
     ''' Opens a library plug-in from the program's folder: the first type in the DLL that
     ''' implements iLibraryPlugin, its settings handler first, then language, colours and the first

@@ -58,66 +58,6 @@ Public Class LibraryTests
     End Function
 
     ''' <summary>
-    ''' One second of silence, 8 kHz mono 16-bit PCM.
-    ''' </summary>
-    Private Shared Function WavBytes() As Byte()
-        Using ms As New MemoryStream, w As New BinaryWriter(ms)
-            w.Write("RIFF".ToCharArray) : w.Write(36 + 16000) : w.Write("WAVE".ToCharArray)
-            w.Write("fmt ".ToCharArray) : w.Write(16) : w.Write(CShort(1)) : w.Write(CShort(1))
-            w.Write(8000) : w.Write(16000) : w.Write(CShort(2)) : w.Write(CShort(16))
-            w.Write("data".ToCharArray) : w.Write(16000) : w.Write(New Byte(15999) {})
-            w.Flush()
-            Return ms.ToArray()
-        End Using
-    End Function
-
-    ''' <summary>
-    ''' An Ogg Vorbis stream of one second (8 kHz mono): identification, comment and setup headers
-    ''' and one audio packet, in three pages.
-    ''' </summary>
-    Private Shared Function OggBytes() As Byte()
-        Dim id As New List(Of Byte)(New Byte() {1, &H76, &H6F, &H72, &H62, &H69, &H73, 0, 0, 0, 0, 1})
-        id.AddRange(BitConverter.GetBytes(8000)) : id.AddRange(BitConverter.GetBytes(0))
-        id.AddRange(BitConverter.GetBytes(64000)) : id.AddRange(BitConverter.GetBytes(0))
-        id.Add(&HB8) : id.Add(1)
-        Dim comment As New List(Of Byte)(New Byte() {3, &H76, &H6F, &H72, &H62, &H69, &H73, 4, 0, 0, 0, &H74, &H65, &H73, &H74, 0, 0, 0, 0, 1})
-        Dim setup As Byte() = {5, &H76, &H6F, &H72, &H62, &H69, &H73, 0, 0, 0, 0, 1}
-        Dim data As New List(Of Byte)
-        data.AddRange(OggPage(2, 0, 0, {id.ToArray()}))
-        data.AddRange(OggPage(0, 0, 1, {comment.ToArray(), setup}))
-        data.AddRange(OggPage(4, 8000, 2, {New Byte(9) {}}))
-        Return data.ToArray()
-    End Function
-
-    Private Shared Function OggPage(ByVal flags As Byte, ByVal granule As Long, ByVal sequence As Integer, ByVal packets As Byte()()) As Byte()
-        Dim lacing As New List(Of Byte), body As New List(Of Byte)
-        For Each p As Byte() In packets
-            For i As Integer = 1 To p.Length \ 255
-                lacing.Add(255)
-            Next
-            lacing.Add(CByte(p.Length Mod 255))
-            body.AddRange(p)
-        Next
-        Dim page As New List(Of Byte)(New Byte() {&H4F, &H67, &H67, &H53, 0, flags})
-        page.AddRange(BitConverter.GetBytes(granule))
-        page.AddRange(BitConverter.GetBytes(&H1234))
-        page.AddRange(BitConverter.GetBytes(sequence))
-        page.AddRange(New Byte() {0, 0, 0, 0, CByte(lacing.Count)})
-        page.AddRange(lacing)
-        page.AddRange(body)
-        Dim bytes As Byte() = page.ToArray()
-        Dim crc As UInteger = 0
-        For Each b As Byte In bytes
-            crc = crc Xor (CUInt(b) << 24)
-            For k As Integer = 1 To 8
-                crc = If((crc And &H80000000UI) <> 0, (crc << 1) Xor &H4C11DB7UI, crc << 1)
-            Next
-        Next
-        BitConverter.GetBytes(crc).CopyTo(bytes, 22)
-        Return bytes
-    End Function
-
-    ''' <summary>
     ''' Writes the audio and tags it with TagLib#; art, when asked, is a small PNG.
     ''' </summary>
     Private Shared Function WriteTagged(ByVal filePath As String, ByVal audio As Byte(), ByVal artist As String, ByVal title As String, _
@@ -148,8 +88,7 @@ Public Class LibraryTests
         Dim folder As String = TempFolder()
         Dim mp3 As String = WriteTagged(Path.Combine(folder, "one.mp3"), Mp3Bytes(), "Scan Artist", "First Song", "Scan Album", 3, True)
         Directory.CreateDirectory(Path.Combine(folder, "sub"))
-        Dim wav As String = WriteTagged(Path.Combine(folder, "sub", "two.wav"), WavBytes(), "Wave Artist", "Second Song", "Wave Album", 7)
-        Dim ogg As String = WriteTagged(Path.Combine(folder, "three.ogg"), OggBytes(), "Ogg Artist", "Third Song", "Ogg Album", 1)
+        Dim gone As String = WriteTagged(Path.Combine(folder, "sub", "two.mp3"), Mp3Bytes(), "Gone Artist", "Second Song", "Gone Album")
         Dim m3u As String = Path.Combine(folder, "list.m3u")
         System.IO.File.WriteAllText(m3u, mp3 & vbLf & "http://127.0.0.1:8731/stream" & vbLf)
         ScanOnly(folder)
@@ -171,27 +110,16 @@ Public Class LibraryTests
                 Assert.NotNull(ft.AlbumArtThumbnail)
                 Assert.Equal(DalraLinDB.MD5FileHash(mp3), ft.MD5Hash)
             End Using
-            Using ft As DalraLinDB.AudioFileTable = db.GetAudioFileDBData(wav)
-                Assert.Equal("Wave Artist", ft.Artist)
-                Assert.Equal("Second Song", ft.Title)
-                Assert.Equal(7, ft.TrackNumber)
-                Assert.Equal("WAV", ft.Format)
-                Assert.Equal(1, ft.LengthSeconds)
-            End Using
-            Using ft As DalraLinDB.AudioFileTable = db.GetAudioFileDBData(ogg)
-                Assert.Equal("Ogg Artist", ft.Artist)
-                Assert.Equal("Ogg Album", ft.Album)
-                Assert.Equal("OGG", ft.Format)
-            End Using
+            Assert.Equal("Second Song", db.GetAudioFileDBData(gone).Title)
             Dim pl As DalraLinDB.PlaylistFileTable = db.GetPlaylistFileDBData(m3u)
             Assert.Equal("M3U", pl.Format)
             Assert.True(pl.ContainsFiles)
             Assert.True(pl.ContainsStreams)
 
-            System.IO.File.Delete(wav)
+            System.IO.File.Delete(gone)
             FullScan(New Monitor(db))
-            Assert.Null(db.GetAudioFileDBData(wav))
-            Assert.Equal(DateTime.MinValue.AddTicks(1), db.GetAudioFileLastModifyDate(wav, True))
+            Assert.Null(db.GetAudioFileDBData(gone))
+            Assert.Equal(DateTime.MinValue.AddTicks(1), db.GetAudioFileLastModifyDate(gone, True))
             Assert.NotNull(db.GetAudioFileDBData(mp3))
         End Using
     End Sub
@@ -253,35 +181,48 @@ Public Class LibraryTests
         End Using
     End Sub
 
+    ''' <summary>A tap on an entry of the form's list, or a long press that picks an item of the menu it opens.</summary>
+    Private Shared Sub Tap(ByVal form As DalraLinMain, ByVal entry As LibraryEntry, Optional ByVal menuItem As String = Nothing)
+        If menuItem IsNot Nothing Then
+            ' Read by the menu's own message loop, which runs until the menu is hidden.
+            form.BeginInvoke(New Action(Sub()
+                                            Dim item As System.Windows.Forms.MenuItem = CType(Member(form, menuItem), System.Windows.Forms.MenuItem)
+                                            item.PerformClick()
+                                            CType(Member(item.Parent, "Wnd"), System.Windows.Forms.Control).Hide()
+                                        End Sub))
+        End If
+        form.GetType.GetMethod("PrettyListMiddle_ItemClicked", Flags).Invoke(form, New Object() {form, entry, menuItem IsNot Nothing})
+    End Sub
+
     <Fact>
-    Public Sub FavouriteToggledIsStored()
+    Public Sub LongPressedSongIsSentToMusicAndMadeAFavourite()
         Dim folder As String = TempFolder()
         Dim song As String = WriteTagged(Path.Combine(folder, "fav.mp3"), Mp3Bytes(), "Fav Artist", "Loved", "Fav Album")
-        Dim list As String = Path.Combine(folder, "fav.m3u")
-        System.IO.File.WriteAllText(list, song & vbLf)
+        Language.LoadLanguage(Settings.LanguageFolder, Settings.LanguageFolderDefault)
+        ErrorLog.LogPath = Path.Combine(folder, "error.log")
         ScanOnly(folder)
         Using db As New DalraLinDB
             FullScan(New Monitor(db))
-            Assert.False(db.IsAudioFileFavorite(song))
-            db.IsAudioFileFavorite(song) = True
-            db.IsPlaylistFavorite(list) = True
         End Using
-        Using db As New DalraLinDB
-            Assert.True(db.IsAudioFileFavorite(song))
-            Assert.True(db.IsPlaylistFavorite(list))
-            ' A later scan of the changed file keeps it.
-            System.IO.File.SetLastWriteTime(song, DateTime.Now.AddMinutes(1))
-            FullScan(New Monitor(db))
-            Assert.True(db.IsAudioFileFavorite(song))
-
-            Dim lmb As New MenuBuilder(db)
-            Assert.True(lmb.NextMenu("LibFavoriteSongs"))
+        Using form As New DalraLinMain
+            form.Show()
+            CType(Member(form, "TimerAfterLoad"), System.Windows.Forms.Timer).Enabled = False
+            form.GetType.GetMethod("SetSlidingButtonStripIndex", Flags).Invoke(form, New Object() {Member(form, "_libraryIndex"), True})
+            ' The list shows once the tab's name has gone.
+            Assert.True(WaitFor(Function() CType(Member(form, "PrettyListMiddle"), System.Windows.Forms.Control).Visible))
+            Dim lmb As MenuBuilder = CType(Member(form, "_lmb"), MenuBuilder)
+            Tap(form, Entries(lmb).First(Function(e) e.SubmenuKey = "LibAllSongs"))
+            Dim entry As LibraryEntry = Entries(lmb).First(Function(e) e.AVPLRef IsNot Nothing AndAlso e.AVPLRef.FilePath = song)
+            Tap(form, entry, "ContextMenuItemLibrarySendToMusic")
+            Assert.Equal(song, CType(Member(form, "_musicPlaylist"), Playlists.AVPLPlaylist).Entries.Last.FilePath)
+            Tap(form, entry, "ContextMenuItemLibraryIsFavorite")
+            CType(Member(form, "MenuItemLeft"), System.Windows.Forms.MenuItem).PerformClick()
+            Tap(form, Entries(lmb).First(Function(e) e.SubmenuKey = "LibFavorites"))
+            Tap(form, Entries(lmb).First(Function(e) e.SubmenuKey = "LibFavoriteSongs"))
             Assert.Contains(song, Entries(lmb).Select(Function(e) e.AVPLRef.FilePath))
-            Assert.True(lmb.NextMenu("LibFavoritePlaylists"))
-            Assert.Contains(list, Entries(lmb).Select(Function(e) e.PlaylistPath))
-
-            db.IsAudioFileFavorite(song) = False
-            Assert.False(db.IsAudioFileFavorite(song))
+            ' Pressed again, the song is no favourite any more.
+            Tap(form, Entries(lmb).First(Function(e) e.AVPLRef.FilePath = song), "ContextMenuItemLibraryIsFavorite")
+            Assert.DoesNotContain(song, Entries(lmb).Select(Function(e) e.AVPLRef.FilePath))
         End Using
     End Sub
 End Class

@@ -60,6 +60,9 @@ Public Class MainWindowTests
         tmr.Start()
 
         mainModule.GetMethod("ch").Invoke(Nothing, Nothing)
+        ' Main ends with Application.Exit, whose quit message the program's process never reads; read
+        ' here, it can't end the next test's dialog the moment it opens.
+        Application.DoEvents()
 
         If failure IsNot Nothing Then Throw failure
         Assert.Equal(New String() {"Music:False", "Podcasts:False", "Radio:False", "Library:True", "Editor:True", "Settings:True"}, shown.ToArray)

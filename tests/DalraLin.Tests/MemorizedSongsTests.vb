@@ -56,7 +56,7 @@ Public Class MemorizedSongsTests
                                        Next
                                        sw.Start()
                                        f.Menu.MenuItems(0).PerformClick()
-                                   ElseIf System.IO.File.Exists(log) OrElse sw.ElapsedMilliseconds > 20000 Then
+                                   ElseIf BrowserWasHanded(log) OrElse sw.ElapsedMilliseconds > 20000 Then
                                        timer.Stop()
                                        f.Menu.MenuItems(1).PerformClick()
                                    End If

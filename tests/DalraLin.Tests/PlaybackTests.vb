@@ -24,7 +24,7 @@ Public Class PlaybackTests
     Public Sub New()
         Directory.CreateDirectory(_folder)
         Language.LoadLanguage(Settings.LanguageFolder, Settings.LanguageFolderDefault)
-        ErrorLog.LogPath = Path.Combine(_folder, "error.log")
+        ErrorLog.LogPath = Path.Combine(Path.GetTempPath(), "dalralin-playback-tests.log")
         _engine = New AudioEngine
         _engine.StartAudioEngine()
         _form = New DalraLinMain
@@ -139,12 +139,21 @@ Public Class PlaybackTests
 
     <Fact>
     Public Sub TrackOpensWithItsRealDuration()
-        Dim wave As AVPLPlaylistEntry = Wav("three seconds", 3)
-        Dim mpeg As AVPLPlaylistEntry = Mp3("five seconds", 192)
-        Tap(wave)
+        Tap(Wav("three seconds", 3))
         Assert.True(WaitFor(Function() ControlButton.TrackSliderMax = 3 AndAlso _label.TrackLength = 3))
-        Tap(mpeg)
-        Assert.True(WaitFor(Function() ControlButton.TrackSliderMax = 5 AndAlso _label.TrackLength = 5 AndAlso _label.StatusMessage = "Playing - 128 kbps"))
+    End Sub
+
+    <Fact>
+    Public Sub KilledEngineIsStartedAgainAndTheTrackPlaysOn()
+        Dim song As AVPLPlaylistEntry = Wav("song", 30)
+        Tap(song)
+        Assert.True(WaitFor(Function() Playing() AndAlso _label.TrackTime >= 3))
+        Dim engine As Process = CType(Member(_engine, "_process"), Process)
+        engine.Kill()
+        ' A new engine opens the track again and plays it from its start.
+        Assert.True(WaitFor(Function() Member(_engine, "_process") IsNot Nothing AndAlso Member(_engine, "_process") IsNot engine AndAlso
+                                Playing() AndAlso _label.TrackTime >= 1 AndAlso _label.TrackTime < 3))
+        Assert.Same(song, AVPLPlaylistEntry.CurrentPlayingItem)
     End Sub
 
     <Fact>

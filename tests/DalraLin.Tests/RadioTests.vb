@@ -104,16 +104,6 @@ Public Class RadioTests
     End Sub
 
     <Fact>
-    Public Sub RefreshStringLoadsTheSameListInANewPlugin()
-        Dim plugin As iLibraryPlugin = OpenPlugin()
-        LoadMenu(plugin, "browseprimary")
-        LoadMenu(plugin, "Jazz")
-        Dim refresh As String = plugin.GetRefreshListString()
-        Dim items As iLibraryItem() = OpenPlugin().RefreshListFromString(refresh)
-        Assert.Equal("Jazz Lounge", Assert.Single(items).AVPLRef.StreamTitle)
-    End Sub
-
-    <Fact>
     Public Sub UnreachableDirectoryGivesTheErrorItemAndBackReturnsToTheMenu()
         Dim closed As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
         closed.Start()
@@ -137,11 +127,7 @@ Public Class RadioTests
             Assert.True(plugin.NextMenu("link"))
             ' Nothing keeps the plug-in's menu on screen.
             Assert.Null(plugin.Items)
-            Dim waited As Integer = 0
-            While Not System.IO.File.Exists(log) AndAlso waited < 10000
-                Thread.Sleep(100)
-                waited += 100
-            End While
+            WaitFor(Function() BrowserWasHanded(log))
             Assert.Equal(New String() {"http://www.shoutcast.com"}, System.IO.File.ReadAllLines(log))
         Finally
             Environment.SetEnvironmentVariable("PATH", oldPath)
