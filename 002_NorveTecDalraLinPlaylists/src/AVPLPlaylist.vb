@@ -822,8 +822,8 @@ Public Class AVPLPlaylist
 
 					If avple.FilePath.Length > 0 Then
 						' File paths are made rooted, e.g. "Music\a.mp3" becomes
-						' "\Music\a.mp3". Empty paths are dropped.
-						If avple.FilePath(0) <> "\"c Then
+						' "\Music\a.mp3"; a rooted path stays. Empty paths are dropped.
+						If avple.FilePath(0) <> "\"c AndAlso Not IO.Path.IsPathRooted(avple.FilePath) Then
 							avple.FilePath = "\" & avple.FilePath
 						End If
 					Else

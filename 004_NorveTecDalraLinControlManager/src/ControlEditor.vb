@@ -162,6 +162,7 @@ Public Class ControlEditor
             _surfaces(0).CurrentSceneIndex = 0
 
             SetNormalLabel()
+            Me.WP7ButtonRemoveScene.Enabled = CanRemoveScene()
 
         End Set
     End Property

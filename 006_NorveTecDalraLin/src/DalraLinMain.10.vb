@@ -191,7 +191,8 @@ Partial Public Class DalraLinMain
         TimerAfterLoad.Enabled = False
         If Settings.SystemIdleTimerResetWhilePlaying Then _dsm.StartPreventDeviceSleep("DalraLin_Main_")
         _pcm.IntervalHours = Settings.PodcastSubscriptionInterval
-        _pcm.Start()
+        ' An interval of 0 turns the checks off.
+        If _pcm.IntervalHours > 0 Then _pcm.Start()
         If Settings.PerformFullScanOnStartup Then
             TimerStartFullScan.Enabled = True
         ElseIf Settings.MonitorScannedPathsRealtime Then

@@ -481,6 +481,7 @@ Partial Public Class DalraLinMain
                 End If
 
             Case ControlManager.ControlFunctions.Functions.Pause
+                Dim wasPlaying As Boolean = (_AudioEngine.LastButton = AudioEngine.MAP_STATUS.PLAY)
                 _AudioEngine.Pause()
 
                 'Update the last position of a file
@@ -488,7 +489,7 @@ Partial Public Class DalraLinMain
                 _AudioEngine.UpdateTrackPosition()
 
                 ' Position is saved only if the player was playing, and only for file entries.
-                If _AudioEngine.LastButton = AudioEngine.MAP_STATUS.PLAY AndAlso
+                If wasPlaying AndAlso
                     AVPLPlaylistEntry.CurrentPlayingItem IsNot Nothing AndAlso
                     AVPLPlaylistEntry.CurrentPlayingItem.IsFile Then
                     _db.UpdateLastPlayPosition(AVPLPlaylistEntry.CurrentPlayingItem.FilePath, PlaybackLabelTop.TrackTime)

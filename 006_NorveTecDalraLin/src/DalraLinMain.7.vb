@@ -413,7 +413,9 @@ Partial Public Class DalraLinMain
                                         'update changes on the fly for these settings
                                         'podcast check interval
                                         If (String.Compare(selEntry.Schema.SectionKey, "podcasts", True) = 0) AndAlso (String.Compare(selEntry.Schema.SettingsKey, "PodcastSubscriptionInterval", True) = 0) Then
+                                            Dim checksWereOff As Boolean = (_pcm.IntervalHours <= 0)
                                             _pcm.IntervalHours = Settings.PodcastSubscriptionInterval
+                                            If checksWereOff AndAlso _pcm.IntervalHours > 0 Then _pcm.Start()
                                             'system idle timer blackout
                                         ElseIf (String.Compare(selEntry.Schema.SectionKey, "general", True) = 0) AndAlso (String.Compare(selEntry.Schema.SettingsKey, "SystemIdleTimerResetWhilePlaying", True) = 0) Then
                                             ' Always stop first, then start only if enabled.

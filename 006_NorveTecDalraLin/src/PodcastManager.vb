@@ -79,6 +79,8 @@ Public Class PodcastManager
                 _lit.Interval = New TimeSpan(_interval, 0, 0)
                 _lit.Enabled = enabled
             Else
+                ' Kept, so that a later positive value is known to turn the checks on again.
+                _interval = value
                 [Stop]()
             End If
         End Set

@@ -409,14 +409,13 @@ Public Module Skin
         ' placeholder, so this function always returns a bitmap. Every call opens the file again
         ' and returns a new Bitmap, which the caller owns.
         If File.Exists(Settings.SkinPath & "\" & fn) Then
-            ' The Bitmap(String) constructor keeps the file open and locked until the bitmap is
-            ' disposed.
-            Return New Bitmap(Settings.SkinPath & "\" & fn)
+            ' The file is read through .NET, which takes the backslashes, and GDI+ gets its bytes.
+            Return New Bitmap(New MemoryStream(File.ReadAllBytes(Settings.SkinPath & "\" & fn)))
         ElseIf File.Exists(Settings.SkinDefaultPath & "\" & fn) Then
             ' A file that exists only in the default skin is still logged, once per call, so each
             ' lookup of that image adds another log line.
             ErrorLog.WriteToErrorLog("BITMNAP NOT FOUND IN CUSTOM SKIN :: " & Settings.SkinPath & "\" & fn)
-            Return New Bitmap(Settings.SkinDefaultPath & "\" & fn)
+            Return New Bitmap(New MemoryStream(File.ReadAllBytes(Settings.SkinDefaultPath & "\" & fn)))
         Else
             ' The placeholder is built once, on the first lookup where the file is in neither skin
             ' folder. It is then kept for the life of the process and shared by every later

@@ -20,7 +20,7 @@ Public Class MemorizedDetails
       Me.Close()
    End Sub
    Private Sub MenuItemSearch_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles MenuItemSearch.Click
-      ' Mono's shell execute hands no address to a browser, so xdg-open is run with it.
-      System.Diagnostics.Process.Start("xdg-open", "http://www.bing.com/search?q=" & System.Web.HttpUtility.UrlEncode(TextBoxArtist.Text & "   " & TextBoxTitle.Text).Replace("-", " ").Trim())
+      ' Mono's shell execute hands no address to a browser, so xdg-open is run with it, quoted as one argument.
+      System.Diagnostics.Process.Start("xdg-open", """" & "http://www.bing.com/search?q=" & System.Web.HttpUtility.UrlEncode(TextBoxArtist.Text & "   " & TextBoxTitle.Text).Replace("-", " ").Trim() & """")
    End Sub
 End Class

@@ -96,6 +96,8 @@ Public Class ControlManagerTests
         config.LoadControlsFromINI()
         Dim editor As New ControlEditor
         editor.Surfaces = config.Surfaces
+        ' The surface's only scene can't be removed.
+        Assert.False(editor.Controls.Find("WP7ButtonRemoveScene", True)(0).Enabled)
         ' Add row, pick two buttons, OK to add it, then OK to save.
         Dim addRow As Control = editor.Controls.Find("WP7ButtonAddRow", True)(0)
         GetType(Control).GetMethod("OnMouseUp", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(addRow, {New MouseEventArgs(MouseButtons.Left, 1, 1, 1, 0)})

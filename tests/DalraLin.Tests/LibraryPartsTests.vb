@@ -64,6 +64,8 @@ Public Class LibraryPartsTests
         Assert.Equal("Artist - Song", pl.Entries(0).Title)
         Assert.Equal("http://127.0.0.1/stream", pl.Entries(0).Location)
         Assert.Contains(pl.Entries, Function(e) e.Location.EndsWith("two.mp3"))
+        ' A rooted path stays as it is.
+        Assert.Contains(AVPLPlaylist.FromStandardPlaylist(pl).Entries, Function(e) e.FilePath = Path.Combine(folder, "two.mp3"))
     End Sub
 
     <Fact>
@@ -116,5 +118,15 @@ Public Class LibraryPartsTests
         Dim ini As New NorveTec.Ini.File(Path.Combine(Settings.SkinPath, "skin.ini"))
         Dim rgb As Integer() = ini.Section("Lists").StringValue("TextColorPrimary").Split(","c).Select(Function(v) Integer.Parse(v.Trim)).ToArray
         Assert.Equal(System.Drawing.Color.FromArgb(rgb(0), rgb(1), rgb(2)).ToArgb, Skin.ListTextColorPrimary.ToArgb)
+        ' An image in the skin's folder is the button's.
+        Dim image As String = Path.Combine(Settings.SkinPath, "Button_Play_Normal.png")
+        Using bmp As New System.Drawing.Bitmap(7, 5), png As FileStream = System.IO.File.Create(image)
+            bmp.Save(png, System.Drawing.Imaging.ImageFormat.Png)
+        End Using
+        Try
+            Assert.Equal(7, Skin.SkinBitmapButton_PlayNormal.Width)
+        Finally
+            System.IO.File.Delete(image)
+        End Try
     End Sub
 End Class

@@ -41,7 +41,7 @@ Public Class MemorizedSongsTests
 
     <Fact>
     Public Sub TapShowsThatSongsDetailsAndCloseKeepsTheList()
-        Dim plugin As iLibraryPlugin = OpenPlugin(Song("Band", "First", "Radio One", "12/15/2025 5:39:00 PM") & Song("Singer", "Second", "Radio Two", "12/16/2025 8:00:00 AM"))
+        Dim plugin As iLibraryPlugin = OpenPlugin(Song("Band", "First", "Radio One", "12/15/2025 5:39:00 PM") & Song("Singer-Band", "Second", "Radio Two", "12/16/2025 8:00:00 AM"))
         Dim shown As New List(Of String)
         Dim log As String = Path.Combine(Path.GetTempPath(), "dalralin-tests", Guid.NewGuid().ToString("N") & "-xdg-open.log")
         Dim sw As New Stopwatch
@@ -73,8 +73,8 @@ Public Class MemorizedSongsTests
             Environment.SetEnvironmentVariable("XDG_OPEN_LOG", Nothing)
         End Try
         timer.Dispose()
-        Assert.Equal(New String() {"http://www.bing.com/search?q=Singer+++Second"}, System.IO.File.ReadAllLines(log))
-        Assert.Equal(New String() {"Singer", "Second", "Radio Two", "12/16/2025 8:00:00 AM"}, shown.ToArray)
+        Assert.Equal(New String() {"http://www.bing.com/search?q=Singer Band+++Second"}, System.IO.File.ReadAllLines(log))
+        Assert.Equal(New String() {"Singer-Band", "Second", "Radio Two", "12/16/2025 8:00:00 AM"}, shown.ToArray)
         ' Nothing keeps the list on screen as it was.
         Assert.Null(plugin.Items)
         Assert.False(plugin.PreviousMenu())

@@ -158,10 +158,18 @@ Public Class PlaybackTests
 
     <Fact>
     Public Sub TrackPlaysPausesResumesAndStops()
-        Tap(Wav("song", 30))
+        Dim song As AVPLPlaylistEntry = Wav("song", 30)
+        Using db As New DalraLinDB
+            Library.Monitor.UpdateAudioFileInDatabase(song.FilePath, Settings.GetAudioExtensionMapForFile(song.FilePath), db)
+        End Using
+        Tap(song)
         Assert.True(WaitFor(Function() Playing() AndAlso _label.TrackTime >= 1))
         Press(Functions.Pause)
         Assert.True(WaitFor(Function() Status = AudioEngine.MAP_STATUS.PAUSE AndAlso _label.StatusMessage = "Paused"))
+        ' Where it was paused is kept for the next play.
+        Using db As New DalraLinDB
+            Assert.True(db.GetLastPlayPosition(song.FilePath) >= 1)
+        End Using
         Pump(300)
         Dim pausedAt As Integer = _label.TrackTime
         Pump(1500)

@@ -125,7 +125,7 @@ Public Class PodcastTests
     End Function
 
 #Region "The main form"
-    Private ReadOnly _savedSettings As String() = {"General", "SystemIdleTimerResetWhilePlaying", "General", "SaveNPCache", "Library", "PerformFullScanOnStartup", "Library", "MonitorScannedPathsRealtime"}
+    Private ReadOnly _savedSettings As String() = {"General", "SystemIdleTimerResetWhilePlaying", "General", "SaveNPCache", "Library", "PerformFullScanOnStartup", "Library", "MonitorScannedPathsRealtime", "Podcasts", "PodcastSubscriptionInterval"}
 
 
 
@@ -227,6 +227,16 @@ Public Class PodcastTests
             Assert.True(KeepsAwake(dsm))
             form.Close()
             Assert.True(WaitFor(Function() Not KeepsAwake(dsm)))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub AnIntervalOfZeroTurnsTheChecksOff()
+        Settings.ValueString("Podcasts", "PodcastSubscriptionInterval") = "0"
+        Using pcm As New PodcastManager
+            Dim form As DalraLinMain = OpenForm(pcm)
+            Assert.False(CType(Member(pcm, "_lit"), OpenNETCF.WindowsCE.LargeIntervalTimer).Enabled)
+            form.Close()
         End Using
     End Sub
 
