@@ -151,6 +151,29 @@ Public Class LibraryTests
     End Sub
 
     <Fact>
+    Public Sub WatchedFileRetaggedAgainAndAgainIsUpdatedEachTime()
+        Dim folder As String = TempFolder()
+        Dim song As String = WriteTagged(Path.Combine(folder, "retag.mp3"), Mp3Bytes(), "Retag Artist", "Take 0", "Retag Album")
+        ScanOnly(folder)
+        Using db As New DalraLinDB
+            Dim monitor As New Monitor(db)
+            FullScan(monitor)
+            monitor.StartRealtimeMonitor()
+            Try
+                For take As Integer = 1 To 4
+                    Using f As TagLib.File = TagLib.File.Create(song)
+                        f.Tag.Title = "Take " & take
+                        f.Save()
+                    End Using
+                    Assert.True(WaitFor(Function() db.GetAudioFileDBData(song).Title = "Take " & take, 10000), "take " & take)
+                Next
+            Finally
+                monitor.StopAllMonitors()
+            End Try
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub ArtistMenuListsArtistsAndGoingInListsTheirSongs()
         Dim folder As String = TempFolder()
         Dim tag As String = Guid.NewGuid().ToString("N").Substring(0, 6)

@@ -20,6 +20,7 @@ Public Class Monitor
     ''' The longer side of a stored album-art thumbnail, in pixels.
     ''' </summary>
     Private Const ThumbnailSize As Integer = 64
+    Private Shared ReadOnly _fileWrite As New Object
 
     ''' <summary>
     ''' The form's connection: only used on the thread that owns it (UpdateSingleFile). The scan
@@ -74,6 +75,9 @@ Public Class Monitor
             If _scanThread IsNot Nothing Then Return
             _scanCancel = False
             _scanCount = 0
+            ' The extension maps are filled here, once, before the scan and the real-time monitor
+            ' read them on two threads.
+            Dim maps As Integer = Settings.GetAudioExtensionMaps.Count + Settings.GetPlaylistExtensionMaps.Count
             _scanThread = New Thread(AddressOf FullScanThread)
             _scanThread.Name = "LibraryScanThread"
             _scanThread.Priority = ThreadPriority.BelowNormal
@@ -356,11 +360,15 @@ Public Class Monitor
                         ft.Rating = existing.Rating
                     End If
                 End Using
-                If db.GetAudioFileLastModifyDate(filePath, True) <> DateTime.MinValue Then
-                    db.UpdateAudioFileDBData(ft)
-                Else
-                    db.InsertAudioFileDBData(ft)
-                End If
+                ' One file's check and write run as one: the scan and the real-time worker can both
+                ' have it.
+                SyncLock _fileWrite
+                    If db.GetAudioFileLastModifyDate(filePath, True) <> DateTime.MinValue Then
+                        db.UpdateAudioFileDBData(ft)
+                    Else
+                        db.InsertAudioFileDBData(ft)
+                    End If
+                End SyncLock
                 Return tagError
             End Using
         Catch tae As ThreadAbortException
@@ -405,11 +413,13 @@ Public Class Monitor
 
             Dim existing As DalraLinDB.PlaylistFileTable = db.GetPlaylistFileDBData(filePath)
             If existing IsNot Nothing Then ft.IsFavorite = existing.IsFavorite
-            If db.GetPlaylistFileLastModifyDate(filePath, True) <> DateTime.MinValue Then
-                db.UpdatePlaylistFileDBData(ft)
-            Else
-                db.InsertPlaylistFileDBData(ft)
-            End If
+            SyncLock _fileWrite
+                If db.GetPlaylistFileLastModifyDate(filePath, True) <> DateTime.MinValue Then
+                    db.UpdatePlaylistFileDBData(ft)
+                Else
+                    db.InsertPlaylistFileDBData(ft)
+                End If
+            End SyncLock
         Catch tae As ThreadAbortException
             Throw
         Catch ex As Exception

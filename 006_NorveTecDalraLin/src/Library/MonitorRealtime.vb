@@ -516,6 +516,9 @@ Public Class MonitorRealtime
         SyncLock _itemQueue
             For Each item As LibraryMonitorRealtimeItem In _itemQueue
                 If compareItem.Equals(item) Then
+                    ' One write to a known file is queued as Created and as Updated: kept, it is
+                    ' an update.
+                    If compareItem.Action = LibraryMonitorRealtimeItem.ActionType.Created AndAlso item.Action = LibraryMonitorRealtimeItem.ActionType.Updated Then compareItem.Action = item.Action
                     item.Action = LibraryMonitorRealtimeItem.ActionType.None
                 End If
             Next
