@@ -450,6 +450,7 @@ Partial Public Class DalraLinMain
         If all OrElse sender Is _menuItemSettingsResetSettingsFile Then
             File.Copy(Settings.INISettingsOriginalPath, Settings.INISettingsPath, True)
             Settings.ReloadSettingsIni()
+            SetVisibleTabs()
         End If
         If all OrElse sender Is _menuItemSettingsResetSchemaFile Then File.Copy(Settings.INISchemaOriginalPath, Settings.INISchemaPath, True)
         If all OrElse sender Is _menuItemSettingsResetSettingsFile OrElse sender Is _menuItemSettingsResetSchemaFile Then

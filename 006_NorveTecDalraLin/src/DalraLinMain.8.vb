@@ -493,6 +493,16 @@ Partial Public Class DalraLinMain
         MyBase.OnLoad(e)
     End Sub
 
+    Protected Overrides Function ProcessDialogKey(ByVal keyData As Keys) As Boolean
+        ' The arrow keys (the device's d-pad) reach OnKeyDown as the other keys do, rather than
+        ' moving the focus.
+        Select Case keyData
+            Case Keys.Left, Keys.Right, Keys.Up, Keys.Down
+                Return False
+        End Select
+        Return MyBase.ProcessDialogKey(keyData)
+    End Function
+
     Protected Overrides Sub OnKeyDown(ByVal e As System.Windows.Forms.KeyEventArgs)
         ' _keyDownHandled is passed in before it is overwritten with this key's result.
         e.Handled = _em.OnKeyDown(e.KeyCode, _keyDownHandled)

@@ -151,6 +151,8 @@ Public Class PodcastManager
         Try
             ' Copied at thread start so that later calls cannot change this run.
             Dim ignoreUpdateDate As Boolean = _ignoreUpdateDate
+            ' Each run works from Podcasts.ini as it is now, so a reset of the file holds.
+            _ini = New Ini.File(Settings.INIPodcastsPath)
             ' The device is kept awake for the whole run. The matching stop is in the Finally
             ' block.
             _dsm.StartPreventDeviceSleep("DalraLin_PodcastManager_")

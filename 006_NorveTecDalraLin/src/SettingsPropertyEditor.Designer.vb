@@ -84,6 +84,7 @@ Partial Class SettingsPropertyEditor
         ' 
         ' ComboBoxRadio
         ' 
+        Me.ComboBoxRadio.DropDownStyle = System.Windows.Forms.ComboBoxStyle.DropDownList
         Me.ComboBoxRadio.Font = New System.Drawing.Font("Tahoma", 12.0F, System.Drawing.FontStyle.Regular)
         Me.ComboBoxRadio.Location = New System.Drawing.Point(3, 4)
         Me.ComboBoxRadio.Name = "ComboBoxRadio"

@@ -65,12 +65,14 @@ Public Class EventTests
         _form.GetType.GetField("_lastStatus", Flags).SetValue(_form, status)
     End Sub
 
-    ''' <summary>A key pressed and let go, as the messages its focused control gets.</summary>
+    ''' <summary>A key pressed and let go, as the message loop hands its focused control the
+    ''' messages: each is preprocessed (dialog keys) first, and what that leaves is sent on.</summary>
     Private Sub PressKey(ByVal key As Keys)
         Dim target As Control = If(_form.ActiveControl, CType(_form, Control))
         Dim wndProc As MethodInfo = GetType(Control).GetMethod("WndProc", Flags)
         For Each msg As Integer In {&H100, &H101}
-            wndProc.Invoke(target, New Object() {Message.Create(target.Handle, msg, New IntPtr(CInt(key)), IntPtr.Zero)})
+            Dim m As Message = Message.Create(target.Handle, msg, New IntPtr(CInt(key)), IntPtr.Zero)
+            If target.PreProcessControlMessage(m) <> PreProcessControlState.MessageProcessed Then wndProc.Invoke(target, New Object() {m})
         Next
     End Sub
 

@@ -231,6 +231,19 @@ Public Class PodcastTests
     End Sub
 
     <Fact>
+    Public Sub ResetSubscriptionsStayResetAfterTheNextUpdate()
+        WriteRss("rss", 1)
+        Subscribe("rss/feed.rss")
+        Using pcm As New PodcastManager
+            Dim form As DalraLinMain = OpenForm(pcm)
+            CType(Member(form, "_menuItemSettingsResetPodcastsFile"), MenuItem).PerformClick()
+            UpdateNow(pcm)
+            form.Close()
+        End Using
+        Assert.Equal(System.IO.File.ReadAllText(Settings.INIPodcastsOriginalPath), System.IO.File.ReadAllText(Settings.INIPodcastsPath))
+    End Sub
+
+    <Fact>
     Public Sub AnIntervalOfZeroTurnsTheChecksOff()
         Settings.ValueString("Podcasts", "PodcastSubscriptionInterval") = "0"
         Using pcm As New PodcastManager

@@ -132,10 +132,14 @@ Public Class SettingsTests
     Public Sub ResetSettingsFileBringsBackTheOriginal()
         SettingsTab()
         Settings.ValueString("Playback", "SeekPreviewWindow") = "1234"
+        ' The Radio tab turned off, as the settings editor does it.
+        Settings.ValueString("Display", "TabRadioVisible") = "0"
+        _form.GetType.GetMethod("SetVisibleTabs", Flags).Invoke(_form, Nothing)
         Settings.SaveSettings()
         Click(_form, "_menuItemSettingsResetSettingsFile")
         Assert.Equal(System.IO.File.ReadAllText(Settings.INISettingsOriginalPath), System.IO.File.ReadAllText(Settings.INISettingsPath))
         Assert.Equal(500, Settings.SeekPreviewWindow)
+        Assert.True(_form.IsRadioTabVisible)
     End Sub
 
 End Class
