@@ -155,8 +155,6 @@ Public Class AudioEngine
             ' inFileName, 4 open inStreamURL, 9 position, 10 file data, 11 to 13 skip and
             ' seek, 14 unload, 15 volume 0 to 255, 16 prebuffer percent, 17 buffer length.
             PostMsg(WM_STARTENGINE, 0, 0)
-            ' A restarted engine gets the volume, or the mute, the old one had.
-            SetMute(_mute)
             AddHandler _process.Exited, AddressOf Process_Exited
             _process.EnableRaisingEvents = True
             ' Handlers act on engine notifications again after a restart.

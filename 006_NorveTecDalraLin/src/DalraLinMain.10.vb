@@ -16,15 +16,21 @@ Partial Public Class DalraLinMain
     Private Delegate Sub WriteErrorOnMainThreadDelegate(ByVal err As String)
 
     ''' <summary>
-    ''' A file's album-art thumbnail, handed from the loader to the list on the UI thread.
+    ''' A file's album-art thumbnail, handed from the loader to the list on the UI thread; or a
+    ''' library menu entry waiting for the loader to find its thumbnail.
     ''' </summary>
     Private Class ThumbnailData
         Public filepath As String
         Public bmp As Bitmap
+        Public entry As Library.LibraryEntry
 
         Public Sub New(ByVal filepath As String, ByVal bmp As Bitmap)
             Me.filepath = filepath
             Me.bmp = bmp
+        End Sub
+
+        Public Sub New(ByVal entry As Library.LibraryEntry)
+            Me.entry = entry
         End Sub
     End Class
 
@@ -56,7 +62,7 @@ Partial Public Class DalraLinMain
         _currentIndex = -1
         _playingIndex = -1
         _noItemLoaded = True
-        _dpiFactor = Me.CurrentAutoScaleDimensions.Width / 96.0F
+        _dpiFactor = Me.AutoScaleDimensions.Height / 192.0F
         _slidingStripHeight = SlidingButtonStripMain.Height
 
         _streamStopWatch = New Stopwatch
@@ -108,6 +114,16 @@ Partial Public Class DalraLinMain
         AddHandler Me.Activated, AddressOf Me_Activate
 
         PlaybackLabelTop.OverlayText = GetLanguageString("NoItemLoaded")
+        ' Keys reach the form before the focused child control, which would otherwise take them.
+        KeyPreview = True
+        ContextMenuItemNowPlayingEditItem.Text = GetLanguageString("ContextMenuEditItem")
+        ContextMenuItemNowPlayingRemoveItem.Text = GetLanguageString("ContextMenuRemoveItem")
+        ContextMenuItemNowPlayingRefreshStreamURLs.Text = GetLanguageString("ContextMenuRefreshStreamURLs")
+        ContextMenuItemNowPlayingMoveUp.Text = GetLanguageString("ContextMenuMoveUp")
+        ContextMenuItemNowPlayingMoveDown.Text = GetLanguageString("ContextMenuMoveDown")
+        ContextMenuItemEditorRemoveItem.Text = GetLanguageString("ContextMenuRemoveItem")
+        ContextMenuItemEditorMoveUp.Text = GetLanguageString("ContextMenuMoveUp")
+        ContextMenuItemEditorMoveDown.Text = GetLanguageString("ContextMenuMoveDown")
         CreateMenuItems()
         _isFinishedLoading = True
         Dim firstTab As Integer = GetMusicTabIndex()

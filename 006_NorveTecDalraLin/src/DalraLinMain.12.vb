@@ -14,13 +14,6 @@ Partial Public Class DalraLinMain
     Private Delegate Sub LibraryMonitorUpdateManagedPlaylistsDelegate(ByVal oldFileName As String, ByVal newFileName As String)
     Private Delegate Sub SetLibraryEntryThumbnailDelegate(ByVal le As LibraryEntry, ByVal bmp As Bitmap)
 
-    ''' <summary>
-    ''' Entries of the list shown that wait for the loader thread (_nowPlayingUpdateThread):
-    ''' playlist entries (tags and thumbnail by their file) and library menu entries (thumbnail by
-    ''' their ThumbnailQuery). A new list replaces what is still waiting.
-    ''' </summary>
-    Private _thumbnailQueue As New List(Of Object)
-
 #Region "Scan and monitor"
     ''' <summary>
     ''' One-shot: the full scan on start-up, then the real-time monitor if the settings want it.
@@ -189,30 +182,31 @@ Partial Public Class DalraLinMain
 
 #Region "Thumbnails and tags of the list shown"
     ''' <summary>
-    ''' A list was put on screen: its entries without thumbnail (or, in the now-playing lists,
-    ''' without album and genre) are handed to the loader thread.
+    ''' A list was put on screen: what of it waits for the loader thread (_nowPlayingUpdateThread)
+    ''' replaces what still waited. _nowPlayingEntries takes the files of its entries without
+    ''' thumbnail (or, in the now-playing lists, without album and genre), _thumbnailEntries its
+    ''' library menu entries without thumbnail, found by their ThumbnailQuery.
     ''' </summary>
     Private Sub PrettyListMiddle_NewItemsAssignedEnd(ByVal sender As Object) Handles PrettyListMiddle.NewItemsAssignedEnd
         AVPLPlaylistEntry.AlbumArtListDisplayMode = Settings.AlbumArtListDisplayMode
         Dim showArt As Boolean = AVPLPlaylistEntry.AlbumArtListDisplayMode <> AVPLPlaylistEntry.AlbumArtListDisplayModeEnum.NoAlbumArt
-        Dim work As New List(Of Object)
-        If PrettyListMiddle.Items IsNot Nothing Then
-            For Each item As iPrettyListItem In PrettyListMiddle.Items
-                Dim le As LibraryEntry = TryCast(item, LibraryEntry)
-                Dim ple As AVPLPlaylistEntry = TryCast(item, AVPLPlaylistEntry)
-                If le IsNot Nothing AndAlso le.AVPLRef IsNot Nothing Then ple = le.AVPLRef
-                If ple IsNot Nothing Then
-                    If ple.IsFile AndAlso ((showArt AndAlso ple.HasDBThumbnail AndAlso ple.Thumbnail Is Nothing) OrElse _
-                                           (le Is Nothing AndAlso ple.Album.Length = 0 AndAlso ple.Genre.Length = 0)) Then work.Add(ple)
-                ElseIf le IsNot Nothing AndAlso showArt AndAlso le.Thumbnail Is Nothing AndAlso le.ThumbnailQuery IsNot Nothing Then
-                    work.Add(le)
-                End If
-            Next
-        End If
-        SyncLock _thumbnailQueue
-            _thumbnailQueue.Clear()
-            _thumbnailQueue.AddRange(work)
-            If _thumbnailQueue.Count > 0 AndAlso _nowPlayingUpdateThread Is Nothing Then
+        SyncLock _nowPlayingEntries
+            _nowPlayingEntries.Clear()
+            _thumbnailEntries.Clear()
+            If PrettyListMiddle.Items IsNot Nothing Then
+                For Each item As iPrettyListItem In PrettyListMiddle.Items
+                    Dim le As LibraryEntry = TryCast(item, LibraryEntry)
+                    Dim ple As AVPLPlaylistEntry = TryCast(item, AVPLPlaylistEntry)
+                    If le IsNot Nothing AndAlso le.AVPLRef IsNot Nothing Then ple = le.AVPLRef
+                    If ple IsNot Nothing Then
+                        If ple.IsFile AndAlso ((showArt AndAlso ple.HasDBThumbnail AndAlso ple.Thumbnail Is Nothing) OrElse _
+                                               (le Is Nothing AndAlso ple.Album.Length = 0 AndAlso ple.Genre.Length = 0)) Then _nowPlayingEntries.Add(ple.FilePath)
+                    ElseIf le IsNot Nothing AndAlso showArt AndAlso le.Thumbnail Is Nothing AndAlso le.ThumbnailQuery IsNot Nothing Then
+                        _thumbnailEntries.Add(New ThumbnailData(le))
+                    End If
+                Next
+            End If
+            If (_nowPlayingEntries.Count > 0 OrElse _thumbnailEntries.Count > 0) AndAlso _nowPlayingUpdateThread Is Nothing Then
                 _nowPlayingUpdateThread = New Thread(AddressOf ThumbnailLoaderThread)
                 _nowPlayingUpdateThread.Name = "ThumbnailLoaderThread"
                 _nowPlayingUpdateThread.Priority = ThreadPriority.BelowNormal
@@ -226,25 +220,32 @@ Partial Public Class DalraLinMain
     End Sub
 
     ''' <summary>
-    ''' Works through the queue with a connection of its own and ends when it is empty.
+    ''' Works through the files, then the menu entries, with a connection of its own and ends when
+    ''' nothing waits.
     ''' </summary>
     Private Sub ThumbnailLoaderThread()
         Try
             Using tdb As New DalraLinDB
                 Do
-                    Dim item As Object
-                    SyncLock _thumbnailQueue
-                        If _thumbnailQueue.Count = 0 OrElse _isExiting Then
+                    Dim filePath As String = Nothing
+                    Dim td As ThumbnailData = Nothing
+                    SyncLock _nowPlayingEntries
+                        If _isExiting OrElse (_nowPlayingEntries.Count = 0 AndAlso _thumbnailEntries.Count = 0) Then
                             _nowPlayingUpdateThread = Nothing
                             Exit Do
                         End If
-                        item = _thumbnailQueue(0)
-                        _thumbnailQueue.RemoveAt(0)
+                        If _nowPlayingEntries.Count > 0 Then
+                            filePath = _nowPlayingEntries(0)
+                            _nowPlayingEntries.RemoveAt(0)
+                        Else
+                            td = _thumbnailEntries(0)
+                            _thumbnailEntries.RemoveAt(0)
+                        End If
                     End SyncLock
-                    If TypeOf item Is AVPLPlaylistEntry Then
-                        LoadPlaylistEntryData(CType(item, AVPLPlaylistEntry), tdb)
+                    If filePath IsNot Nothing Then
+                        LoadPlaylistEntryData(filePath, tdb)
                     Else
-                        LoadLibraryEntryThumbnail(CType(item, LibraryEntry), tdb)
+                        LoadLibraryEntryThumbnail(td.entry, tdb)
                     End If
                 Loop
             End Using
@@ -253,7 +254,7 @@ Partial Public Class DalraLinMain
         Catch ex As Exception
             ErrorLog.WriteToErrorLog("ThumbnailLoaderThread :: " & ex.ToString)
         Finally
-            SyncLock _thumbnailQueue
+            SyncLock _nowPlayingEntries
                 If _nowPlayingUpdateThread Is Thread.CurrentThread Then _nowPlayingUpdateThread = Nothing
             End SyncLock
             SyncLock Main.MainThreadPool
@@ -263,16 +264,14 @@ Partial Public Class DalraLinMain
     End Sub
 
     ''' <summary>
-    ''' Album, album artist and genre from the database, then the thumbnail if it has one. An
-    ''' entry whose file has no art in the database is not asked again.
+    ''' Album, album artist and genre from the database for the entries of the file, then its
+    ''' thumbnail if it has one.
     ''' </summary>
-    Private Sub LoadPlaylistEntryData(ByVal ple As AVPLPlaylistEntry, ByVal tdb As DalraLinDB)
-        Dim path As String = ple.FilePath
+    Private Sub LoadPlaylistEntryData(ByVal path As String, ByVal tdb As DalraLinDB)
         Using ft As DalraLinDB.AudioFileTable = tdb.GetAudioFileDBData(path)
-            If ft Is Nothing OrElse Not ft.HasAlbumArt Then ple.HasDBThumbnail = False
             If ft Is Nothing Then Return
-            If ple.Album.Length = 0 AndAlso ple.Genre.Length = 0 Then UpdateMiscDataItem(path, ft.Album, ft.AlbumArtist, ft.Genre)
-            If ft.HasAlbumArt AndAlso ple.Thumbnail Is Nothing AndAlso AVPLPlaylistEntry.AlbumArtListDisplayMode <> AVPLPlaylistEntry.AlbumArtListDisplayModeEnum.NoAlbumArt Then
+            UpdateMiscDataItem(path, ft.Album, ft.AlbumArtist, ft.Genre)
+            If ft.HasAlbumArt AndAlso AVPLPlaylistEntry.AlbumArtListDisplayMode <> AVPLPlaylistEntry.AlbumArtListDisplayModeEnum.NoAlbumArt Then
                 Dim bmp As Bitmap = CachedThumbnail(path, tdb)
                 If bmp IsNot Nothing AndAlso Not _isExiting Then UpdateThumbnailItem(New ThumbnailData(path, New Bitmap(bmp)))
             End If

@@ -6,17 +6,6 @@ Imports NorveTec.DalraLin.Playlists
 ''' </summary>
 Partial Public Class DalraLinMain
 
-    Private Sub DalraLinMain_LoadContextMenuTexts(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
-        ContextMenuItemNowPlayingEditItem.Text = GetLanguageString("ContextMenuEditItem")
-        ContextMenuItemNowPlayingRemoveItem.Text = GetLanguageString("ContextMenuRemoveItem")
-        ContextMenuItemNowPlayingRefreshStreamURLs.Text = GetLanguageString("ContextMenuRefreshStreamURLs")
-        ContextMenuItemNowPlayingMoveUp.Text = GetLanguageString("ContextMenuMoveUp")
-        ContextMenuItemNowPlayingMoveDown.Text = GetLanguageString("ContextMenuMoveDown")
-        ContextMenuItemEditorRemoveItem.Text = GetLanguageString("ContextMenuRemoveItem")
-        ContextMenuItemEditorMoveUp.Text = GetLanguageString("ContextMenuMoveUp")
-        ContextMenuItemEditorMoveDown.Text = GetLanguageString("ContextMenuMoveDown")
-    End Sub
-
     Private Sub ContextMenuNowPlayingItem_Popup(ByVal sender As Object, ByVal e As System.EventArgs) Handles ContextMenuNowPlayingItem.Popup
         ' Only a stream with a playlist URL has URLs to refresh.
         ContextMenuItemNowPlayingRefreshStreamURLs.Enabled = _contextMenuAVPLE IsNot Nothing AndAlso _contextMenuAVPLE.IsStream AndAlso _contextMenuAVPLE.StreamPlaylistUrl IsNot Nothing

@@ -756,7 +756,10 @@ Partial Public Class DalraLinMain
         ' Computed before the count checks. It decides whether an automatic advance at the list
         ' end stops when repeat is off.
         If _menuItemControlShuffle.Checked Then
-            repeatReachedEndOfList = avpl.IsItemLastInShuffleList(AVPLPlaylistEntry.CurrentPlayingItem?.GetHashCode())
+            ' With nothing playing, no item is the last.
+            If AVPLPlaylistEntry.CurrentPlayingItem IsNot Nothing Then
+                repeatReachedEndOfList = avpl.IsItemLastInShuffleList(AVPLPlaylistEntry.CurrentPlayingItem.GetHashCode())
+            End If
         Else
             repeatReachedEndOfList = (avpl.Entries.LastOrDefault Is AVPLPlaylistEntry.CurrentPlayingItem)
         End If

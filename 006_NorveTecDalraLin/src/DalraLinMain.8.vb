@@ -487,12 +487,6 @@ Partial Public Class DalraLinMain
 #End Region
 
 #Region "KeyDown & KeyPress & KeyUp"
-    Protected Overrides Sub OnLoad(ByVal e As System.EventArgs)
-        ' Keys reach the form before the focused child control, which would otherwise take them.
-        KeyPreview = True
-        MyBase.OnLoad(e)
-    End Sub
-
     Protected Overrides Function ProcessDialogKey(ByVal keyData As Keys) As Boolean
         ' The arrow keys (the device's d-pad) reach OnKeyDown as the other keys do, rather than
         ' moving the focus.

@@ -3,7 +3,6 @@ Imports System.Threading
 Partial Public Class DalraLinMain
     Inherits System.Windows.Forms.Form
 
-
     Public Enum CacheSaveItems As Integer
         Music = 0
         Podcast = 1

@@ -9,7 +9,7 @@
 '     4 open the stream at inStreamURL, 9 report the position, 10 report the file's data again,
 '     11/12 skip ahead/back lParam seconds, 13 seek to lParam seconds, 14 unload, 15 volume
 '     (lParam 0-255; there is no sound to set), 16 prebuffer percent, 17 buffer length (ms)
-' A file's length and bit rate come from its header (MediaInfo.vb). While it plays, the position is
+' A file's length and bit rate come from its headers (MediaInfo.vb). While it plays, the position is
 ' counted on the clock and TrackTime written each second; at its end the track stops: TrackTime =
 ' its length, MADState stop, then _SEQNextTrack bumped. A stream plays once "prebuffer percent" of
 ' "buffer length" has come in over HTTP, asked with "Icy-MetaData: 1": icy-name is StreamStation,

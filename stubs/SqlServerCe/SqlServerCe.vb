@@ -52,9 +52,6 @@ Namespace System.Data.SqlServerCe
     Public Class SqlCeParameter
         Friend ReadOnly Inner As New SqliteParameter()
 
-        Public Sub New()
-        End Sub
-
         Public Sub New(ByVal name As String, ByVal type As SqlDbType)
             ParameterName = name
             Inner.DbType = ToDbType(type)

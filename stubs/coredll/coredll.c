@@ -1,10 +1,10 @@
 /*
  * Stand-in for coredll.dll, the Windows CE system library, built as libcoredll.so for Mono.
  * Only the calls a job of the program reaches: FindWindow (AudioEngine) and the power,
- * idle-timer and message-queue calls of DeviceSleepManager. The Declare lines stay as written:
- * Mono, asked for "coredll.dll", loads libcoredll.so from the folder of the calling assembly (no
- * dllmap needed). Their Strings are Ansi: UTF-8 char*. The names that CreateMsgQueue and
- * SetPowerRequirement take are not read.
+ * idle-timer and message-queue calls of DeviceSleepManager. Mono, asked for "coredll.dll", loads
+ * libcoredll.so from the folder of the calling assembly (no dllmap needed). The Declare lines'
+ * Strings are Ansi: UTF-8 char*. CreateMsgQueue's and SetPowerRequirement's names come ByVal, as
+ * Mono can't marshal a VB ByRef String there; the names are not read.
  *
  * Build (the program's project runs this into the exe's folder):
  *   gcc -shared -fPIC -O2 -Wall -o <exe folder>/libcoredll.so coredll.c -lpthread
@@ -148,7 +148,7 @@ static int wait_queue(msgqueue *q, int32_t timeout)
     return !closed;
 }
 
-void *CreateMsgQueue(char **name, MSGQUEUEOPTIONS *options)
+void *CreateMsgQueue(const char *name, MSGQUEUEOPTIONS *options)
 {
     (void)name; /* each queue the program makes has its own name; none is opened twice */
     if (!options) return NULL;
@@ -254,7 +254,7 @@ int32_t StopPowerNotifications(void *h)
     return found;
 }
 
-void *SetPowerRequirement(char **pvDevice, int32_t deviceState, uint32_t deviceFlags,
+void *SetPowerRequirement(const char *pvDevice, int32_t deviceState, uint32_t deviceFlags,
                           void *pvSystemState, uint64_t reserved)
 {
     (void)pvDevice;

@@ -8,8 +8,6 @@ Imports NorveTec.DalraLin
 ''' </summary>
 Public Class MainWindowTests
 
-
-
     ''' <summary>Every text of a menu and its submenus.</summary>
     Private Shared Iterator Function Texts(ByVal items As Menu.MenuItemCollection) As IEnumerable(Of String)
         For Each mi As MenuItem In items

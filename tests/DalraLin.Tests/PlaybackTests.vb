@@ -62,7 +62,6 @@ Public Class PlaybackTests
         End Get
     End Property
 
-
     Private Shared Sub Pump(ByVal ms As Integer)
         WaitFor(Function() False, ms)
     End Sub

@@ -38,7 +38,6 @@ Public Class PlaylistsEditorTests
         Return f
     End Function
 
-
     Private Sub Click(ByVal o As Object, ByVal menuItem As String)
         CType(Member(o, menuItem), MenuItem).PerformClick()
     End Sub
@@ -63,7 +62,6 @@ Public Class PlaylistsEditorTests
     Private Shared Function Titles(ByVal avpl As AVPLPlaylist) As String()
         Return avpl.Entries.Select(Function(e) e.Text).ToArray
     End Function
-
 
     Private Shared Sub WaitForCacheSave(ByVal f As DalraLinMain)
         Dim sw As Stopwatch = Stopwatch.StartNew

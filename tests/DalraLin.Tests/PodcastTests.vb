@@ -127,8 +127,6 @@ Public Class PodcastTests
 #Region "The main form"
     Private ReadOnly _savedSettings As String() = {"General", "SystemIdleTimerResetWhilePlaying", "General", "SaveNPCache", "Library", "PerformFullScanOnStartup", "Library", "MonitorScannedPathsRealtime", "Podcasts", "PodcastSubscriptionInterval"}
 
-
-
     ''' <summary>Whether a DeviceSleepManager holds the power requirement and runs its
     ''' power-notification loop.</summary>
     Private Shared Function KeepsAwake(ByVal dsm As DeviceSleepManager) As Boolean

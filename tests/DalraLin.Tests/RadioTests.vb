@@ -137,8 +137,6 @@ Public Class RadioTests
 
 #Region "The station played by the main form"
 
-
-
     ''' <summary>Starts the engine stand-in and the main form as Main does, then plays the station
     ''' the plug-in lists under Rock as a tap on it in the Radio list does.</summary>
     Private Function PlayRockStation() As PlaybackLabel
