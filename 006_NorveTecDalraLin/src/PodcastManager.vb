@@ -14,7 +14,7 @@ Public Class PodcastManager
     Dim _dsm As DeviceSleepManager = New DeviceSleepManager
     Dim _downloadThread As Thread = Nothing
     Dim _raiseEvents As Boolean = True
-    Dim _ini As Ini.File = New Ini.File(Settings.INIPodcastsPath)
+    Dim _ini As Ini.File = Nothing
     Dim _interval As Integer = 1
     Dim _cancel As Boolean = False
     Dim _ignoreUpdateDate As Boolean = False
