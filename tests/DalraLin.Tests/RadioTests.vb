@@ -40,7 +40,9 @@ Public Class RadioTests
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
-        If _form IsNot Nothing Then _form.Dispose()
+        ' Closed as the program closes it, which stops its timers: a form only disposed keeps them
+        ' running, and one playing a stream zeroes the shared track slider.
+        If _form IsNot Nothing Then _form.Close()
         If _engine IsNot Nothing Then _engine.EndAudioEngine()
         _server.Kill()
         _server.WaitForExit()
