@@ -126,14 +126,16 @@ Public Class LibraryTests
 
     <Fact>
     Public Sub FileCreatedInWatchedFolderReachesDatabase()
-        Dim folder As String = TempFolder(), outside As String = TempFolder()
+        ' Picked in the Settings folder tree, the folder is stored the device's way, with backslashes;
+        ' its files are stored as that folder, then "/" and the rest.
+        Dim folder As String = TempFolder().Replace("/"c, "\"c), outside As String = TempFolder()
         ScanOnly(folder)
         Using db As New DalraLinDB
             Dim monitor As New Monitor(db)
             monitor.StartRealtimeMonitor()
             Try
                 Dim written As String = WriteTagged(Path.Combine(outside, "new.mp3"), Mp3Bytes(), "Watched Artist", "Arrived", "Watched Album")
-                Dim arrived As String = Path.Combine(folder, "new.mp3")
+                Dim arrived As String = folder & "/new.mp3"
                 System.IO.File.Move(written, arrived)
                 Dim ft As DalraLinDB.AudioFileTable = Nothing
                 Dim sw As Stopwatch = Stopwatch.StartNew()
