@@ -745,8 +745,6 @@ Public Class AudioEngine
 
         'reload last file, restart stream
         ReOpen()
-        ' What was playing plays on.
-        If _lastButton = MAP_STATUS.PLAY Then Play()
     End Sub
     Private Sub _rsSEQMADControlError_Changed(ByVal sender As Object, ByVal args As ChangeEventArgs) Handles _rsSEQMADControlError.Changed
         If Not _process Is Nothing Then

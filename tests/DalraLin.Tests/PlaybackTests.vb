@@ -143,16 +143,21 @@ Public Class PlaybackTests
     End Sub
 
     <Fact>
-    Public Sub KilledEngineIsStartedAgainAndTheTrackPlaysOn()
+    Public Sub KilledEngineIsStartedAgainWithTheTrackReopenedAndStopped()
         Dim song As AVPLPlaylistEntry = Wav("song", 30)
         Tap(song)
-        Assert.True(WaitFor(Function() Playing() AndAlso _label.TrackTime >= 3))
+        Assert.True(WaitFor(Function() Playing() AndAlso _label.TrackTime >= 1))
         Dim engine As Process = CType(Member(_engine, "_process"), Process)
         engine.Kill()
-        ' A new engine opens the track again and plays it from its start.
+        ' A new engine is told to open the track again, and nothing more: the player stops on it.
         Assert.True(WaitFor(Function() Member(_engine, "_process") IsNot Nothing AndAlso Member(_engine, "_process") IsNot engine AndAlso
-                                Playing() AndAlso _label.TrackTime >= 1 AndAlso _label.TrackTime < 3))
+                                EngineMessages.Contains("WM_CONTROL 3 0") AndAlso Not EngineMessages.Contains("WM_CONTROL 0 0")))
+        Assert.True(WaitFor(Function() Status = AudioEngine.MAP_STATUS.STOP AndAlso _label.StatusMessage = "Stopped"))
+        Pump(1000)
+        Assert.Equal(New String() {"WM_CONTROL 3 0"}, EngineMessages.Where(Function(m) m.StartsWith("WM_CONTROL ") AndAlso Not m.StartsWith("WM_CONTROL 15 ")).ToArray)
         Assert.Same(song, AVPLPlaylistEntry.CurrentPlayingItem)
+        Press(Functions.Play)
+        Assert.True(WaitFor(Function() Playing() AndAlso _label.TrackLength = 30 AndAlso _label.TrackTime >= 1))
     End Sub
 
     <Fact>
