@@ -1,6 +1,8 @@
 ' Stand-in for System.Data.SqlServerCe, the device's SQL Server Compact provider, which can't be
 ' had here. Only the members the program calls; the work is handed on to Mono.Data.Sqlite (Mono's
-' GAC). SQL passes through as written, but for SELECT TOP(n), which SQLite spells LIMIT n.
+' GAC). SQL passes through as written, but for SELECT TOP(n), which SQLite spells LIMIT n. A reader
+' holds its rows, read when it is made: an open SQLite read would refuse its caller's writes once
+' another connection commits, where the device lets the caller write while it reads.
 Imports System.Data.Common
 Imports System.Text.RegularExpressions
 
@@ -190,53 +192,65 @@ Namespace System.Data.SqlServerCe
     Public Class SqlCeDataReader
         Implements IDisposable
 
-        Private ReadOnly _inner As SqliteDataReader
+        Private ReadOnly _names As New List(Of String)
+        Private ReadOnly _rows As New List(Of Object())
+        Private _row As Integer = -1
 
         Friend Sub New(ByVal inner As SqliteDataReader)
-            _inner = inner
+            Using inner
+                For i As Integer = 0 To inner.FieldCount - 1
+                    _names.Add(inner.GetName(i))
+                Next
+                While inner.Read()
+                    Dim values(inner.FieldCount - 1) As Object
+                    inner.GetValues(values)
+                    _rows.Add(values)
+                End While
+            End Using
         End Sub
 
         Public Function Read() As Boolean
-            Return _inner.Read()
+            _row += 1
+            Return _row < _rows.Count
         End Function
 
         Public ReadOnly Property FieldCount() As Integer
             Get
-                Return _inner.FieldCount
+                Return _names.Count
             End Get
         End Property
 
         Public Function IsDBNull(ByVal i As Integer) As Boolean
-            Return _inner.IsDBNull(i)
+            Return GetValue(i) Is DBNull.Value
         End Function
 
         Public Function GetName(ByVal i As Integer) As String
-            Return _inner.GetName(i)
+            Return _names(i)
         End Function
 
         Public Function GetString(ByVal i As Integer) As String
-            Return Convert.ToString(_inner.GetValue(i))
+            Return Convert.ToString(GetValue(i))
         End Function
 
         Public Function GetInt32(ByVal i As Integer) As Integer
-            Return Convert.ToInt32(_inner.GetValue(i))
+            Return Convert.ToInt32(GetValue(i))
         End Function
 
         Public Function GetByte(ByVal i As Integer) As Byte
-            Return Convert.ToByte(_inner.GetValue(i))
+            Return Convert.ToByte(GetValue(i))
         End Function
 
         Public Function GetBoolean(ByVal i As Integer) As Boolean
-            Return Convert.ToBoolean(_inner.GetValue(i))
+            Return Convert.ToBoolean(GetValue(i))
         End Function
 
         Public Function GetDateTime(ByVal i As Integer) As DateTime
-            Return _inner.GetDateTime(i)
+            Return Convert.ToDateTime(GetValue(i))
         End Function
 
         ''' <summary>With a Nothing buffer, returns the field's whole length.</summary>
         Public Function GetBytes(ByVal i As Integer, ByVal fieldOffset As Long, ByVal buffer As Byte(), ByVal bufferOffset As Integer, ByVal length As Integer) As Long
-            Dim data As Byte() = DirectCast(_inner.GetValue(i), Byte())
+            Dim data As Byte() = DirectCast(GetValue(i), Byte())
             If buffer Is Nothing Then Return data.Length
             Dim n As Integer = CInt(Math.Max(0, Math.Min(length, data.Length - fieldOffset)))
             Array.Copy(data, CInt(fieldOffset), buffer, bufferOffset, n)
@@ -244,11 +258,11 @@ Namespace System.Data.SqlServerCe
         End Function
 
         Public Function GetValue(ByVal i As Integer) As Object
-            Return _inner.GetValue(i)
+            Return _rows(_row)(i)
         End Function
 
         Public Sub Dispose() Implements IDisposable.Dispose
-            _inner.Dispose()
+            _rows.Clear()
         End Sub
     End Class
 End Namespace
