@@ -123,6 +123,7 @@ Partial Public Class Plugin
                     ' A cancelled dialog stays on the current menu, and Items returns Nothing.
                     _noMenuProgression = True
                 End If
+                input.Dispose()
             ElseIf key = "link" Then
                 ' Mono's shell execute hands no address to a browser, so xdg-open is run with it.
                 Process.Start("xdg-open", "http://www.shoutcast.com")
