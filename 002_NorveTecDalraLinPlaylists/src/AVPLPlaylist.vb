@@ -293,11 +293,11 @@ Public Class AVPLPlaylist
 						Dim equalsLocation As Integer = p.IndexOf("=")
 
 						If equalsLocation > 0 AndAlso equalsLocation < p.Length - 1 Then
-							Dim pname As String = p.Substring(0, equalsLocation - 1).Trim
+							Dim pname As String = p.Substring(0, equalsLocation).Trim
 							Dim pval As String = p.Substring(equalsLocation + 1).Trim
 							_lastFileQueryWhereParameters(pname) = pval
 						ElseIf equalsLocation = p.Length - 1 Then
-							Dim pname As String = p.Substring(0, equalsLocation - 1).Trim
+							Dim pname As String = p.Substring(0, equalsLocation).Trim
 							_lastFileQueryWhereParameters(pname) = ""
 						End If
 					Else
