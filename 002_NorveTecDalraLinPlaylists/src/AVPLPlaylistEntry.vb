@@ -437,8 +437,12 @@ Public Class AVPLPlaylistEntry
       Try
         Dim request As System.Net.HttpWebRequest = System.Net.HttpWebRequest.Create(_StreamPlaylistUrl)
         Dim response As System.Net.HttpWebResponse = request.GetResponse
-        Dim playlist As StandardPlaylist = Playlists.PlaylistReader.ParsePLSFile(response.GetResponseStream)
-        response.Close()
+        Dim playlist As StandardPlaylist = Nothing
+        Try
+          playlist = Playlists.PlaylistReader.ParsePLSFile(response.GetResponseStream)
+        Finally
+          response.Close()
+        End Try
         ' A playlist with no entries or with load errors leaves the current URLs in place.
         If playlist.Entries.Count > 0 AndAlso Not playlist.ErrorsOnLoad Then
           _StreamURLs = New List(Of Uri)
@@ -605,30 +609,39 @@ Public Class AVPLPlaylistEntry
   ''' </summary>
   Public Shared Sub SetColors(ByVal lc As PrettyList.ListColors)
     If sbrBg Is Nothing OrElse slc.BackgroundColor <> lc.BackgroundColor Then
+      If sbrBg IsNot Nothing Then sbrBg.Dispose()
       sbrBg = New SolidBrush(lc.BackgroundColor)
     End If
     If sbrBgA Is Nothing OrElse slc.BackgroundColorAlternate <> lc.BackgroundColorAlternate Then
+      If sbrBgA IsNot Nothing Then sbrBgA.Dispose()
       sbrBgA = New SolidBrush(lc.BackgroundColorAlternate)
     End If
     If sbrBgS Is Nothing OrElse slc.BackgroundColorSelected <> lc.BackgroundColorSelected Then
+      If sbrBgS IsNot Nothing Then sbrBgS.Dispose()
       sbrBgS = New SolidBrush(lc.BackgroundColorSelected)
     End If
     If sbrBgS Is Nothing OrElse slc.BackgroundColorSelected <> lc.BackgroundColorSelected Then
+      If sbrBgS IsNot Nothing Then sbrBgS.Dispose()
       sbrBgS = New SolidBrush(lc.BackgroundColorSelected)
     End If
     If sbrFg Is Nothing OrElse slc.TextColor1 <> lc.TextColor1 Then
+      If sbrFg IsNot Nothing Then sbrFg.Dispose()
       sbrFg = New SolidBrush(lc.TextColor1)
     End If
     If sbrFg2 Is Nothing OrElse slc.TextColor2 <> lc.TextColor2 Then
+      If sbrFg2 IsNot Nothing Then sbrFg2.Dispose()
       sbrFg2 = New SolidBrush(lc.TextColor2)
     End If
     If sbrHL Is Nothing OrElse slc.TextColor3 <> lc.TextColor3 Then
+      If sbrHL IsNot Nothing Then sbrHL.Dispose()
       sbrHL = New SolidBrush(lc.TextColor3)
     End If
     If sbrFgP Is Nothing OrElse slc.TextColor4 <> lc.TextColor4 Then
+      If sbrFgP IsNot Nothing Then sbrFgP.Dispose()
       sbrFgP = New SolidBrush(lc.TextColor4)
     End If
     If sbrFgS Is Nothing OrElse slc.TextcolorSelected <> lc.TextcolorSelected Then
+      If sbrFgS IsNot Nothing Then sbrFgS.Dispose()
       sbrFgS = New SolidBrush(lc.TextcolorSelected)
     End If
     slc = lc
@@ -724,12 +737,12 @@ Public Class AVPLPlaylistEntry
         tnwidth = CInt(sqlen / _thumbnail.Width * _thumbnail.Height)
         If tnwidth < _height Then tnborder = CInt(_height - tnwidth) >> 1
         g.DrawImage(_thumbnail, New Rectangle(rect.X + (2 * dpiFactor), rect.Y + tnborder, sqlen, tnwidth), New Rectangle(0, 0, _thumbnail.Width, _thumbnail.Height), GraphicsUnit.Pixel)
-        infx = rect.X + rect.Height + (2 * dpiFactor)
+        infx = rect.Height + (2 * dpiFactor)
       Else
         ' Without a thumbnail, AutomaticIndent starts the text at the left edge while
         ' AlwaysIndent keeps the thumbnail column, so rows with and without art line up.
         If _AlbumArtListDisplayMode = AlbumArtListDisplayModeEnum.AlwaysIndent Then
-          infx = CInt(rect.X + rect.Height + (2 * dpiFactor))
+          infx = CInt(rect.Height + (2 * dpiFactor))
         End If
       End If
     End If
