@@ -186,9 +186,9 @@ Public Class PlaylistReader
         Dim e As New StandardPlaylistEntry()
         e.Location = Str
         If Str.Contains("\") Then
-            ' The title is everything after the first backslash, or the whole string if nothing
+            ' The title is everything after the last backslash, or the whole string if nothing
             ' follows it.
-            e.Title = Mid(Str, Str.IndexOf("\") + 2).Trim()
+            e.Title = Mid(Str, Str.LastIndexOf("\") + 2).Trim()
             If e.Title = "" Then
                 e.Title = Str
             End If
