@@ -72,9 +72,11 @@ Partial Public Class ControlContainer
         _currentFloatingMessageIconIndex = index
         _floatingMessage = msg
         ' The state saved here is restored on hide. A second call while a message is showing
-        ' saves True for both.
-        _lastEnabled = Me.Enabled
-        _lastVisible = Me.Visible
+        ' keeps the state saved by the first call.
+        If Not _isFloatingMessageVisible Then
+            _lastEnabled = Me.Enabled
+            _lastVisible = Me.Visible
+        End If
         _isFloatingMessageVisible = True
 
         InvalidateSmart()
@@ -416,6 +418,7 @@ Partial Public Class ControlContainer
         End Get
         Set(ByVal Value As Color)
             MyBase.BackColor = Value
+            If _brBg IsNot Nothing Then _brBg.Dispose()
             _brBg = New SolidBrush(Value)
         End Set
     End Property
@@ -426,6 +429,7 @@ Partial Public Class ControlContainer
         End Get
         Set(ByVal Value As Color)
             MyBase.ForeColor = Value
+            If _brFg IsNot Nothing Then _brFg.Dispose()
             _brFg = New SolidBrush(Value)
         End Set
     End Property
