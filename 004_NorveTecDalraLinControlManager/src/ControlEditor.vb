@@ -68,6 +68,7 @@ Public Class ControlEditor
             Me.LabelTop.BackColor = value
 
             Me.WP7ButtonChangeSurface.BackColor = value
+            Me.WP7ButtonRemoveScene.BackColor = value
             Me.WP7ButtonAddRow.BackColor = value
             Me.WP7ButtonRemoveRow.BackColor = value
             Me.WP7ButtonRowOrder.BackColor = value
@@ -98,6 +99,7 @@ Public Class ControlEditor
             Me.LabelTop.ForeColor = value
 
             Me.WP7ButtonChangeSurface.ForeColor = value
+            Me.WP7ButtonRemoveScene.ForeColor = value
             Me.WP7ButtonAddRow.ForeColor = value
             Me.WP7ButtonRemoveRow.ForeColor = value
             Me.WP7ButtonRowOrder.ForeColor = value
@@ -114,6 +116,7 @@ Public Class ControlEditor
         End Get
         Set(ByVal value As System.Drawing.Color)
             Me.WP7ButtonChangeSurface.InactiveForeColor = value
+            Me.WP7ButtonRemoveScene.InactiveForeColor = value
             Me.WP7ButtonAddRow.InactiveForeColor = value
             Me.WP7ButtonRemoveRow.InactiveForeColor = value
             Me.WP7ButtonRowOrder.InactiveForeColor = value
@@ -206,7 +209,9 @@ Public Class ControlEditor
             ' The surface is drawn off screen and then copied to the panel in one DrawImage call.
             Dim g As Graphics = Graphics.FromImage(controlBitmap)
 
-            g.FillRectangle(New SolidBrush(Me.BackColor), 0, 0, lastBitmapWidth, lastBitmapHeight)
+            Using backBrush As New SolidBrush(Me.BackColor)
+                g.FillRectangle(backBrush, 0, 0, lastBitmapWidth, lastBitmapHeight)
+            End Using
 
             _surfaces(_curSurface).DrawSurface(g, _
                                                    New Rectangle(0, 0, Me.PanelControls.Width, Me.PanelControls.Height), _
@@ -258,6 +263,7 @@ Public Class ControlEditor
                         Me.PanelControls.Invalidate()
                     End If
                 Case EditMode.RowOrder1
+                    _moveRow = Nothing
                     For Each row As ControlRow In _surfaces(_curSurface).CurrentScene.Rows
                         If row.LastRectangle.Contains(e.X, e.Y) Then
                             _moveRow = row
