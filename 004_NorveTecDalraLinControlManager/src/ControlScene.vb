@@ -14,10 +14,10 @@ Public Class ControlScene
     ''' </summary>
     Public Sub DrawScene(ByVal g As Graphics, ByVal rect As Rectangle, ByVal dpifactor As Single, Optional ByVal drawRowOutline As Boolean = False, Optional ByVal drawButtonOutline As Boolean = False)
         Dim rheight As Integer = 120 * dpifactor
-        Dim r As New Rectangle(0, rect.Height - rheight, rect.Width, rheight)
+        Dim r As New Rectangle(rect.X, rect.Bottom - rheight, rect.Width, rheight)
         For Each row As ControlRow In _Rows
             row.DrawRow(g, r, dpifactor, drawRowOutline, drawButtonOutline)
-            r = New Rectangle(0, r.Top - rheight, rect.Width, rheight)
+            r = New Rectangle(rect.X, r.Top - rheight, rect.Width, rheight)
         Next
         ' After the loop, r lies one row above the last row drawn, so r.Y + rheight is the top
         ' of the stack. The -1 keeps the outline inside the rows: two rows at factor 1 give a
