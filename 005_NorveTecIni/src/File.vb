@@ -88,7 +88,7 @@ Public Class File
 
         ' make sure the ] exists and that there are characters between the ]
         '   and the [
-        If ind > 2 Then
+        If ind > 1 Then
 
           ' Create the new section
           curSection = New Section()
@@ -287,7 +287,7 @@ Public Class File
 
             ' make sure the ] exists and that there are characters between
             ' the brackets
-            If ind > 2 Then
+            If ind > 1 Then
 
               ' get the name of the section
               curSection = textLineTrim.Substring(1, ind - 1).Trim
@@ -509,6 +509,7 @@ Public Class File
         ' Catch any exceptions, delete the temp file, and rethrow the exception
         Try
           ' Cleanup failures are swallowed so the original exception is the one rethrown.
+          fs2.Close()
           If System.IO.File.Exists(tempfilename) Then
             System.IO.File.Delete(tempfilename)
           End If
