@@ -140,8 +140,10 @@ Default Public Property StringValue(key As String) As String
         Remove(key)
       End If
     Else
-      ' Key doesn't exist so add it
-      Add(key, value)
+      ' Key doesn't exist so add it, unless the value is nothing
+      If Not value Is Nothing Then
+        Add(key, value)
+      End If
     End If
 
   End Set
