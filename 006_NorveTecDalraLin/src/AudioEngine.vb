@@ -90,6 +90,7 @@ Public Class AudioEngine
     Private _fileIsUnloaded As Boolean = False
     Private _lastFileLoaded As String = ""
     Private _lastStreamLoaded As String = ""
+    Private _engineKey As RegistryKey
     ''' <summary>
     ''' Times of engine exits, trimmed to the last minute in Process_Exited.
     ''' </summary>
@@ -169,6 +170,7 @@ Public Class AudioEngine
             _process.EnableRaisingEvents = False
             PostMsg(WM_ENDENGINE, 0, 0)
             PostMsg(WM_DESTROY, 0, 0)
+            _process.Dispose()
             _process = Nothing
         End If
         ' While this is True, the registry-change handlers and the missing-file error stay
@@ -218,6 +220,7 @@ Public Class AudioEngine
 
         If Not _process Is Nothing Then
             SetRegString("inStreamURL", url.ToString)
+            _lastStreamLoaded = url.ToString
             PostMsg(WM_CONTROL, 4, 0)
 
             _loadedType = LOADED_TYPE.STREAM
@@ -499,9 +502,9 @@ Public Class AudioEngine
 
         Finally
             SyncLock Main.MainThreadPool
-                Main.MainThreadPool.Remove(_dbFileThread)
+                Main.MainThreadPool.Remove(Thread.CurrentThread)
             End SyncLock
-            _dbFileThread = Nothing
+            If _dbFileThread Is Thread.CurrentThread Then _dbFileThread = Nothing
         End Try
     End Sub
     Private Sub ParseStreamTitle()
@@ -645,9 +648,9 @@ Public Class AudioEngine
 
         Finally
             SyncLock Main.MainThreadPool
-                Main.MainThreadPool.Remove(_parseThread)
+                Main.MainThreadPool.Remove(Thread.CurrentThread)
             End SyncLock
-            _parseThread = Nothing
+            If _parseThread Is Thread.CurrentThread Then _parseThread = Nothing
         End Try
     End Sub
 #End Region
@@ -679,22 +682,30 @@ Public Class AudioEngine
 #End Region
 
 #Region "Registry State"
-    Private Function GetReg(ByVal valueName As String) As Integer
+    ''' <summary>
+    ''' The one key that all reads and writes go through, opened once rather than once per call.
+    ''' It stays open: Mono drops every key object on a path when one of them closes.
+    ''' </summary>
+    Private Function EngineKey() As RegistryKey
         ' CreateSubKey creates the key if absent, so reads return 0 or "" instead of failing.
-        Dim rk As RegistryKey = Registry.CurrentUser.CreateSubKey("Software\NorveTec\DalraLin\Audio Engine")
+        If _engineKey Is Nothing Then _engineKey = Registry.CurrentUser.CreateSubKey("Software\NorveTec\DalraLin\Audio Engine")
+        Return _engineKey
+    End Function
+    Private Function GetReg(ByVal valueName As String) As Integer
+        Dim rk As RegistryKey = EngineKey()
         Return rk.GetValue(valueName, 0)
     End Function
     Private Function GetRegString(ByVal valueName As String) As String
-        Dim rk As RegistryKey = Registry.CurrentUser.CreateSubKey("Software\NorveTec\DalraLin\Audio Engine")
+        Dim rk As RegistryKey = EngineKey()
         Return rk.GetValue(valueName, "").ToString.Trim
     End Function
     Private Sub SetReg(ByVal valueName As String, ByVal value As Integer)
-        Dim rk As RegistryKey = Registry.CurrentUser.CreateSubKey("Software\NorveTec\DalraLin\Audio Engine")
+        Dim rk As RegistryKey = EngineKey()
         rk.SetValue(valueName, value, Microsoft.Win32.RegistryValueKind.DWord)
         rk = Nothing
     End Sub
     Private Sub SetRegString(ByVal valueName As String, ByVal value As String)
-        Dim rk As RegistryKey = Registry.CurrentUser.CreateSubKey("Software\NorveTec\DalraLin\Audio Engine")
+        Dim rk As RegistryKey = EngineKey()
         rk.SetValue(valueName, value, Microsoft.Win32.RegistryValueKind.String)
         rk = Nothing
     End Sub
