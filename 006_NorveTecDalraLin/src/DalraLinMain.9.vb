@@ -189,18 +189,20 @@ Partial Public Class DalraLinMain
     ''' </summary>
     Private Overloads Sub SaveNPCacheFiles(ByVal item As CacheSaveItems)
         If Settings.SaveNPCache AndAlso Settings.UpdateNPCacheAsListUpdated Then
-            _cacheSaveQueue.Enqueue(item)
+            SyncLock _cacheSaveQueue
+                _cacheSaveQueue.Enqueue(item)
 
-            If _cacheSaveThread Is Nothing Then
-                _cacheSaveThread = New Thread(AddressOf SaveNPCacheFilesThread)
-                _cacheSaveThread.Name = "CacheSaveThread"
-                ' Lowest priority keeps file writes behind playback and the UI.
-                _cacheSaveThread.Priority = ThreadPriority.Lowest
-                SyncLock Main.MainThreadPool
-                    Main.MainThreadPool.Add(_cacheSaveThread)
-                End SyncLock
-                _cacheSaveThread.Start()
-            End If
+                If _cacheSaveThread Is Nothing Then
+                    _cacheSaveThread = New Thread(AddressOf SaveNPCacheFilesThread)
+                    _cacheSaveThread.Name = "CacheSaveThread"
+                    ' Lowest priority keeps file writes behind playback and the UI.
+                    _cacheSaveThread.Priority = ThreadPriority.Lowest
+                    SyncLock Main.MainThreadPool
+                        Main.MainThreadPool.Add(_cacheSaveThread)
+                    End SyncLock
+                    _cacheSaveThread.Start()
+                End If
+            End SyncLock
         End If
     End Sub
 
@@ -210,8 +212,16 @@ Partial Public Class DalraLinMain
     ''' </summary>
     Private Sub SaveNPCacheFilesThread()
         Try
-            While _cacheSaveQueue.Count > 0 AndAlso _cacheSaveQuit = False
-                Select Case _cacheSaveQueue.Dequeue
+            While _cacheSaveQuit = False
+                Dim nextItem As CacheSaveItems
+                SyncLock _cacheSaveQueue
+                    If _cacheSaveQueue.Count = 0 Then
+                        _cacheSaveThread = Nothing
+                        Exit While
+                    End If
+                    nextItem = _cacheSaveQueue.Dequeue
+                End SyncLock
+                Select Case nextItem
                     Case CacheSaveItems.Music : Me._musicPlaylist.SaveToFile(Settings.NowPlayingMusicPath)
                     Case CacheSaveItems.Podcast : Me._podcastPlaylist.SaveToFile(Settings.NowPlayingPodcastPath)
                     Case CacheSaveItems.Radio : Me._radioPlaylist.SaveToFile(Settings.NowPlayingRadioPath)
@@ -225,10 +235,12 @@ Partial Public Class DalraLinMain
             ' The flag is reset so the next worker is not stopped at once. Clearing the field last
             ' lets SaveNPCacheFiles start a fresh thread.
             _cacheSaveQuit = False
-            SyncLock Main.MainThreadPool
-                Main.MainThreadPool.Remove(_cacheSaveThread)
+            SyncLock _cacheSaveQueue
+                SyncLock Main.MainThreadPool
+                    Main.MainThreadPool.Remove(Thread.CurrentThread)
+                End SyncLock
+                If _cacheSaveThread Is Thread.CurrentThread Then _cacheSaveThread = Nothing
             End SyncLock
-            _cacheSaveThread = Nothing
         End Try
     End Sub
 
