@@ -129,7 +129,9 @@ Public Structure MsgQOptions
 
             If _messageLoopThread IsNot Nothing Then
                 _loopUntil = False
-                _messageLoopThread.Abort()
+                If _messageLoopThread IsNot Thread.CurrentThread Then
+                    _messageLoopThread.Abort()
+                End If
             End If
 
             If _powerNotificationHandle <> IntPtr.Zero Then
@@ -202,17 +204,23 @@ Public Structure MsgQOptions
         Catch ex As ThreadAbortException
             ' When the abort comes from StopPreventDeviceSleep, _unattendEnabled is already False,
             ' so this call does nothing. After any other exception it runs the full shutdown.
-            StopPreventDeviceSleep()
+            If _messageLoopThread Is Thread.CurrentThread Then
+                StopPreventDeviceSleep()
+            End If
 
         Catch ex As Exception
-            StopPreventDeviceSleep()
+            If _messageLoopThread Is Thread.CurrentThread Then
+                StopPreventDeviceSleep()
+            End If
 
         Finally
             ' Always runs, so the thread leaves the shared pool on every exit path.
             SyncLock Main.MainThreadPool
-                Main.MainThreadPool.Remove(_messageLoopThread)
+                Main.MainThreadPool.Remove(Thread.CurrentThread)
             End SyncLock
-            _messageLoopThread = Nothing
+            If _messageLoopThread Is Thread.CurrentThread Then
+                _messageLoopThread = Nothing
+            End If
         End Try
     End Sub
 
