@@ -135,7 +135,7 @@ Friend Module ExtendedStringMethods
         For index As Integer = 0 To seedout.Length - 1
             ' Characters outside this list become "_", so the seed cannot add path separators or
             ' other characters to the name.
-            If Not "abcdefghijklmnopqrstuvwxyzABCDEFGHIJKLMNOPQRSTUWXYZ0123456789_".Contains(seedout(index)) Then
+            If Not "abcdefghijklmnopqrstuvwxyzABCDEFGHIJKLMNOPQRSTUVWXYZ0123456789_".Contains(seedout(index)) Then
                 seedout(index) = "_"c
             End If
         Next
