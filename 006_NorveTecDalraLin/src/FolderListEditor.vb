@@ -95,20 +95,21 @@ Public Class FolderListEditor
     ''' Adds a new folder to the list
     ''' </summary>
     Private Sub WP7ButtonAdd_MouseUp(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles WP7ButtonAdd.MouseUp
-        Dim sel As New SelectFile(SelectFile.Mode.FoldersOnly, GetLanguageString("SelectFolder"))
-        If sel.ShowDialog <> Windows.Forms.DialogResult.Cancel Then
-            'Check if the folder already exists
-            For Each existingfolder As String In ListBoxFolders.Items
-                ' Duplicates are found case-insensitively, so "\SD\Music" blocks "\sd\music".
-                If String.Compare(existingfolder, sel.Folder, True) = 0 Then
-                    MessageBox.Show(GetLanguageString("FolderAlreadyExists"), "DalraLin")
-                    Return
-                End If
-            Next
-            'If folder doesn't exist
-            ListBoxFolders.Items.Add(sel.Folder)
-            Me.ListBoxSort()
-        End If
+        Using sel As New SelectFile(SelectFile.Mode.FoldersOnly, GetLanguageString("SelectFolder"))
+            If sel.ShowDialog <> Windows.Forms.DialogResult.Cancel Then
+                'Check if the folder already exists
+                For Each existingfolder As String In ListBoxFolders.Items
+                    ' Duplicates are found case-insensitively, so "\SD\Music" blocks "\sd\music".
+                    If String.Compare(existingfolder, sel.Folder, True) = 0 Then
+                        MessageBox.Show(GetLanguageString("FolderAlreadyExists"), "DalraLin")
+                        Return
+                    End If
+                Next
+                'If folder doesn't exist
+                ListBoxFolders.Items.Add(sel.Folder)
+                Me.ListBoxSort()
+            End If
+        End Using
 
     End Sub
     ''' <summary>
