@@ -108,7 +108,7 @@ Public Class LabelX
         Me.InvalidateSmart()
     End Sub
     Protected Overrides Sub OnMouseMove(ByVal e As System.Windows.Forms.MouseEventArgs)
-        Me.SetScrollPosition(e.Y)
+        If e.Button <> System.Windows.Forms.MouseButtons.None Then Me.SetScrollPosition(e.Y)
     End Sub
     Protected Overrides Sub OnMouseUp(ByVal e As System.Windows.Forms.MouseEventArgs)
         Me.SetScrollPosition(e.Y)
