@@ -162,7 +162,6 @@ Namespace Library
                     NextMenu(_currentMenu.Pop, _variables.Pop)
                 Else
                     ResetMenu()
-                    NextMenu("Main")
                 End If
             End If
             Return success
@@ -174,7 +173,6 @@ Namespace Library
                 NextMenu(_currentMenu.Pop, _variables.Pop)
             Else
                 ResetMenu()
-                NextMenu("Main")
             End If
         End Sub
 
