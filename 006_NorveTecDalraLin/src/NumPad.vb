@@ -156,7 +156,7 @@ Public Class NumPad
                 Dim dec As Decimal = Decimal.Parse(LabelTop.Text)
                 If dec > Integer.MaxValue Then Return Integer.MaxValue
                 If dec < Integer.MinValue Then Return Integer.MinValue
-                Return Integer.Parse(LabelTop.Text)
+                Return Decimal.ToInt32(dec)
 
             Catch ex As Exception
                 ValidateText()
