@@ -14,10 +14,11 @@ Public Class PanelWithBorder
     Protected Overrides Sub OnPaint(ByVal e As System.Windows.Forms.PaintEventArgs)
         MyBase.OnPaint(e)
         With e.Graphics
-            Dim borderpen As New Pen(Me._fg, 1)
-            ' A one-pixel pen on DrawRectangle covers width plus one pixels, so without the -1 the
-            ' right and bottom edges would fall outside the client area.
-            .DrawRectangle(borderpen, Me.ClientRectangle.X, Me.ClientRectangle.Y, Me.ClientRectangle.Width - 1, Me.ClientRectangle.Height - 1)
+            Using borderpen As New Pen(Me._fg, 1)
+                ' A one-pixel pen on DrawRectangle covers width plus one pixels, so without the -1 the
+                ' right and bottom edges would fall outside the client area.
+                .DrawRectangle(borderpen, Me.ClientRectangle.X, Me.ClientRectangle.Y, Me.ClientRectangle.Width - 1, Me.ClientRectangle.Height - 1)
+            End Using
         End With
     End Sub
 End Class
