@@ -19,8 +19,9 @@ Partial Class PlaybackControlContainer
 	'Do not modify it using the code editor.
 	<System.Diagnostics.DebuggerStepThrough()> _
 	Private Sub InitializeComponent()
-		Me.TimerFloatingMessageHideAfter = New System.Windows.Forms.Timer
-		Me.TimerInvalidate = New System.Windows.Forms.Timer
+		Me.components = New System.ComponentModel.Container
+		Me.TimerFloatingMessageHideAfter = New System.Windows.Forms.Timer(Me.components)
+		Me.TimerInvalidate = New System.Windows.Forms.Timer(Me.components)
 		Me.SuspendLayout()
 		'
 		'TimerInvalidate
