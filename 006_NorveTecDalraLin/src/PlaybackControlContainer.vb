@@ -34,6 +34,7 @@ Public Class PlaybackControlContainer
 		End Get
 		Set(ByVal value As Color)
 			MyBase.BackColor = value
+			If _brBg IsNot Nothing Then _brBg.Dispose()
 			_brBg = New SolidBrush(value)
 		End Set
 	End Property
@@ -44,9 +45,15 @@ Public Class PlaybackControlContainer
 		End Get
 		Set(ByVal value As Color)
 			MyBase.ForeColor = value
+			If _brFg IsNot Nothing Then _brFg.Dispose()
 			_brFg = New SolidBrush(value)
 		End Set
 	End Property
+
+	Private Sub PlaybackControlContainer_Disposed(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Disposed
+		If _brBg IsNot Nothing Then _brBg.Dispose()
+		If _brFg IsNot Nothing Then _brFg.Dispose()
+	End Sub
 
 	Public Sub New()
 		InitializeComponent()
@@ -97,6 +104,7 @@ Public Class PlaybackControlContainer
 		End If
 
 		If afterms <= 0 Then
+			TimerFloatingMessageHideAfter.Enabled = False
 			DoHideFloatingMessage()
 		Else
 			' Disabling before changing Interval restarts the countdown with the new delay.
