@@ -78,7 +78,7 @@ Public Class PlaybackControlSceneCollection
             If _currentSceneIndex >= 0 AndAlso _scenes.Count > 0 Then
                 Try
                     Return _scenes(_currentSceneIndex)
-                Catch e As IndexOutOfRangeException
+                Catch e As ArgumentOutOfRangeException
                 End Try
             End If
 
