@@ -24,8 +24,8 @@ Public Class PlaybackControlStripButton
             Return _oBrush.Color
         End Get
         Set(ByVal value As Color)
-            ' Replacing the brush changes the overlay color for all buttons at once.
-            _oBrush = New SolidBrush(value)
+            ' Changing the shared brush's color changes the overlay color for all buttons at once.
+            _oBrush.Color = value
         End Set
     End Property
 
