@@ -784,7 +784,7 @@ Public Class PlaybackLabel
     ''' descender, fits within the pixel height.
     ''' </summary>
     Private Function PixelsToPoints(ByVal pixels As Integer) As Single
-        Dim tryfont As Single = CType(Math.Floor(72.0 * pixels / Me.AutoScaleDimensions.Height), Single)
+        Dim tryfont As Single = Math.Max(CType(Math.Floor(72.0 * pixels / Me.AutoScaleDimensions.Height), Single), 1.0F)
         Dim bmp As New Bitmap(pixels * 10, pixels * 2)
         Dim r As New Rectangle(0, 0, CType(bmp, Image).Width, CType(bmp, Image).Height)
         Dim g As Graphics = Graphics.FromImage(bmp)
@@ -798,7 +798,7 @@ Public Class PlaybackLabel
                 keepgoing = False
             End If
             fnt.Dispose()
-        Loop While keepgoing OrElse tryfont <= 1.0
+        Loop While keepgoing AndAlso tryfont > 1.0
         g.Dispose()
         CType(bmp, Image).Dispose()
         Return tryfont
