@@ -168,7 +168,7 @@ Public Class SelectFile
         Else
             ' FullPath ends with the node text, so cutting it leaves the parent path with a
             ' trailing separator, e.g. "\\Music\a.mp3" gives "\\Music\".
-            _folder = Microsoft.VisualBasic.Left(e.Node.FullPath, e.Node.FullPath.Length - e.Node.Text.Length)
+            _folder = StripExtraSlashesInPath(Microsoft.VisualBasic.Left(e.Node.FullPath, e.Node.FullPath.Length - e.Node.Text.Length)).TrimEnd("\"c)
             Me.TextBox1.Text = e.Node.Text
         End If
     End Sub
@@ -176,49 +176,53 @@ Public Class SelectFile
     Private Sub DisplayChildNodes(ByVal parentNode As TreeNode)
         ' The root text "\" plus the separator makes FullPath start with "\\", so the path is
         ' stripped before use.
-        Dim folderInfo As DirectoryInfo = New DirectoryInfo(StripExtraSlashesInPath(parentNode.FullPath))
-        Dim subNodes() As String
-        Dim subNodeNames As New List(Of String)
-        'Display directories
-        For Each i As DirectoryInfo In folderInfo.GetDirectories
-            subNodeNames.Add(i.Name)
-        Next
-        subNodes = subNodeNames.ToArray
-
-        ' Folders are sorted by name and all listed before any file.
-        Array.Sort(subNodes)
-
-        For Each name As String In subNodes
-            Dim newNode As New TreeNode()
-
-            newNode.Text = name
-            newNode.ImageIndex = icoClose
-            newNode.SelectedImageIndex = icoOpen
-            parentNode.Nodes.Add(newNode)
-            ' Placeholder so every folder can be expanded, even an empty one.
-            newNode.Nodes.Add("")
-        Next
-
-        'Display Files
-        subNodeNames.Clear()
-        ' In FoldersOnly mode no files are listed, so a file node can never be selected.
-        If _mode = Mode.FilesAndFolders Then
-            For Each i As FileInfo In folderInfo.GetFiles
+        Try
+            Dim folderInfo As DirectoryInfo = New DirectoryInfo(StripExtraSlashesInPath(parentNode.FullPath))
+            Dim subNodes() As String
+            Dim subNodeNames As New List(Of String)
+            'Display directories
+            For Each i As DirectoryInfo In folderInfo.GetDirectories
                 subNodeNames.Add(i.Name)
             Next
-            Dim fileList As String() = subNodeNames.ToArray
+            subNodes = subNodeNames.ToArray
 
-            Array.Sort(fileList)
+            ' Folders are sorted by name and all listed before any file.
+            Array.Sort(subNodes)
 
-            For Each file As String In fileList
+            For Each name As String In subNodes
                 Dim newNode As New TreeNode()
 
-                newNode.Text = file
-                newNode.ImageIndex = icoFile
-                newNode.SelectedImageIndex = icoFile
+                newNode.Text = name
+                newNode.ImageIndex = icoClose
+                newNode.SelectedImageIndex = icoOpen
                 parentNode.Nodes.Add(newNode)
+                ' Placeholder so every folder can be expanded, even an empty one.
+                newNode.Nodes.Add("")
             Next
-        End If
+
+            'Display Files
+            subNodeNames.Clear()
+            ' In FoldersOnly mode no files are listed, so a file node can never be selected.
+            If _mode = Mode.FilesAndFolders Then
+                For Each i As FileInfo In folderInfo.GetFiles
+                    subNodeNames.Add(i.Name)
+                Next
+                Dim fileList As String() = subNodeNames.ToArray
+
+                Array.Sort(fileList)
+
+                For Each file As String In fileList
+                    Dim newNode As New TreeNode()
+
+                    newNode.Text = file
+                    newNode.ImageIndex = icoFile
+                    newNode.SelectedImageIndex = icoFile
+                    parentNode.Nodes.Add(newNode)
+                Next
+            End If
+        Catch ex As Exception
+            WriteToErrorLog("SelectFile :: " & ex.ToString)
+        End Try
     End Sub
 
     Private Sub MenuItemOK_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MenuItemOK.Click
