@@ -88,27 +88,35 @@ Public Class SettingsEntry
         ' On the first call every brush is Nothing, so OrElse skips comparing against the unset
         ' slc.
         If sbrBg Is Nothing OrElse slc.BackgroundColor <> lc.BackgroundColor Then
+            If sbrBg IsNot Nothing Then sbrBg.Dispose()
             sbrBg = New SolidBrush(lc.BackgroundColor)
         End If
         If sbrBgA Is Nothing OrElse slc.BackgroundColorAlternate <> lc.BackgroundColorAlternate Then
+            If sbrBgA IsNot Nothing Then sbrBgA.Dispose()
             sbrBgA = New SolidBrush(lc.BackgroundColorAlternate)
         End If
         If sbrBgS Is Nothing OrElse slc.BackgroundColorSelected <> lc.BackgroundColorSelected Then
+            If sbrBgS IsNot Nothing Then sbrBgS.Dispose()
             sbrBgS = New SolidBrush(lc.BackgroundColorSelected)
         End If
         If sbrBgS Is Nothing OrElse slc.BackgroundColorSelected <> lc.BackgroundColorSelected Then
+            If sbrBgS IsNot Nothing Then sbrBgS.Dispose()
             sbrBgS = New SolidBrush(lc.BackgroundColorSelected)
         End If
         If sbrFg Is Nothing OrElse slc.TextColor1 <> lc.TextColor1 Then
+            If sbrFg IsNot Nothing Then sbrFg.Dispose()
             sbrFg = New SolidBrush(lc.TextColor1)
         End If
         If sbrFg2 Is Nothing OrElse slc.TextColor2 <> lc.TextColor2 Then
+            If sbrFg2 IsNot Nothing Then sbrFg2.Dispose()
             sbrFg2 = New SolidBrush(lc.TextColor2)
         End If
         If sbrHL Is Nothing OrElse slc.TextColor3 <> lc.TextColor3 Then
+            If sbrHL IsNot Nothing Then sbrHL.Dispose()
             sbrHL = New SolidBrush(lc.TextColor3)
         End If
         If sbrFgS Is Nothing OrElse slc.TextcolorSelected <> lc.TextcolorSelected Then
+            If sbrFgS IsNot Nothing Then sbrFgS.Dispose()
             sbrFgS = New SolidBrush(lc.TextcolorSelected)
         End If
         ' Stored last so the next call compares against the colors just used.
@@ -229,8 +237,10 @@ Public Class SettingsEntry
     ' IDisposable
     Protected Overridable Sub Dispose(ByVal disposing As Boolean)
         If Not Me.disposedValue Then
-            'no custom objects to dispose
-
+            If disposing Then
+                _rf.Dispose()
+                _bf.Dispose()
+            End If
         End If
         Me.disposedValue = True
     End Sub
