@@ -37,6 +37,7 @@ Public Class PrettyButton
 
         'バックバッファの作成あるいはリサイズ
         If backBuffer Is Nothing OrElse backBuffer.Width <> Me.ClientSize.Width OrElse backBuffer.Height <> Me.ClientSize.Height Then
+            If backBuffer IsNot Nothing Then backBuffer.Dispose()
             backBuffer = New System.Drawing.Bitmap(Me.ClientSize.Width, Me.ClientSize.Height)
         End If
 
@@ -46,6 +47,7 @@ Public Class PrettyButton
 
         '背景クリア
         backGraphic.Clear(Me.BackColor)
+        backGraphic.Dispose()
 
         ' The finished buffer reaches the screen in a single draw.
         e.Graphics.DrawImage(backBuffer, 0, 0)
