@@ -115,6 +115,8 @@ Public Class PrettyList
             _scrollBarBackColor = value
             ' Clearing the brush makes OnPaint rebuild it, together with its dimmed copy, from the
             ' new color.
+            If Not _brScBg Is Nothing Then _brScBg.Dispose()
+            If Not _brScBgDim Is Nothing Then _brScBgDim.Dispose()
             _brScBg = Nothing
         End Set
     End Property
@@ -125,6 +127,8 @@ Public Class PrettyList
         End Get
         Set(ByVal value As Color)
             _scrollBarForeColor = value
+            If Not _brScFg Is Nothing Then _brScFg.Dispose()
+            If Not _brScFgDim Is Nothing Then _brScFgDim.Dispose()
             _brScFg = Nothing
         End Set
     End Property
@@ -135,6 +139,7 @@ Public Class PrettyList
         End Get
         Set(ByVal value As Color)
             _scrollBarHLBackColor = value
+            If Not _brScHLBg Is Nothing Then _brScHLBg.Dispose()
             _brScHLBg = Nothing
         End Set
     End Property
@@ -145,6 +150,7 @@ Public Class PrettyList
         End Get
         Set(ByVal value As Color)
             _scrollBarHLForeColor = value
+            If Not _brScHLFg Is Nothing Then _brScHLFg.Dispose()
             _brScHLFg = Nothing
         End Set
     End Property
@@ -409,9 +415,11 @@ Public Class PrettyList
 
         If _pNavFG Is Nothing Then _pNavFG = New Pen(_suggestedColors.NavigationFrameColor, 2 * _dpiFactor)
         If Not BackColor = backCoreColor.Color Then
+            backCoreColor.Dispose()
             backCoreColor = New SolidBrush(BackColor)
         End If
         If Not ForeColor = foreCoreColor.Color Then
+            foreCoreColor.Dispose()
             foreCoreColor = New SolidBrush(ForeColor)
         End If
 
@@ -907,7 +915,7 @@ Public Class PrettyList
             If _navPLI Is Nothing Then
                 'no old highlight
                 'Set to last
-                _navPLI = _items.Last
+                _navPLI = _items.LastOrDefault
             Else
                 'old highlight exists
                 'Get previous
@@ -937,7 +945,7 @@ Public Class PrettyList
             If _navPLI Is Nothing Then
                 'no old highlight
                 'Set to first
-                _navPLI = _items.First
+                _navPLI = _items.FirstOrDefault
             Else
                 'old highlight exists
                 'get next
