@@ -392,7 +392,7 @@ Public Class SlidingButtonStrip
             Else
                 ' When all items fit, the same mapping runs over the items' own width, and
                 ' anything past the last center works out to 1.
-                If x < ActualButtonWidth / 2 Then
+                If x < ActualButtonWidth / 2 OrElse _totalItemsWidth <= ActualButtonWidth Then
                     percentage = 0
                 ElseIf x > _totalItemsWidth - ActualButtonWidth / 2 Then
                     percentage = ((_totalItemsWidth - (ActualButtonWidth / 2)) - (ActualButtonWidth / 2)) / (_totalItemsWidth - ActualButtonWidth)
@@ -632,6 +632,7 @@ Public Class SlidingButtonStrip
     Protected Overrides Sub OnResize(ByVal e As System.EventArgs)
 
         ' Invalidate the backing as we've resized the control
+        CalculatePositions() ' modifies _left and _highlightCenter
         Invalidate()
         MyBase.OnResize(e)
 
