@@ -92,6 +92,7 @@ Public Class ErrorLog
                     End Try
                 Catch ex As Exception
                     System.Windows.Forms.MessageBox.Show(_language.GetString("UnableToTruncateErrorLog") & " [1] " & ex.Message)
+                    Return
                 Finally
                     If Not fs Is Nothing Then
                         fs.Close()
