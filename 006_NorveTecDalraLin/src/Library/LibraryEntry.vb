@@ -74,14 +74,38 @@ Public Class LibraryEntry : Implements iPrettyListItem, ICloneable, IDisposable
     Public Shared Sub SetColors(ByVal lc As PrettyList.ListColors)
         ' The brushes are shared by all entries. Each one is recreated only when its colour
         ' differs from the last set stored in slc, or on first use when it is still Nothing.
-        If sbrBg Is Nothing OrElse slc.BackgroundColor <> lc.BackgroundColor Then sbrBg = New SolidBrush(lc.BackgroundColor)
-        If sbrBgA Is Nothing OrElse slc.BackgroundColorAlternate <> lc.BackgroundColorAlternate Then sbrBgA = New SolidBrush(lc.BackgroundColorAlternate)
-        If sbrBgS Is Nothing OrElse slc.BackgroundColorSelected <> lc.BackgroundColorSelected Then sbrBgS = New SolidBrush(lc.BackgroundColorSelected)
-        If sbrBgS Is Nothing OrElse slc.BackgroundColorSelected <> lc.BackgroundColorSelected Then sbrBgS = New SolidBrush(lc.BackgroundColorSelected)
-        If sbrFg Is Nothing OrElse slc.TextColor1 <> lc.TextColor1 Then sbrFg = New SolidBrush(lc.TextColor1)
-        If sbrFg2 Is Nothing OrElse slc.TextColor2 <> lc.TextColor2 Then sbrFg2 = New SolidBrush(lc.TextColor2)
-        If sbrHL Is Nothing OrElse slc.TextColor3 <> lc.TextColor3 Then sbrHL = New SolidBrush(lc.TextColor3)
-        If sbrFgS Is Nothing OrElse slc.TextcolorSelected <> lc.TextcolorSelected Then sbrFgS = New SolidBrush(lc.TextcolorSelected)
+        If sbrBg Is Nothing OrElse slc.BackgroundColor <> lc.BackgroundColor Then
+            If sbrBg IsNot Nothing Then sbrBg.Dispose()
+            sbrBg = New SolidBrush(lc.BackgroundColor)
+        End If
+        If sbrBgA Is Nothing OrElse slc.BackgroundColorAlternate <> lc.BackgroundColorAlternate Then
+            If sbrBgA IsNot Nothing Then sbrBgA.Dispose()
+            sbrBgA = New SolidBrush(lc.BackgroundColorAlternate)
+        End If
+        If sbrBgS Is Nothing OrElse slc.BackgroundColorSelected <> lc.BackgroundColorSelected Then
+            If sbrBgS IsNot Nothing Then sbrBgS.Dispose()
+            sbrBgS = New SolidBrush(lc.BackgroundColorSelected)
+        End If
+        If sbrBgS Is Nothing OrElse slc.BackgroundColorSelected <> lc.BackgroundColorSelected Then
+            If sbrBgS IsNot Nothing Then sbrBgS.Dispose()
+            sbrBgS = New SolidBrush(lc.BackgroundColorSelected)
+        End If
+        If sbrFg Is Nothing OrElse slc.TextColor1 <> lc.TextColor1 Then
+            If sbrFg IsNot Nothing Then sbrFg.Dispose()
+            sbrFg = New SolidBrush(lc.TextColor1)
+        End If
+        If sbrFg2 Is Nothing OrElse slc.TextColor2 <> lc.TextColor2 Then
+            If sbrFg2 IsNot Nothing Then sbrFg2.Dispose()
+            sbrFg2 = New SolidBrush(lc.TextColor2)
+        End If
+        If sbrHL Is Nothing OrElse slc.TextColor3 <> lc.TextColor3 Then
+            If sbrHL IsNot Nothing Then sbrHL.Dispose()
+            sbrHL = New SolidBrush(lc.TextColor3)
+        End If
+        If sbrFgS Is Nothing OrElse slc.TextcolorSelected <> lc.TextcolorSelected Then
+            If sbrFgS IsNot Nothing Then sbrFgS.Dispose()
+            sbrFgS = New SolidBrush(lc.TextcolorSelected)
+        End If
 
         ' This is stored only after the comparisons, so the next call compares against these
         ' colours.
@@ -394,11 +418,11 @@ Public Class LibraryEntry : Implements iPrettyListItem, ICloneable, IDisposable
                 g.DrawImage(_thumbnail, New Rectangle(CInt(rect.X + (2 * dpiFactor)), rect.Y + heightOffset, thumbHeight, thumbWidth), New Rectangle(0, 0, _thumbnail.Width, _thumbnail.Height), GraphicsUnit.Pixel)
 
                 ' Add the offset
-                xOffset = CInt(rect.X + rect.Height + (2 * dpiFactor))
+                xOffset = CInt(rect.Height + (2 * dpiFactor))
             Else
                 ' Add the offset
                 If NorveTec.DalraLin.Playlists.AVPLPlaylistEntry.AlbumArtListDisplayMode = DalraLin.Playlists.AVPLPlaylistEntry.AlbumArtListDisplayModeEnum.AlwaysIndent Then
-                    xOffset = CInt(rect.X + rect.Height + (2 * dpiFactor))
+                    xOffset = CInt(rect.Height + (2 * dpiFactor))
                 End If
             End If
         End If
@@ -506,6 +530,8 @@ Public Class LibraryEntry : Implements iPrettyListItem, ICloneable, IDisposable
                     _thumbnail.Dispose()
                     _thumbnail = Nothing
                 End If
+                _rf.Dispose()
+                _bf.Dispose()
             End If
         End If
 
