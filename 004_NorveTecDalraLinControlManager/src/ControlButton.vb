@@ -27,9 +27,9 @@ Public Class ControlButton
             Return _oBrush.Color
         End Get
         Set(ByVal Value As Color)
-            ' The color is stored only in the brush, so setting it replaces the brush and the
-            ' getter reads the color back from it.
-            _oBrush = New SolidBrush(Value)
+            ' The color is stored only in the brush, so setting it changes the brush's color and
+            ' the getter reads the color back from it.
+            _oBrush.Color = Value
         End Set
     End Property
     Public Shared Property OutlineColor() As Color
