@@ -82,6 +82,7 @@ Public Class PlaybackLabel
         End Get
         Set(ByVal value As Color)
             MyBase.ForeColor = value
+            If Me._brFg IsNot Nothing Then Me._brFg.Dispose()
             Me._brFg = New SolidBrush(value)
             InvalidateSmart()
         End Set
@@ -95,6 +96,7 @@ Public Class PlaybackLabel
             Return Me._brFgOverlay.Color
         End Get
         Set(ByVal value As Color)
+            If Me._brFgOverlay IsNot Nothing Then Me._brFgOverlay.Dispose()
             Me._brFgOverlay = New SolidBrush(value)
             InvalidateSmart()
         End Set
@@ -104,6 +106,7 @@ Public Class PlaybackLabel
             Return Me._brFgHugeOverlay.Color
         End Get
         Set(ByVal value As Color)
+            If Me._brFgHugeOverlay IsNot Nothing Then Me._brFgHugeOverlay.Dispose()
             Me._brFgHugeOverlay = New SolidBrush(value)
             InvalidateSmart()
         End Set
@@ -113,6 +116,7 @@ Public Class PlaybackLabel
             Return CType(Me._bottomFGColorBrush, SolidBrush).Color
         End Get
         Set(ByVal value As Color)
+            If Me._bottomFGColorBrush IsNot Nothing Then Me._bottomFGColorBrush.Dispose()
             Me._bottomFGColorBrush = New SolidBrush(value)
             InvalidateSmart()
         End Set
@@ -122,6 +126,7 @@ Public Class PlaybackLabel
             Return Me._brLongIndicator.Color
         End Get
         Set(ByVal value As Color)
+            If Me._brLongIndicator IsNot Nothing Then Me._brLongIndicator.Dispose()
             Me._brLongIndicator = New SolidBrush(value)
             InvalidateSmart()
         End Set
@@ -132,6 +137,7 @@ Public Class PlaybackLabel
         End Get
         Set(ByVal value As System.Drawing.Color)
             MyBase.BackColor = value
+            If Me._brbg IsNot Nothing Then Me._brbg.Dispose()
             Me._brbg = New SolidBrush(value)
         End Set
     End Property
