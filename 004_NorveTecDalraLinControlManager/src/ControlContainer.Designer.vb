@@ -18,8 +18,9 @@ Partial Public Class ControlContainer
     'It can be modified using the Component Designer.
     'Do not modify it using the code editor.
     <System.Diagnostics.DebuggerStepThrough()> Private Sub InitializeComponent()
-        Me.TimerFloatingMessageHideAfter = New System.Windows.Forms.Timer
-        Me.TimerInvalidate = New System.Windows.Forms.Timer
+        Me.components = New System.ComponentModel.Container
+        Me.TimerFloatingMessageHideAfter = New System.Windows.Forms.Timer(Me.components)
+        Me.TimerInvalidate = New System.Windows.Forms.Timer(Me.components)
         Me.SuspendLayout()
         '
         'TimerInvalidate

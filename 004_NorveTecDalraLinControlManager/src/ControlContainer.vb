@@ -101,6 +101,7 @@ Partial Public Class ControlContainer
         End If
 
         If afterms <= 0 Then
+            TimerFloatingMessageHideAfter.Enabled = False
             DoHideFloatingMessage()
         Else
             ' Disable before changing the interval so the countdown restarts from now.
@@ -433,6 +434,11 @@ Partial Public Class ControlContainer
             _brFg = New SolidBrush(Value)
         End Set
     End Property
+
+    Private Sub ControlContainer_Disposed(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Disposed
+        If _brBg IsNot Nothing Then _brBg.Dispose()
+        If _brFg IsNot Nothing Then _brFg.Dispose()
+    End Sub
 
 #Region " When the size of the control is changed "
     Protected Overrides Sub OnResize(ByVal e As System.EventArgs)
