@@ -82,10 +82,11 @@ Public Class PlaybackControlContainer
 		TimerFloatingMessageHideAfter.Enabled = False
 		_currentFloatingMessageIconIndex = index
 		_floatingMessage = msg
-		' Saved so hiding restores them; a second call before hiding saves the already forced True
-		' values.
-		_lastEnabled = MyBase.Enabled
-		_lastVisible = MyBase.Visible
+		' Saved so hiding restores them; a second call before hiding keeps what the first saved.
+		If Not _isFloatingMessageVisible Then
+			_lastEnabled = MyBase.Enabled
+			_lastVisible = MyBase.Visible
+		End If
 		_isFloatingMessageVisible = True
 		InvalidateSmart()
 		MyBase.Enabled = True
