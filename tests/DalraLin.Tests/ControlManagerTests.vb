@@ -53,6 +53,16 @@ Public Class ControlManagerTests
     End Sub
 
     <Fact>
+    Public Sub HiddenButtonsShowTwoFloatingMessagesAndAreHiddenAgain()
+        Dim c As New ControlContainer With {.Visible = False}
+        c.ShowFloatingMessage(-1, "Library")
+        c.ShowFloatingMessage(-1, "Editor")
+        Assert.True(c.Visible)
+        c.HideFloatingMessage()
+        Assert.False(c.Visible)
+    End Sub
+
+    <Fact>
     Public Sub PressOnActiveButtonRaisesButtonDownAndInactiveNone()
         Dim c As PressableContainer = DrawnContainer()
         Dim downs As New List(Of Integer)

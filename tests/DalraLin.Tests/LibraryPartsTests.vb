@@ -13,9 +13,10 @@ Public Class LibraryPartsTests
     <Fact>
     Public Sub IniFileIsReadChangedAndSaved()
         Dim p As String = Path.Combine(TempFolder(), "a.ini")
-        System.IO.File.WriteAllText(p, "[General]" & vbCrLf & "Name=First" & vbCrLf & "Count=3" & vbCrLf)
+        System.IO.File.WriteAllText(p, "[General]" & vbCrLf & "Name=First" & vbCrLf & "Count=3" & vbCrLf & "[A]" & vbCrLf & "K=1" & vbCrLf)
         Dim ini As New NorveTec.Ini.File(p)
         Assert.Equal("First", ini.Section("general").StringValue("name"))
+        Assert.Equal("1", ini.Section("a").StringValue("k"))
         ini.Section("General").IntegerValue("Count") = 4
         ini.AddSection("New")
         ini.Section("New").Add("Flag", True)
@@ -23,6 +24,7 @@ Public Class LibraryPartsTests
         Dim again As New NorveTec.Ini.File(p)
         Assert.Equal(4, again.Section("General").IntegerValueNoNull("Count", 0))
         Assert.True(again.Section("New").BooleanValueNoNull("Flag", False))
+        Assert.False(again.Section("General").ContainsKey("K"))
         Assert.Null(again.Section("Missing"))
     End Sub
 
@@ -58,8 +60,10 @@ Public Class LibraryPartsTests
         Dim folder As String = TempFolder()
         System.IO.File.WriteAllText(Path.Combine(folder, "one.mp3"), "")
         System.IO.File.WriteAllText(Path.Combine(folder, "two.mp3"), "")
-        Dim pl As StandardPlaylist = PlaylistReader.ParseM3UString("#EXTM3U" & vbLf & "#EXTINF:123,Artist - Song" & vbLf & "http://127.0.0.1/stream" & vbLf & folder & vbLf)
-        Assert.Equal(3, pl.Entries.Count)
+        Dim pl As StandardPlaylist = PlaylistReader.ParseM3UString("#EXTM3U" & vbLf & "#EXTINF:123,Artist - Song" & vbLf & "http://127.0.0.1/stream" & vbLf & folder & vbLf & "\Music\Album\three.mp3" & vbLf)
+        Assert.Equal(4, pl.Entries.Count)
+        ' A line without #EXTINF is titled by its file name.
+        Assert.Equal("three.mp3", pl.Entries(3).Title)
         Assert.Equal(123, pl.Entries(0).Length)
         Assert.Equal("Artist - Song", pl.Entries(0).Title)
         Assert.Equal("http://127.0.0.1/stream", pl.Entries(0).Location)

@@ -92,6 +92,8 @@ Public Class PlaylistsEditorTests
     <Fact>
     Public Sub NowPlayingEntryIsRemovedAndAnotherMovedUp()
         ShowTab("_musicIndex")
+        ' The Up button on the list while it is still empty moves to nothing.
+        _form.GetType.GetMethod("ProcessButtonPress", Flags, Nothing, {GetType(ControlManager.ControlFunctions.Functions)}, Nothing).Invoke(_form, New Object() {ControlManager.ControlFunctions.Functions.NavigateUp})
         Dim music As AVPLPlaylist = List("_musicPlaylist")
         Dim a As AVPLPlaylistEntry = FileEntry("a"), b As AVPLPlaylistEntry = FileEntry("b"), c As AVPLPlaylistEntry = FileEntry("c")
         music.Entries.AddRange({a, b, c})
