@@ -141,9 +141,9 @@ Partial Public Class DalraLinMain
         allowedToLongClick = False
 
         ' This is an exact type match, so subclasses of these entry types never get a long-press.
-        If CType(clickedItem, Object).GetType Is GetType(AVPLPlaylistEntry) Then
+        If clickedItem.GetType Is GetType(AVPLPlaylistEntry) Then
             allowedToLongClick = True
-        ElseIf CType(clickedItem, Object).GetType Is GetType(LibraryEntry) Then
+        ElseIf clickedItem.GetType Is GetType(LibraryEntry) Then
             ' The cast assumes _lmb.Items is a List(Of LibraryEntry). An item not found in it
             ' gives -1 and stays without a long-press.
             Dim index As Integer = CType(_lmb.Items, List(Of LibraryEntry)).IndexOf(CType(clickedItem, LibraryEntry))

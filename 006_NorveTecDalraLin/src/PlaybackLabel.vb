@@ -346,7 +346,7 @@ Public Class PlaybackLabel
         Set(ByVal value As Bitmap)
             Try
                 If (Me._backgroundBmp IsNot Nothing) Then
-                    CType(Me._backgroundBmp, Image).Dispose()
+                    Me._backgroundBmp.Dispose()
                 End If
             Catch : End Try
             Me._backgroundBmp = value
@@ -360,7 +360,7 @@ Public Class PlaybackLabel
         Set(ByVal value As Bitmap)
             Try
                 If (Me._memorizedIcon IsNot Nothing) Then
-                    CType(Me._memorizedIcon, Image).Dispose()
+                    Me._memorizedIcon.Dispose()
                 End If
             Catch : End Try
             Me._memorizedIcon = value
@@ -380,15 +380,15 @@ Public Class PlaybackLabel
         Set(ByVal value As Bitmap)
             Try
                 If (Me._bottomBMPTop IsNot Nothing) Then
-                    CType(Me._bottomBMPTop, Image).Dispose()
+                    Me._bottomBMPTop.Dispose()
                 End If
             Catch : End Try
             If value IsNot Nothing Then
                 If Me._dpiFactor <> 1 Then
-                    Me._bottomBMPTop = New Bitmap(CType(CType(value, Image).Width * Me._dpiFactor, Integer), CType(CType(value, Image).Height * Me._dpiFactor, Integer))
+                    Me._bottomBMPTop = New Bitmap(CType(value.Width * Me._dpiFactor, Integer), CType(value.Height * Me._dpiFactor, Integer))
                     Using oG As Graphics = Graphics.FromImage(Me._bottomBMPTop)
 
-                        oG.DrawImage(value, New Rectangle(0, 0, CType(Me._bottomBMPTop, Image).Width, CType(Me._bottomBMPTop, Image).Height), New Rectangle(0, 0, CType(value, Image).Width, CType(value, Image).Height), GraphicsUnit.Pixel)
+                        oG.DrawImage(value, New Rectangle(0, 0, Me._bottomBMPTop.Width, Me._bottomBMPTop.Height), New Rectangle(0, 0, value.Width, value.Height), GraphicsUnit.Pixel)
                     End Using
                 Else
                     Me._bottomBMPTop = value
@@ -409,14 +409,14 @@ Public Class PlaybackLabel
         Set(ByVal value As Bitmap)
             Try
                 If (Me._bottomBMPBottom IsNot Nothing) Then
-                    CType(Me._bottomBMPBottom, Image).Dispose()
+                    Me._bottomBMPBottom.Dispose()
                 End If
             Catch : End Try
             If value IsNot Nothing Then
                 If Me._dpiFactor <> 1 Then
-                    Me._bottomBMPBottom = New Bitmap(CType(CType(value, Image).Width * Me._dpiFactor, Integer), CType(CType(value, Image).Height * Me._dpiFactor, Integer))
+                    Me._bottomBMPBottom = New Bitmap(CType(value.Width * Me._dpiFactor, Integer), CType(value.Height * Me._dpiFactor, Integer))
                     Using oG As Graphics = Graphics.FromImage(Me._bottomBMPBottom)
-                        oG.DrawImage(value, New Rectangle(0, 0, CType(Me._bottomBMPBottom, Image).Width, CType(Me._bottomBMPBottom, Image).Height), New Rectangle(0, 0, CType(value, Image).Width, CType(value, Image).Height), GraphicsUnit.Pixel)
+                        oG.DrawImage(value, New Rectangle(0, 0, Me._bottomBMPBottom.Width, Me._bottomBMPBottom.Height), New Rectangle(0, 0, value.Width, value.Height), GraphicsUnit.Pixel)
                     End Using
                 Else
                     Me._bottomBMPBottom = value
@@ -440,14 +440,14 @@ Public Class PlaybackLabel
         Set(ByVal value As Bitmap)
             Try
                 If (Me._bottomBMPHLTop IsNot Nothing) Then
-                    CType(Me._bottomBMPHLTop, Image).Dispose()
+                    Me._bottomBMPHLTop.Dispose()
                 End If
             Catch : End Try
             If value IsNot Nothing Then
                 If Me._dpiFactor <> 1 Then
-                    Me._bottomBMPHLTop = New Bitmap(CType(CType(value, Image).Width * Me._dpiFactor, Integer), CType(CType(value, Image).Height * Me._dpiFactor, Integer))
+                    Me._bottomBMPHLTop = New Bitmap(CType(value.Width * Me._dpiFactor, Integer), CType(value.Height * Me._dpiFactor, Integer))
                     Using oG As Graphics = Graphics.FromImage(Me._bottomBMPHLTop)
-                        oG.DrawImage(value, New Rectangle(0, 0, CType(Me._bottomBMPHLTop, Image).Width, CType(Me._bottomBMPHLTop, Image).Height), New Rectangle(0, 0, CType(value, Image).Width, CType(value, Image).Height), GraphicsUnit.Pixel)
+                        oG.DrawImage(value, New Rectangle(0, 0, Me._bottomBMPHLTop.Width, Me._bottomBMPHLTop.Height), New Rectangle(0, 0, value.Width, value.Height), GraphicsUnit.Pixel)
                     End Using
                 Else
                     Me._bottomBMPHLTop = value
@@ -470,14 +470,14 @@ Public Class PlaybackLabel
         Set(ByVal value As Bitmap)
             Try
                 If (Me._bottomBMPHLBottom IsNot Nothing) Then
-                    CType(Me._bottomBMPHLBottom, Image).Dispose()
+                    Me._bottomBMPHLBottom.Dispose()
                 End If
             Catch : End Try
             If value IsNot Nothing Then
                 If Me._dpiFactor <> 1 Then
-                    Me._bottomBMPHLBottom = New Bitmap(CType(CType(value, Image).Width * Me._dpiFactor, Integer), CType(CType(value, Image).Height * Me._dpiFactor, Integer))
+                    Me._bottomBMPHLBottom = New Bitmap(CType(value.Width * Me._dpiFactor, Integer), CType(value.Height * Me._dpiFactor, Integer))
                     Using oG As Graphics = Graphics.FromImage(Me._bottomBMPHLBottom)
-                        oG.DrawImage(value, New Rectangle(0, 0, CType(Me._bottomBMPHLBottom, Image).Width, CType(Me._bottomBMPHLBottom, Image).Height), New Rectangle(0, 0, CType(value, Image).Width, CType(value, Image).Height), GraphicsUnit.Pixel)
+                        oG.DrawImage(value, New Rectangle(0, 0, Me._bottomBMPHLBottom.Width, Me._bottomBMPHLBottom.Height), New Rectangle(0, 0, value.Width, value.Height), GraphicsUnit.Pixel)
                     End Using
                 Else
                     Me._bottomBMPHLBottom = value
@@ -792,7 +792,7 @@ Public Class PlaybackLabel
     Private Function PixelsToPoints(ByVal pixels As Integer) As Single
         Dim tryfont As Single = Math.Max(CType(Math.Floor(72.0 * pixels / Me.AutoScaleDimensions.Height), Single), 1.0F)
         Dim bmp As New Bitmap(pixels * 10, pixels * 2)
-        Dim r As New Rectangle(0, 0, CType(bmp, Image).Width, CType(bmp, Image).Height)
+        Dim r As New Rectangle(0, 0, bmp.Width, bmp.Height)
         Dim g As Graphics = Graphics.FromImage(bmp)
         Dim keepgoing As Boolean = True
         Dim fnt As Font
@@ -806,7 +806,7 @@ Public Class PlaybackLabel
             fnt.Dispose()
         Loop While keepgoing AndAlso tryfont > 1.0
         g.Dispose()
-        CType(bmp, Image).Dispose()
+        bmp.Dispose()
         Return tryfont
     End Function
 
