@@ -397,7 +397,7 @@ Public Class PodcastManager
                                             End Try
                                         ElseIf reader.LocalName.ToLower = "link" AndAlso reader.GetAttribute("rel") IsNot Nothing AndAlso reader.GetAttribute("rel").ToLower = "enclosure" AndAlso item IsNot Nothing Then
                                             item.downloadUrl = reader.GetAttribute("href").Trim
-                                            item.mime = reader.GetAttribute("type").Trim
+                                            item.mime = If(reader.GetAttribute("type"), String.Empty).Trim
                                         End If
                                     ElseIf reader.NodeType = XmlNodeType.EndElement Then
                                         If reader.LocalName.ToLower = "entry" AndAlso item.downloadUrl <> "" Then

@@ -155,6 +155,9 @@ Public Class PodcastTests
     Public Sub RssAndAtomFeedsGiveTheNewestHistoryEpisodes()
         WriteRss("rss", 3)
         WriteAtom("atom", 3)
+        ' The oldest entry's enclosure link has no type, which Atom allows.
+        Dim atom As String = Path.Combine(_feeds, "atom", "feed.atom")
+        System.IO.File.WriteAllText(atom, System.IO.File.ReadAllText(atom).Replace("ep1.bin"" type=""audio/ogg""", "ep1.bin"""))
         Dim folders As String() = Subscribe("rss/feed.rss", "atom/feed.atom")
         Using pcm As New PodcastManager
             UpdateNow(pcm)
