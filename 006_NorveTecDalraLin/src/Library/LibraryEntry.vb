@@ -37,9 +37,9 @@ Public Class LibraryEntry : Implements iPrettyListItem, ICloneable, IDisposable
         _ableToQueue = le._ableToQueue
         _submenuKey = le._submenuKey
 
-        ' The list is copied so a clone can change its own variables. The pairs are value types,
-        ' so they are copied too.
-        _variables = New List(Of KeyValuePair(Of String, String))(le.Variables)
+        ' The list, when set, is copied so a clone can change its own variables. The pairs are
+        ' value types, so they are copied too.
+        If le.Variables IsNot Nothing Then _variables = New List(Of KeyValuePair(Of String, String))(le.Variables)
     End Sub
 
 #End Region
